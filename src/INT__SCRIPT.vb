@@ -1,0 +1,3 @@
+' motore di script passato a Init dal chiamante
+Public Interface INT__SCRIPT
+End Interface
