@@ -146,8 +146,8 @@ Partial Public Class CLELBMENU
 
 
                 'Cerca la prima codiva non buona
-                For i = 1 To 9
-                    If i = 9 Then
+                For i = 0 To 8
+                    If i = 8 Then
                         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129691136989907256, "Sono gestibili al massimo 8 diverse aliquote IVA per documento.")))
                         Return False
                     End If
@@ -292,7 +292,7 @@ Partial Public Class CLELBMENU
             ' ****************************************************
             ' *** Ripartizione IVA delle spese di trasporto dal Totale Merce  ***
             ' ****************************************************
-            If (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nNumCodiva = -1 _
+            If (Not oPar.bSbloccaIva) And (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nNumCodiva = -1 _
                 Or (nNumCodiva = 1 And oPar.bDocEmesso) _
                 Or (nNumCodiva = 2 And Not oPar.bDocEmesso)) Then
                 dTotImponibile = 0
@@ -327,7 +327,7 @@ Partial Public Class CLELBMENU
             oTestata.dTotSpesev = CLN__STD.ArrDbl(dspeseTraspSc + dSpeseIncSc + dImpSpeNonImpv + dSpeseImbSc, nNumDec)
 
             'Spese di trasporto gia' ripartite: non vanno aggiunte al castelletto
-            If (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nNumCodiva = -1 _
+            If (Not oPar.bSbloccaIva) And (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nNumCodiva = -1 _
                 Or (nNumCodiva = 1 And oPar.bDocEmesso) _
                 Or (nNumCodiva = 2 And Not oPar.bDocEmesso)) Then
                 ' Transport already spread must not be added to the transport rate again at 336.

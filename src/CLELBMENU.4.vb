@@ -143,7 +143,7 @@ Partial Public Class CLELBMENU
                     ' Stops at the first free slot, relying on the fill order from
                     ' CastellettoIvaOmaggiP1.
                     If oTestata.nCodivaOMAGP(nIndexRighe) = 0 Then Exit For
-                    oTestata.dImpostavOMAGP(nIndexRighe) = oCldComm.CalcolaIva(oTestata.dImponibvOMAGP(nIndexRighe), oTestata.nCodivaOMAGP(nIndexRighe), oCldComm.TrovaNdec(0))
+                    oTestata.dImpostavOMAGP(nIndexRighe) = oCldComm.CalcolaIva(oTestata.dImponibvOMAGP(nIndexRighe), oTestata.nCodivaOMAGP(nIndexRighe), nDecValu)
                     oTestata.dImponibOMAGP(nIndexRighe) = oCldComm.ConvImpValuta(strDitta, 0, oTestata.dImponibvOMAGP(nIndexRighe), nValuta, dtDatDoc, dCambio, bStampaValu)
                     oTestata.dImpostaOMAGP(nIndexRighe) = oCldComm.ConvImpValuta(strDitta, 0, oTestata.dImpostavOMAGP(nIndexRighe), nValuta, dtDatDoc, dCambio, bStampaValu)
                 Next
@@ -216,6 +216,7 @@ Partial Public Class CLELBMENU
                 For i = 0 To oCorpo.Length - 1
                     oCorpo(i) = New OutCorpo
                 Next i
+                Corpo = oCorpo
             End If
 
             oPar = oParams
@@ -293,7 +294,7 @@ Partial Public Class CLELBMENU
             If Not oPar.bSbloccaIva Then
 
                 'CALCOLA LE SPESE DI BOLLO
-                If oPar.bCalcolaBolli OrElse oPar.nCodese <> 0 OrElse Not oPar.bDeterminaBolliSuOperazEsenti Then
+                If oPar.bCalcolaBolli OrElse oPar.nCodese <> 0 OrElse oPar.bDeterminaBolliSuOperazEsenti Then
 
                     ' This program dates stamp duty by et_datcom; all others use et_datdoc.
                     If oParams.strNomProg = "BSREGSRE" Then

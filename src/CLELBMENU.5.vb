@@ -42,6 +42,9 @@ Partial Public Class CLELBMENU
 
                     If bRit Then
                         strError += oApp.Tr(Me, 128722727616718750, "Attenzione! Esiste una o più bolle senza righe. Impossibile continuare.") & vbNewLine
+                        ' The first delivery note with no lines stops the loop. Its message is
+                        ' then rethrown, wrapped, by the Catch block.
+                        Throw (New NTSException(strError))
                     Else
 
                         nIsNegativo = 1
@@ -178,10 +181,6 @@ Partial Public Class CLELBMENU
 
                             Call Calcola1(strDitta, dtrTestata, dtrTestataC.Table, oDtsRighe)
                         End If
-
-                        ' The first delivery note with no lines stops the loop. Its message is
-                        ' then rethrown, wrapped, by the Catch block.
-                        If strError <> "" Then Throw (New NTSException(strError))
                     End If
                 Next
 
@@ -189,6 +188,14 @@ Partial Public Class CLELBMENU
                 ' calculated in a single pass after the loop.
                 If bCalcolaRagg = True Then
                     Call oCldComm.GetDDTPerCalcoladocRagg(strDitta, dttElencoDDT, oDtsRighe)
+                    ' Same reversal of the "B" lines as in the per-note loop.
+                    If NTSCStr(dtrTestata("tm_tipork")) = "K" And bStornaDDTResoForn Then
+                        For Each oRow As DataRow In oDtsRighe.Select("mm_tipork = 'B'")
+                            oRow("mm_colli") = NTSCDec(oRow("mm_colli")) * -1
+                            oRow("mm_quant") = NTSCDec(oRow("mm_quant")) * -1
+                        Next
+                        oDtsRighe.AcceptChanges()
+                    End If
 
                     ReDim oCorpo(oDtsRighe.Rows.Count)
 
@@ -201,7 +208,7 @@ Partial Public Class CLELBMENU
 
                 If NTSCStr(dtrTestata("tm_flscdb")) <> "S" Then
                     ' Devo cercarmi tutti dati relativi alla testata dalla tabella della condizione di pagamento.
-                    bRit = (oParams.bNew = False) And NTSCInt(dtrTestata("tm_codpaga")) = NTSCInt(dtrTestata("tm_codpaga", DataRowVersion.Original))
+                    bRit = (oParams.bNew = False) AndAlso NTSCInt(dtrTestata("tm_codpaga")) = NTSCInt(dtrTestata("tm_codpaga", DataRowVersion.Original))
                     If Not bRit Then
 
                         Call oCldComm.ValCodiceDb(NTSCInt(dtrTestata("tm_codpaga")).ToString, strDitta, "TABPAGA", "N", "", oDtsTmpTestata, "", "", "")
@@ -238,6 +245,8 @@ Partial Public Class CLELBMENU
                                                                              NTSCDec(dtrTestata("tm_cambio")), _
                                                                              bConvFlag)
                         End If
+                        oTestata.dSpeinc = NTSCDec(dtrTestata("tm_speinc"))
+                        oTestata.dSpeincv = NTSCDec(dtrTestata("tm_speincv"))
                     End If
                 End If
 

@@ -117,7 +117,7 @@ Partial Public Class CLELBMENU
             If bBolli Then
                 'se in OPZIONE di saggiatura la variabile gestione bolli = "E" allora non calcolo i bolli
                 If TipoBolli <> "E" Then
-                    oCldComm.ValCodiceDb(nCodpaga.ToString, strDitta, "PAGA", "N", "", RsPaga, "", "", "")
+                    oCldComm.ValCodiceDb(nCodpaga.ToString, strDitta, "TABPAGA", "N", "", RsPaga, "", "", "")
 
                     ' An unknown payment code adds nothing rather than raising an error.
                     If RsPaga.Rows.Count = 0 Then

@@ -154,7 +154,7 @@ Partial Public Class CLELBMENU
                 ' The customer's excluded months replace the table's as a pair, and only when
                 ' an_mesees1 is not zero. The fixed day replaces the table's only when it is not
                 ' zero.
-                Call oCldComm.ValCodiceDb(lConto.ToString, strDitta, "ANAGRACF", "N", "", rowAnag, "", "", "")
+                Call oCldComm.ValCodiceDb(lConto.ToString, strDitta, "ANAGRA", "N", "", rowAnag, "", "", "")
                 If rowAnag.Rows.Count > 0 Then
                     If NTSCInt(rowAnag.Rows(0).Item("an_mesees1")) <> 0 Then
                         nMeseEsc1 = NTSCInt(rowAnag.Rows(0).Item("an_mesees1"))

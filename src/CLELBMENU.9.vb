@@ -102,7 +102,7 @@ Partial Public Class CLELBMENU
         Dim strIndicatore As String = ""    'di aggiunta o di sottrazione
         Dim strValfiss As String = ""
         Try
-            ' Set at the start and not reset by this method.
+            ' Set at the start and cleared once a value date is computed.
             bNontrovato = True
             'a] verifico se ho la banca
             If nCodbanc = 0 And lContobanca = 0 Then
@@ -134,6 +134,7 @@ Partial Public Class CLELBMENU
             snaCondban.Clear()
             'c] indicatore segno
             If strIndicatore = "-" Then nI = nI * -1
+            bNontrovato = Not (strValfiss = "S" Or strValfiss = "N" Or strValfiss = "D")
             If strValfiss = "S" Then
                 'gg solari
                 dtmOutDate = DateAdd("d", nI, NTSCDate(strDatreg))
@@ -192,8 +193,7 @@ Partial Public Class CLELBMENU
     Overridable Function ConvImpEur(ByVal bPrzun As Boolean, ByVal dImportoin As Decimal, ByVal nCodVal As Integer, ByVal dtDataValidita As DateTime, ByRef dCambiout As Decimal, Optional ByVal bCancel As Boolean = False) As Decimal
         '-------------------------------------------------------------------------------------
         Try
-            ' The bPrzun argument is not forwarded; False is passed in its place.
-            Return CType(oCldComm, CLD__BASE).ConvImpEur(False, dImportoin, nCodVal, dtDataValidita, dCambiout, bCancel)
+            Return CType(oCldComm, CLD__BASE).ConvImpEur(bPrzun, dImportoin, nCodVal, dtDataValidita, dCambiout, bCancel)
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, , oApp.InfoError))
         End Try

@@ -1107,8 +1107,8 @@ Partial Public Class CLELBMENU
       If Not (oPar.bSbloccaIva) Then
         ' Header gift totals change only when the VAT summary is recomputed. The local copies
         ' mirror the header.
-        oTestata.dTotomag = ArrDbl(oTestata.dTotomag + dTotomag, oCldComm.TrovaNdec(nValuta))
-        oTestata.dTotomagv = ArrDbl(oTestata.dTotomagv + dTotomagv, oCldComm.TrovaNdec(0))
+        oTestata.dTotomag = ArrDbl(oTestata.dTotomag + dTotomag, oCldComm.TrovaNdec(0))
+        oTestata.dTotomagv = ArrDbl(oTestata.dTotomagv + dTotomagv, oCldComm.TrovaNdec(nValuta))
         dTotomagLocal = oTestata.dTotomag
         dTotomagvLocal = oTestata.dTotomagv
       End If
