@@ -269,7 +269,7 @@ Partial Public Class CLELBMENU
             If TrascodificaBarcodeEan128_IdentificaBarcode(strDitta, strChiamante, strBarcodeEAN128, dttOut) = False Then Return False
 
             ' Leggo quali sono i marcatori che delimitano i blocchi di informazione
-            If strMarcatoreEan128 Is Nothing Then strMarcatoreEan128 = oCldComm.GetSettingBus("OPZIONI", ".", ".", "FineMarcatoreEan128", "", ".", "")
+            If strMarcatoreEan128 Is Nothing Then strMarcatoreEan128 = oCldComm.GetSettingBus("OPZIONI", ".", ".", "FineMarcatoreEan128", "", ".", "").ToUpper
 
             ' Tolgo gli identificatori dei tasti
             strCodiceBarcodeEAN128 = strCodiceBarcodeEAN128.
