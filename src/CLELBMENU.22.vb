@@ -400,7 +400,7 @@ Partial Public Class CLELBMENU
                                     .Item("codditt") = strDitta
                                     .Item("mp_idpick") = lIdpick
                                     .Item("mp_rigapick") = 0
-                                    .Item("mp_riga") = nSub
+                                    .Item("mp_riga") = nRigaPick
                                     .Item("mp_codart") = myRow.Item("mm_codart")
                                     .Item("mp_unmis") = myRow.Item("mm_unmis")
                                     .Item("mp_colli") = myRow2.Item("mma_quant")

@@ -47,6 +47,7 @@ Partial Public Class CLELBMENU
 			
 			dtbBarcode.Clear()
 			Writer.Close()
+			Return True
 			
 		Catch Err As Exception
 			' The settings decide whether the error is thrown or sent as a remote event. On the
