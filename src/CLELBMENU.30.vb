@@ -210,10 +210,10 @@ Partial Public Class CLELBMENU
         Try
             ' The rounding mode defaults to "E" when the company setting is absent, and it is
             ' compared with "E" when rounding each list.
-            strArrot = oCldComm.GetSettingBusDitt(strDitta, "BSMGELAR", "OPZIONI", ".", "TipoArrotondamento", "E", " ", "E")
+            strArrot = UCase(oCldComm.GetSettingBusDitt(strDitta, "BSMGELAR", "OPZIONI", ".", "TipoArrotondamento", "E", " ", "E"))
             ' The stored setting goes through CBool, so the default "0" means lists with zero
             ' markup are skipped.
-            bEsisteListiniQ2 = CBool(oCldComm.GetSettingBus("BSMGELAR", "OPZIONI", ".", "AggListinoConPercZero", "0", " ", "0"))
+            bEsisteListiniQ2 = CBool(oCldComm.GetSettingBusDitt(strDitta, "BSMGELAR", "OPZIONI", ".", "AggListinoConPercZero", "0", " ", "0"))
             ' With no unit given, the item's ar_unmis is used. An item code not found in ARTICO
             ' makes Rows(0) raise.
             If strUnmis.Trim = "" Then
