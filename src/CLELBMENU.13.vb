@@ -188,13 +188,12 @@ Partial Public Class CLELBMENU
             End If
 
 
-            ' Builder, id, counters and total are reset for each value date, so each file counts
-            ' and sums only its own rows.
+            ' Builder, counters and total are reset for each value date, so each file counts
+            ' and sums only its own rows. The id is kept, so the next file waits for a new one.
             For Each drRowDtBon As DataRow In dttData_SCA.Rows
 
                 sbXml = New System.Text.StringBuilder
                 strContenutoFile = ""
-                strNumeroApplic = ""
                 nProgrRec = 0
                 nContDisp = 0
                 decTotDisp = 0

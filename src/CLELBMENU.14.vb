@@ -253,15 +253,15 @@ Partial Public Class CLELBMENU
 
                ' The layout choice goes in this priority: bRidCodClieDebTurnoDest, then
                ' bRidCodCLieDeb, then the zero-fill setting, then the default. The first two write
-               ' the raw sc_numcc padded right with zeros and tb_csbf left-aligned. The last two
-               ' write strRifAbi and tb_csbf right-aligned with leading zeros.
+               ' tb_csbf left-aligned, the last two right-aligned with leading zeros. All four write
+               ' the debtor account strRifAbi right-aligned with leading zeros.
                If bRidCodClieDebTurnoDest Then
                   strTmp = " 10" & Format(nPag, "0000000") & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "      " & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "50000" & Format(dImpori, "0000000000000") & "-" & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_cab")), 5) & Left(rsBanc.Rows(0).Item("tb_csbf").ToString + "".PadLeft(12), 12) & _
-                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Left(.Item("sc_numcc").ToString & "".PadLeft(12, "0"c), 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(NTSCStr(.Item("sc_descr")) & "".PadLeft(16, "0"c), 16) & "".PadLeft(6) & strValuta
+                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strRifAbi, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(NTSCStr(.Item("sc_descr")) & "".PadLeft(16, "0"c), 16) & "".PadLeft(6) & strValuta
                Else
                   If bRidCodCLieDeb Then
                      strTmp = " 10" & Format(nPag, "0000000") & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "      " & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "50000" & Format(dImpori, "0000000000000") & "-" & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_cab")), 5) & Left(rsBanc.Rows(0).Item("tb_csbf").ToString + "".PadLeft(12), 12) & _
-                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Left(.Item("sc_numcc").ToString & "".PadLeft(12, "0"c), 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(strRaAziInd & "".PadLeft(16, " "c), 16) & "".PadLeft(6) & strValuta
+                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strRifAbi, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(strRaAziInd & "".PadLeft(16, " "c), 16) & "".PadLeft(6) & strValuta
                   Else
 
                      If bCommInizialeCBISetNumDocX9Char Then

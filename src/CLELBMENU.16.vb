@@ -68,7 +68,7 @@ Partial Public Class CLELBMENU
                 "RiapriPartiteRaggPartita", "X", " ", "X")
 
             If Not IsDate(strDtdist) Then
-                strErr &= vbNewLine & oApp.Tr(Me, 128939606989240789, "Data distinta obbligatoria per la generazione dei file RID")
+                strErr &= vbNewLine & oApp.Tr(Me, 128939606989240789, "Data distinta obbligatoria per la generazione dei file MAV")
                 Return False
             End If
 
@@ -299,9 +299,9 @@ Partial Public Class CLELBMENU
                         ' reference. The document number is right-aligned in six characters, so
                         ' 1234567 becomes "234567".
                         If IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", " ", Left(.Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strRiapriPartiteRaggPartita.ToUpper Then
-                            str113 = str113 & strRifer21 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(16)
+                            str113 = str113 & strRifer21 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(19)
                         Else
-                            str113 = str113 & strRifer22 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(16)
+                            str113 = str113 & strRifer22 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(19)
                         End If
                     Else
                         str113 = str113 & Left(strANA_RS & Space(55), 55)
@@ -317,7 +317,7 @@ Partial Public Class CLELBMENU
                     Stream.WriteLine(str113)
 
                     ' In standard mode a second 59 record is written only for a non-blank
-                    ' description. In extended mode a "RIF.N°" record is always written, followed
+                    ' description. In extended mode a "RIF.N." record is always written, followed
                     ' by one record per stock movement line.
                     If bGestMavExt = False Then
                         If Trim(NTSCStr(.Item("sc_descr"))) <> "" Then
@@ -329,7 +329,7 @@ Partial Public Class CLELBMENU
                         End If
                     Else
                         str113 = " 59" & Format(cProgFile, "0000000")
-                        str113 = str113 & Left("RIF.N° " & CStr(.Item("sc_numdoc")) & Space(110), 110)
+                        str113 = str113 & Left("RIF.N. " & CStr(.Item("sc_numdoc")) & Space(110), 110)
 
                         cProgRec = cProgRec + 1
                         Stream.WriteLine(str113)
@@ -344,7 +344,7 @@ Partial Public Class CLELBMENU
                                 str113 = str113 & Left(Left(dtMovMag.Rows(nRow1).Item("mm_descr").ToString & Space(40), 40) & _
                                          " " & Left(dtMovMag.Rows(nRow1).Item("mm_ump").ToString & Space(3), 3) & " " & _
                                          dtMovMag.Rows(nRow1).Item("mm_quant").ToString & " " & _
-                                         NTSCInt(dtMovMag.Rows(nRow1).Item("mm_valore")).ToString(oApp.FormatImporti) & _
+                                         NTSCDec(dtMovMag.Rows(nRow1).Item("mm_valore")).ToString(oApp.FormatImporti) & _
                                          Space(110), 110)
 
                                 cProgRec = cProgRec + 1

@@ -237,6 +237,7 @@ Partial Public Class CLELBMENU
                     If tabcab.Rows.Count = 0 Then
                         strErr &= vbCrLf & oApp.Tr(Me, 128238889871814480, "Attenzione: impossibile determinare lo stato della banca per la scadenza: |" & rScad(lRecFile).Item("sc_conto").ToString & "| - |" & rScad(lRecFile).Item("sc_annpar").ToString & "| - |" & rScad(lRecFile).Item("sc_alfpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numrata").ToString & "| a causa della mancanza della codifica di ABI o CAB. Verrà considerata una filiale nel territorio italiano.")
                         strStatobanc = "DO"
+                        strSwift = ""
                     Else
                         strSwift = NTSCStr(tabcab.Rows(0).Item("AbcSwift"))
                         ' An abcstato of "I" or blank means a domestic bank. Any other value marks
@@ -317,9 +318,9 @@ Partial Public Class CLELBMENU
                 strNumTransc = " P5" & Format(lRec, "0000000") & "BE "
                 oCldComm.ValCodiceDb(rScad(lRecFile).Item("sc_conto").ToString, strDitta, "ANAGRA", "N", "", tabanag, "", "", "")
                 ' Both description parts are joined before being cut to 35 characters.
-                strNumTransc &= Left(NTSCStr(tabanag.Rows(0).Item("an_descr1")) & NTSCStr(tabanag.Rows(0).Item("an_descr2")) & Space(35), 35)
-                strNumTransc &= Left(NTSCStr(tabanag.Rows(0).Item("an_indir")) & Space(35), 35)
-                strNumTransc &= Left(NTSCStr(tabanag.Rows(0).Item("an_citta")) & Space(32), 32)
+                strNumTransc &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_descr1")) & NTSCStr(tabanag.Rows(0).Item("an_descr2"))) & Space(35), 35)
+                strNumTransc &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_indir"))) & Space(35), 35)
+                strNumTransc &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_citta"))) & Space(32), 32)
                 strNumTransc &= Space(5)
                 lProgRec += 1
                 sw.WriteLine(strNumTransc)

@@ -106,8 +106,8 @@ Partial Public Class CLELBMENU
                             Return ("ZOOMTABPAGA")
                         Case "ANAGRA.AN_PORTO", "TESTMAG.TM_PORTO", "TESTORD.TD_PORTO", "TESTPRB.TM_PORTO", "TESTOFF.TD_PORTO"
                             Return ("ZOOMTABPORT")
-                        Case "ANAGRA.AN_VALUTA", "ARTVAL.AX_CODVALU", "CAMBI.WXCODVALU", "LISTINI.LC_CODVALU", _
-                             "MOVIVA.MI_CODVALU", "ORDLIST.OL_CODVALU", "PRIANA.PA_CODVALU", "PRINOT.PNCODVALU", _
+                        Case "ANAGRA.AN_VALUTA", "ARTVAL.AX_CODVALU", "CAMBI.WX_CODVALU", "LISTINI.LC_CODVALU", _
+                             "MOVIVA.MI_CODVALU", "ORDLIST.OL_CODVALU", "PRIANA.PA_CODVALU", "PRINOT.PN_CODVALU", _
                              "SCADEN.SC_CODVALU", "TESTMAG.TM_VALUTA", "TESTORD.TD_VALUTA", "TESTPRB.TM_VALUTA", "TESTOFF.TD_VALUTA"
                             Return ("ZOOMTABVALU")
                         Case "ANAGRA.AN_VETT", "TESTMAG.TM_VETTOR", "TESTORD.TD_VETTOR", "TESTPRB.TM_VETTOR"
@@ -149,7 +149,7 @@ Partial Public Class CLELBMENU
                         ' Warehouse movement reasons. TESTORD.TD_CAMBIO is listed here and goes to
                         ' ZOOMTABCAUM like the others.
                         Case "MOVMAG.MM_CAUSALE", "MOVMAG.MM_CAUSALE2", "MOVPRB.MM_CAUSALE", "MOVPRB.MM_CAUSALE2", "TABTPBF.TB_TCAUMAG", _
-                             "TABTPBF.TB_TCAUTRA", "TESTMAG.TMCAUSALE", "TESTMAG.CAUSTRA", "TESTORD.TD_CAMBIO", "TESTPRB.TM_CAUSALE", _
+                             "TABTPBF.TB_TCAUTRA", "TESTMAG.TM_CAUSALE", "TESTMAG.TM_CAUSTRA", "TESTORD.TD_CAMBIO", "TESTPRB.TM_CAUSALE", _
                              "TESTPRB.TM_CAUSTRA"
                             Return ("ZOOMTABCAUM")
                         Case "PRIANA.PA_CODCOPE"
