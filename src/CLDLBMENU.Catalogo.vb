@@ -101,7 +101,7 @@ Partial Public Class CLDLBMENU
                     EseguiSQLCatalogo(dbConn, dbTrans, "INSERT INTO artico (codditt, ar_codart, ar_descr, ar_desint, ar_unmis, ar_forn, ar_codmarc, ar_controa, ar_controp, ar_contros, ar_gesfasi) " &
                                       "VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11)",
                                       strDitta, strCodart, NTSCStr(dtrArtest("ae_descr")), NTSCStr(dtrArtest("ae_desint")), NTSCStr(dtrArtest("ae_unmis")),
-                                      NTSCInt(dtrArtest("ae_forn")), NTSCStr(dtrArtest("ae_codmarc")), nControa, nControp, nContros, If(bGestFase, "S", "N"))
+                                      NTSCInt(dtrArtest("ae_forn")), NTSCInt(dtrArtest("ae_codmarc")), nControa, nControp, nContros, If(bGestFase, "S", "N"))
                     ' prezzi di catalogo: pubblico e ingrosso
                     For Each oListino As Object() In {New Object() {nListPubb, NTSCDec(dtrArtest("ae_przpubb"))}, New Object() {nListIngr, NTSCDec(dtrArtest("ae_przingr"))}}
                         If CDec(oListino(1)) = 0 Then Continue For

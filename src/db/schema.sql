@@ -25,11 +25,12 @@ CREATE TABLE tabnuma (
 
 -- valute: tb_sigla e' la descrizione (codice ISO)
 CREATE TABLE tabvalu (
-  tb_codvalu smallint NOT NULL PRIMARY KEY,
+  tb_codvalu smallint NOT NULL,
   tb_sigla varchar(3) NOT NULL DEFAULT '',
   tb_desvalu varchar(30) NOT NULL DEFAULT '',
   tb_ndec smallint NOT NULL DEFAULT 2,
-  tb_ndecpu smallint NOT NULL DEFAULT 2
+  tb_ndecpu smallint NOT NULL DEFAULT 2,
+  PRIMARY KEY (tb_codvalu)
 );
 
 -- cambi: unita' di valuta per una unita' di valuta di conto
@@ -42,10 +43,11 @@ CREATE TABLE cambi (
 
 -- codici IVA
 CREATE TABLE tabciva (
-  tb_codciva smallint NOT NULL PRIMARY KEY,
+  tb_codciva smallint NOT NULL,
   tb_desciva varchar(40) NOT NULL DEFAULT '',
   tb_aliq numeric(6,2) NOT NULL DEFAULT 0,
-  tb_tipiva varchar(1) NOT NULL DEFAULT ' '
+  tb_tipiva varchar(1) NOT NULL DEFAULT ' ',
+  PRIMARY KEY (tb_codciva)
 );
 
 -- listini (prezzi): scritti da SalvaListino/ScriviPrezzo, letti da CercaPrezzo; lc_codtpro = promozione
@@ -116,4 +118,1444 @@ CREATE TABLE perprov (
   per_provv numeric(9,4) NOT NULL DEFAULT 0,
   per_vprovv numeric(18,6) NOT NULL DEFAULT 0,
   PRIMARY KEY (codditt, per_progr)
+);
+
+-- spese di trasporto, data valuta, cancellazione registrazione di prima nota).
+-- Tabelle tab*, anagra, artico: per ValCodiceDb la prima colonna della chiave (oltre a codditt) e' il codice,
+-- la prima fuori chiave la descrizione.
+-- condizioni di pagamento (ValCodiceDb "TABPAGA"); tb_flcondp 'S' = rate personalizzate (tb_*_1..6)
+CREATE TABLE tabpaga (
+  codditt varchar(12) NOT NULL,
+  tb_codpaga smallint NOT NULL,
+  tb_despaga varchar(40) NOT NULL DEFAULT '',
+  tb_tippaga smallint NOT NULL DEFAULT 0,
+  tb_numrate smallint NOT NULL DEFAULT 1,
+  tb_gioiniz smallint NOT NULL DEFAULT 0,
+  tb_gioiniz2 smallint NOT NULL DEFAULT 0,
+  tb_gioperi smallint NOT NULL DEFAULT 0,
+  tb_prirata smallint NOT NULL DEFAULT 0,
+  tb_decpaga smallint NOT NULL DEFAULT 0,
+  tb_giofiss smallint NOT NULL DEFAULT 0,
+  tb_mesees1 smallint NOT NULL DEFAULT 0,
+  tb_mesees2 smallint NOT NULL DEFAULT 0,
+  tb_shiftm varchar(1) NOT NULL DEFAULT 'N',
+  tb_flcondp varchar(1) NOT NULL DEFAULT 'N',
+  tb_tipp_1 smallint NOT NULL DEFAULT 0,
+  tb_tipp_2 smallint NOT NULL DEFAULT 0,
+  tb_tipp_3 smallint NOT NULL DEFAULT 0,
+  tb_tipp_4 smallint NOT NULL DEFAULT 0,
+  tb_tipp_5 smallint NOT NULL DEFAULT 0,
+  tb_tipp_6 smallint NOT NULL DEFAULT 0,
+  tb_quota_1 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_quota_2 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_quota_3 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_quota_4 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_quota_5 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_quota_6 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_giorni_1 smallint NOT NULL DEFAULT 0,
+  tb_giorni_2 smallint NOT NULL DEFAULT 0,
+  tb_giorni_3 smallint NOT NULL DEFAULT 0,
+  tb_giorni_4 smallint NOT NULL DEFAULT 0,
+  tb_giorni_5 smallint NOT NULL DEFAULT 0,
+  tb_giorni_6 smallint NOT NULL DEFAULT 0,
+  tb_base_1 varchar(1) NOT NULL DEFAULT ' ',
+  tb_base_2 varchar(1) NOT NULL DEFAULT ' ',
+  tb_base_3 varchar(1) NOT NULL DEFAULT ' ',
+  tb_base_4 varchar(1) NOT NULL DEFAULT ' ',
+  tb_base_5 varchar(1) NOT NULL DEFAULT ' ',
+  tb_base_6 varchar(1) NOT NULL DEFAULT ' ',
+  tb_datafdec timestamp,
+  tb_ggcalend varchar(1) NOT NULL DEFAULT ' ',
+  tb_speinca numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tb_codpaga)
+);
+
+-- imposta di bollo (ValCodiceDb "TABBOTR", codice 1); tb_datfinimpboes '1900-01-01' = data vuota
+CREATE TABLE tabbotr (
+  codditt varchar(12) NOT NULL,
+  tb_codbotr smallint NOT NULL,
+  tb_desbotr varchar(40) NOT NULL DEFAULT '',
+  tb_impboes numeric(18,6) NOT NULL DEFAULT 0,
+  tb_impboes1 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_datfinimpboes timestamp NOT NULL DEFAULT '1900-01-01',
+  tb_impftes numeric(18,6) NOT NULL DEFAULT 0,
+  tb_codesb_1 smallint NOT NULL DEFAULT 0,
+  tb_codesb_2 smallint NOT NULL DEFAULT 0,
+  tb_codesb_3 smallint NOT NULL DEFAULT 0,
+  tb_codesb_4 smallint NOT NULL DEFAULT 0,
+  tb_codesb_5 smallint NOT NULL DEFAULT 0,
+  tb_codesb_6 smallint NOT NULL DEFAULT 0,
+  tb_codesb_7 smallint NOT NULL DEFAULT 0,
+  tb_codesb_8 smallint NOT NULL DEFAULT 0,
+  tb_botrita numeric(9,4) NOT NULL DEFAULT 0,
+  tb_botrest numeric(9,4) NOT NULL DEFAULT 0,
+  tb_arrot numeric(18,6) NOT NULL DEFAULT 0,
+  tb_minimo numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tb_codbotr)
+);
+
+-- varie a partita delle righe di prima nota (ValCodiceDb "TABVPAR"): 'S' = entra nella base
+CREATE TABLE tabvpar (
+  codditt varchar(12) NOT NULL,
+  tb_codvpar varchar(3) NOT NULL,
+  tb_desvpar varchar(40) NOT NULL DEFAULT '',
+  tb_apprit varchar(1) NOT NULL DEFAULT 'N',
+  tb_appcascom varchar(1) NOT NULL DEFAULT 'N',
+  tb_appspegen varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, tb_codvpar)
+);
+
+-- clienti/fornitori (ValCodiceDb "ANAGRA"): mesi esclusi e giorno fisso delle scadenze
+-- clienti e fornitori (ValCodiceDb ANAGRA)
+-- anagrafica clienti/fornitori
+-- clienti/fornitori/conti: an_flci vuoto = conto senza analitica duplice contabile
+CREATE TABLE anagra (
+  codditt varchar(12) NOT NULL,
+  an_conto integer NOT NULL,
+  an_descr1 varchar(60) NOT NULL DEFAULT '',
+  an_mesees1 smallint NOT NULL DEFAULT 0,
+  an_mesees2 smallint NOT NULL DEFAULT 0,
+  an_giofiss smallint NOT NULL DEFAULT 0,
+  an_descr2 varchar(60) NOT NULL DEFAULT '',
+  an_indir varchar(60) NOT NULL DEFAULT '',
+  an_cap varchar(9) NOT NULL DEFAULT '',
+  an_citta varchar(50) NOT NULL DEFAULT '',
+  an_prov varchar(2) NOT NULL DEFAULT '',
+  an_stato varchar(3) NOT NULL DEFAULT '',
+  an_pariva varchar(20) NOT NULL DEFAULT '',
+  an_codfis varchar(16) NOT NULL DEFAULT '',
+  an_contatt varchar(50) NOT NULL DEFAULT '',
+  an_listino integer NOT NULL DEFAULT 0,
+  an_flci varchar(1) NOT NULL DEFAULT ' ',
+  an_accperi varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, an_conto)
+);
+
+-- articoli: pesi unitari lordo e netto (CercaPesi)
+-- articoli (ValCodiceDb ARTICO: codice ar_codart, descrizione ar_descr)
+-- articoli
+-- articoli: ar_codtlox = piano lotti (TABLOTX)
+-- Distinte base, cicli, taglie e colori, stampe matricole e lotti, ricarichi listini, alert.
+-- articoli: le colonne lette da distinte, cicli e stampe
+-- ar_codtagl = tabella taglie (0 = articolo base); ar_tipoopz 'G' = articolo modello (codice + colore + variante)
+CREATE TABLE artico (
+  codditt varchar(12) NOT NULL,
+  ar_codart varchar(50) NOT NULL,
+  ar_descr varchar(80) NOT NULL DEFAULT '',
+  ar_pesolor numeric(18,6) NOT NULL DEFAULT 0,
+  ar_pesonet numeric(18,6) NOT NULL DEFAULT 0,
+  ar_desint varchar(255) NOT NULL DEFAULT '',
+  ar_unmis varchar(3) NOT NULL DEFAULT '',
+  ar_forn integer NOT NULL DEFAULT 0,
+  ar_codmarc integer NOT NULL DEFAULT 0,
+  ar_controa integer NOT NULL DEFAULT 0,
+  ar_controp integer NOT NULL DEFAULT 0,
+  ar_contros integer NOT NULL DEFAULT 0,
+  ar_gesfasi varchar(1) NOT NULL DEFAULT 'N',
+  ar_gruppo smallint NOT NULL DEFAULT 0,
+  ar_codtagl smallint NOT NULL DEFAULT 0,
+  ar_gesubic varchar(1) NOT NULL DEFAULT 'N',
+  ar_ubicaz varchar(18) NOT NULL DEFAULT ' ',
+  ar_gestmatr varchar(1) NOT NULL DEFAULT 'N',
+  ar_geslotti varchar(1) NOT NULL DEFAULT 'N',
+  ar_unmis2 varchar(3) NOT NULL DEFAULT ' ',
+  ar_conver numeric(18,6) NOT NULL DEFAULT 0,
+  ar_confez2 varchar(3) NOT NULL DEFAULT ' ',
+  ar_qtacon2 numeric(18,6) NOT NULL DEFAULT 0,
+  ar_codtlox integer NOT NULL DEFAULT 0,
+  ar_sotgru smallint NOT NULL DEFAULT 0,
+  ar_famprod varchar(10) NOT NULL DEFAULT '',
+  ar_gesvar varchar(1) NOT NULL DEFAULT 'N',
+  ar_rrfence integer NOT NULL DEFAULT 0,
+  ar_fcorrlt numeric(18,6) NOT NULL DEFAULT 0,
+  ar_perqta numeric(18,6) NOT NULL DEFAULT 1,
+  ar_consmrp varchar(1) NOT NULL DEFAULT 'S',
+  ar_tipoopz varchar(1) NOT NULL DEFAULT ' ',
+  ar_codcfam varchar(6) NOT NULL DEFAULT '',
+  ar_clasliv1 varchar(12) NOT NULL DEFAULT '',
+  ar_clasliv2 varchar(12) NOT NULL DEFAULT '',
+  ar_clasliv3 varchar(12) NOT NULL DEFAULT '',
+  ar_clasliv4 varchar(12) NOT NULL DEFAULT '',
+  ar_clasliv5 varchar(12) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, ar_codart)
+);
+
+-- righe dei documenti di magazzino (DDT letti dalla fattura differita)
+-- righe dei documenti di magazzino (descrizione, unita' di misura, quantita', valore)
+-- righe dei documenti di magazzino; mm_quant01..24 = quantita' per taglia
+-- righe dei movimenti di magazzino; mm_lotto = progressivo lotto (analotti)
+CREATE TABLE movmag (
+  codditt varchar(12) NOT NULL,
+  mm_tipork varchar(1) NOT NULL,
+  mm_anno smallint NOT NULL,
+  mm_serie varchar(3) NOT NULL DEFAULT ' ',
+  mm_numdoc integer NOT NULL,
+  mm_riga integer NOT NULL,
+  mm_codart varchar(50) NOT NULL DEFAULT '',
+  mm_quant numeric(18,6) NOT NULL DEFAULT 0,
+  mm_colli numeric(18,6) NOT NULL DEFAULT 0,
+  mm_umprz varchar(1) NOT NULL DEFAULT 'N',
+  mm_perqta numeric(18,6) NOT NULL DEFAULT 1,
+  mm_prezzo numeric(18,6) NOT NULL DEFAULT 0,
+  mm_prezvalc numeric(18,6) NOT NULL DEFAULT 0,
+  mm_preziva numeric(18,6) NOT NULL DEFAULT 0,
+  mm_scont1 numeric(9,4) NOT NULL DEFAULT 0,
+  mm_scont2 numeric(9,4) NOT NULL DEFAULT 0,
+  mm_scont3 numeric(9,4) NOT NULL DEFAULT 0,
+  mm_scont4 numeric(9,4) NOT NULL DEFAULT 0,
+  mm_scont5 numeric(9,4) NOT NULL DEFAULT 0,
+  mm_scont6 numeric(9,4) NOT NULL DEFAULT 0,
+  mm_scontp numeric(9,4) NOT NULL DEFAULT 0,
+  mm_scontv numeric(18,6) NOT NULL DEFAULT 0,
+  mm_valore numeric(18,6) NOT NULL DEFAULT 0,
+  mm_vprovv numeric(18,6) NOT NULL DEFAULT 0,
+  mm_vprovv2 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_codiva smallint NOT NULL DEFAULT 0,
+  mm_controp integer NOT NULL DEFAULT 0,
+  mm_stasino varchar(1) NOT NULL DEFAULT 'S',
+  mm_acnum integer NOT NULL DEFAULT 0,
+  mm_descr varchar(80) NOT NULL DEFAULT '',
+  mm_ump varchar(3) NOT NULL DEFAULT '',
+  mm_desint varchar(60) NOT NULL DEFAULT '',
+  mm_unmis varchar(3) NOT NULL DEFAULT ' ',
+  mm_quant01 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant02 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant03 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant04 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant05 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant06 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant07 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant08 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant09 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant10 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant11 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant12 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant13 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant14 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant15 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant16 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant17 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant18 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant19 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant20 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant21 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant22 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant23 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_quant24 numeric(18,6) NOT NULL DEFAULT 0,
+  mm_lotto integer NOT NULL DEFAULT 0,
+  mm_matric varchar(40) NOT NULL DEFAULT '',
+  mm_note text NOT NULL DEFAULT '',
+  mm_fase smallint NOT NULL DEFAULT 0,
+  mm_ubicaz varchar(18) NOT NULL DEFAULT ' ',
+  mm_commeca integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga)
+);
+
+-- tariffe di trasporto per vettore e porto (LeggiSpeTrasp): st_addclie V valore / P peso,
+-- st_percval e st_percvalcs V importi / P percentuali
+CREATE TABLE spetrasp (
+  codditt varchar(12) NOT NULL,
+  st_codvett smallint NOT NULL,
+  st_porto varchar(3) NOT NULL,
+  st_addclie varchar(1) NOT NULL DEFAULT ' ',
+  st_percval varchar(1) NOT NULL DEFAULT ' ',
+  st_percvalcs varchar(1) NOT NULL DEFAULT ' ',
+  st_fisso numeric(18,6) NOT NULL DEFAULT 0,
+  st_minimo numeric(18,6) NOT NULL DEFAULT 0,
+  st_base1 numeric(18,6) NOT NULL DEFAULT 0,
+  st_base2 numeric(18,6) NOT NULL DEFAULT 0,
+  st_base3 numeric(18,6) NOT NULL DEFAULT 0,
+  st_base4 numeric(18,6) NOT NULL DEFAULT 0,
+  st_base5 numeric(18,6) NOT NULL DEFAULT 0,
+  st_base6 numeric(18,6) NOT NULL DEFAULT 0,
+  st_base7 numeric(18,6) NOT NULL DEFAULT 0,
+  st_base8 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val1 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val2 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val3 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val4 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val5 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val6 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val7 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val8 numeric(18,6) NOT NULL DEFAULT 0,
+  st_val9 numeric(18,6) NOT NULL DEFAULT 0,
+  st_fissocs numeric(18,6) NOT NULL DEFAULT 0,
+  st_minimocs numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs1 numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs2 numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs3 numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs4 numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs5 numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs6 numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs7 numeric(18,6) NOT NULL DEFAULT 0,
+  st_basecs8 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs1 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs2 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs3 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs4 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs5 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs6 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs7 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs8 numeric(18,6) NOT NULL DEFAULT 0,
+  st_valcs9 numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, st_codvett, st_porto)
+);
+
+-- banche: tb_conbanc = conto di contabilita' generale della banca (GetBancaFromConto)
+-- nostre banche: tb_rifriba = codice SIA, tb_csbf = conto, tb_codcuc = CUC, tb_rididcred = identificativo creditore SDD
+CREATE TABLE tabbanc (
+  codditt varchar(12) NOT NULL,
+  tb_codbanc smallint NOT NULL,
+  tb_desbanc varchar(40) NOT NULL DEFAULT '',
+  tb_conbanc integer NOT NULL DEFAULT 0,
+  tb_rifriba varchar(5) NOT NULL DEFAULT '',
+  tb_abi integer NOT NULL DEFAULT 0,
+  tb_cab integer NOT NULL DEFAULT 0,
+  tb_csbf varchar(12) NOT NULL DEFAULT '',
+  tb_prefiban varchar(4) NOT NULL DEFAULT '',
+  tb_cin varchar(1) NOT NULL DEFAULT '',
+  tb_codcuc varchar(8) NOT NULL DEFAULT '',
+  tb_swift varchar(11) NOT NULL DEFAULT '',
+  tb_rididcred varchar(35) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, tb_codbanc)
+);
+
+-- condizioni di valuta per banca e causale contabile (GetCondban): cb_avaind '+'/'-',
+-- cb_valfiss S solari / N lavorativi / D escluse le domeniche
+CREATE TABLE condban (
+  codditt varchar(12) NOT NULL,
+  cb_codbanc smallint NOT NULL,
+  cb_causale smallint NOT NULL,
+  cb_avaind varchar(1) NOT NULL DEFAULT '+',
+  cb_valfiss varchar(1) NOT NULL DEFAULT 'S',
+  cb_ggvalu smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, cb_codbanc, cb_causale)
+);
+
+-- anagrafica ditta (il codice e' la ditta): tb_azdtultca = data ultimo aggiornamento contabilita' analitica
+-- File bancari: ditta, banche, ABI/CAB, anagrafiche, destinazioni, causali, stati, scadenze, righe di magazzino.
+-- tabvalu (tb_sigla = codice ISO della valuta) e' in schema.sql.
+-- dati della ditta (ValCodiceDb TABANAZ: il codice e' la ditta stessa)
+CREATE TABLE tabanaz (
+  codditt varchar(12) NOT NULL,
+  tb_azrags1 varchar(60) NOT NULL DEFAULT '',
+  tb_azdtultca timestamp NOT NULL DEFAULT '1900-01-01',
+  tb_azrags2 varchar(50) NOT NULL DEFAULT '',
+  tb_azindir varchar(50) NOT NULL DEFAULT '',
+  tb_azcap varchar(9) NOT NULL DEFAULT '',
+  tb_azcitta varchar(50) NOT NULL DEFAULT '',
+  tb_azprov varchar(2) NOT NULL DEFAULT '',
+  tb_azstato varchar(3) NOT NULL DEFAULT '',
+  tb_azpiva varchar(20) NOT NULL DEFAULT '',
+  tb_azcodf varchar(16) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt)
+);
+
+-- prima nota: pn_flstgio 'S' = stampata sul libro giornale
+CREATE TABLE prinot (
+  codditt varchar(12) NOT NULL,
+  pn_datreg timestamp NOT NULL,
+  pn_numreg integer NOT NULL,
+  pn_riga integer NOT NULL,
+  pn_flstgio varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, pn_datreg, pn_numreg, pn_riga)
+);
+
+-- righe IVA della registrazione: mi_flstri 'S' = stampata sul registro IVA
+CREATE TABLE moviva (
+  codditt varchar(12) NOT NULL,
+  mi_datreg timestamp NOT NULL,
+  mi_numreg integer NOT NULL,
+  mi_riga integer NOT NULL,
+  mi_flstri varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, mi_datreg, mi_numreg, mi_riga)
+);
+
+-- scadenze (partite); sc_datreg/sc_numreg = registrazione che le ha generate, sc_datsaldo = data del saldo
+-- scadenze: la partita (conto, anno, serie, numero, rata), la distinta (sc_annodist, sc_numdist, sc_pnint),
+-- importi (sc_importoda in valuta di conto, sc_impvalda in valuta sc_codvalu), coordinate bancarie, dati RID/SDD
+CREATE TABLE scaden (
+  codditt varchar(12) NOT NULL,
+  sc_conto integer NOT NULL,
+  sc_annpar smallint NOT NULL,
+  sc_alfpar varchar(3) NOT NULL DEFAULT ' ',
+  sc_numpar integer NOT NULL,
+  sc_numrata smallint NOT NULL,
+  sc_datsca timestamp NOT NULL DEFAULT '1900-01-01',
+  sc_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  sc_numreg integer NOT NULL DEFAULT 0,
+  sc_datsaldo timestamp,
+  sc_annodist smallint NOT NULL DEFAULT 0,
+  sc_numdist integer NOT NULL DEFAULT 0,
+  sc_pnint varchar(1) NOT NULL DEFAULT ' ',
+  sc_tippaga varchar(1) NOT NULL DEFAULT ' ',
+  sc_darave varchar(1) NOT NULL DEFAULT ' ',
+  sc_controp integer NOT NULL DEFAULT 0,
+  sc_coddest integer NOT NULL DEFAULT 0,
+  sc_codbanc integer NOT NULL DEFAULT 0,
+  sc_abi integer NOT NULL DEFAULT 0,
+  sc_cab integer NOT NULL DEFAULT 0,
+  sc_numcc varchar(20) NOT NULL DEFAULT '',
+  sc_cin varchar(1) NOT NULL DEFAULT '',
+  sc_prefiban varchar(4) NOT NULL DEFAULT '',
+  sc_iban varchar(34) NOT NULL DEFAULT '',
+  sc_swift varchar(11) NOT NULL DEFAULT '',
+  sc_importo numeric(18,2) NOT NULL DEFAULT 0,
+  sc_importoda numeric(18,2) NOT NULL DEFAULT 0,
+  sc_impvalda numeric(18,2) NOT NULL DEFAULT 0,
+  sc_codvalu smallint NOT NULL DEFAULT 0,
+  sc_datdoc timestamp NOT NULL DEFAULT '1900-01-01',
+  sc_numdoc integer NOT NULL DEFAULT 0,
+  sc_alfdoc varchar(1) NOT NULL DEFAULT ' ',
+  sc_numeff integer NOT NULL DEFAULT 0,
+  sc_descr varchar(80) NOT NULL DEFAULT '',
+  sc_cup varchar(15) NOT NULL DEFAULT '',
+  sc_cig varchar(10) NOT NULL DEFAULT '',
+  sc_banc1 varchar(50) NOT NULL DEFAULT '',
+  sc_banc2 varchar(50) NOT NULL DEFAULT '',
+  sc_causale smallint NOT NULL DEFAULT 0,
+  sc_tiporid varchar(1) NOT NULL DEFAULT ' ',
+  sc_tiposeqrid varchar(1) NOT NULL DEFAULT ' ',
+  sc_idmandrid varchar(35) NOT NULL DEFAULT '',
+  sc_dtmandrid timestamp NOT NULL DEFAULT '1900-01-01',
+  sc_tipcvs varchar(3) NOT NULL DEFAULT ' ',
+  sc_cauval varchar(5) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata)
+);
+
+-- movimenti di contabilita' analitica: pa_idtask <> 0 = agganciato a un task del Project Management
+CREATE TABLE priana (
+  codditt varchar(12) NOT NULL,
+  pa_progr integer NOT NULL,
+  pa_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  pa_numreg integer NOT NULL DEFAULT 0,
+  pa_idtask integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, pa_progr)
+);
+
+-- movimenti di contabilita' analitica collegati alla prima nota (pa2_datreg/pa2_numreg)
+-- righe di analitica duplice contabile (la tabella dttCa2 di WriPriana2CG); i dettagli restano nulli se non richiesti
+CREATE TABLE priana2 (
+  codditt varchar(12) NOT NULL,
+  pa2_progr integer NOT NULL,
+  pa2_rigarg smallint NOT NULL,
+  pa2_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  pa2_numreg integer NOT NULL DEFAULT 0,
+  pa2_darave varchar(1) NOT NULL DEFAULT 'D',
+  pa2_idrigacontrop smallint NOT NULL DEFAULT 0,
+  pa2_escomp smallint NOT NULL DEFAULT 0,
+  pa2_conto integer NOT NULL DEFAULT 0,
+  pa2_codcaca smallint NOT NULL DEFAULT 0,
+  pa2_codcena smallint,
+  pa2_codcfam varchar(10),
+  pa2_commeca integer,
+  pa2_subcommeca varchar(20),
+  pa2_idwbs integer,
+  pa2_coddivi smallint,
+  pa2_codstab integer,
+  pa2_codcli integer,
+  pa2_codart varchar(50) NOT NULL DEFAULT ' ',
+  pa2_fase smallint,
+  pa2_quant numeric(18,6) NOT NULL DEFAULT 0,
+  pa2_quantda numeric(18,6) NOT NULL DEFAULT 0,
+  pa2_importo numeric(18,6) NOT NULL DEFAULT 0,
+  pa2_importoda numeric(18,6) NOT NULL DEFAULT 0,
+  pa2_origine varchar(1) NOT NULL DEFAULT 'C',
+  pa2_riga integer NOT NULL DEFAULT 0,
+  pa2_datini timestamp,
+  pa2_datfin timestamp,
+  pa2_integr varchar(1) NOT NULL DEFAULT ' ',
+  pa2_contocg integer NOT NULL DEFAULT 0,
+  pa2_ultagg timestamp,
+  pa2_opnome varchar(20) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, pa2_progr, pa2_rigarg)
+);
+
+-- compensi professionisti (ritenute) collegati alla registrazione di prima nota
+CREATE TABLE ritenut (
+  codditt varchar(12) NOT NULL,
+  rt_progr integer NOT NULL,
+  rt_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  rt_numreg integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, rt_progr)
+);
+
+-- pagamenti compensi professionisti collegati alla registrazione di prima nota
+CREATE TABLE pagcomp (
+  codditt varchar(12) NOT NULL,
+  pc_progr integer NOT NULL,
+  pc_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  pc_numreg integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, pc_progr)
+);
+
+-- movimenti cespiti collegati alla registrazione di prima nota
+CREATE TABLE movcesp (
+  codditt varchar(12) NOT NULL,
+  mc_progr integer NOT NULL,
+  mc_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  mc_numreg integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, mc_progr)
+);
+
+-- fatture professionisti collegati alla registrazione di prima nota
+CREATE TABLE prfatt (
+  codditt varchar(12) NOT NULL,
+  pf_progr integer NOT NULL,
+  pf_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  pf_numreg integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, pf_progr)
+);
+
+-- incassi/pagamenti professionisti collegati alla registrazione di prima nota
+CREATE TABLE princpag (
+  codditt varchar(12) NOT NULL,
+  pp_progr integer NOT NULL,
+  pp_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  pp_numreg integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, pp_progr)
+);
+
+-- movimenti beni usati collegati alla registrazione di prima nota
+CREATE TABLE movusat (
+  codditt varchar(12) NOT NULL,
+  mu_progr integer NOT NULL,
+  mu_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  mu_numreg integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, mu_progr)
+);
+
+-- incassi/pagamenti differiti: ab_datsca = scadenza (non ancora scaduti se dopo oggi)
+CREATE TABLE abpd (
+  codditt varchar(12) NOT NULL,
+  ab_progr integer NOT NULL,
+  ab_datreg timestamp NOT NULL DEFAULT '1900-01-01',
+  ab_numreg integer NOT NULL DEFAULT 0,
+  ab_datsca timestamp NOT NULL DEFAULT '1900-01-01',
+  PRIMARY KEY (codditt, ab_progr)
+);
+
+-- Catalogo: lingue, lavorazioni, calendario dei centri, catalogo esterno, articoli e fasi.
+-- listini, sconti e perprov sono in schema.sql.
+-- lingue (ValCodiceDb TABLING: codice 1..3, descrizione)
+CREATE TABLE tabling (
+  tb_codling smallint NOT NULL,
+  tb_desling varchar(30) NOT NULL DEFAULT '',
+  PRIMARY KEY (tb_codling)
+);
+
+-- lavorazioni (ValCodiceDb TABLAVO)
+CREATE TABLE tablavo (
+  tb_codlavo smallint NOT NULL,
+  tb_deslavo varchar(30) NOT NULL DEFAULT '',
+  PRIMARY KEY (tb_codlavo)
+);
+
+-- calendario dei centri di lavoro (CaricaCalCentro; centro 0 = ditta): i giorni elencati,
+-- lavorativi con cc_lavora 'S', festivi con 'N'; gli altri giorni seguono sabato/domenica
+CREATE TABLE calcent (
+  codditt varchar(12) NOT NULL,
+  cc_codcent integer NOT NULL DEFAULT 0,
+  cc_data timestamp NOT NULL,
+  cc_lavora varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, cc_codcent, cc_data)
+);
+
+-- catalogo esterno: articolo del fornitore (codice, fornitore, marca) con i prezzi pubblico e ingrosso
+CREATE TABLE artest (
+  codditt varchar(12) NOT NULL,
+  ae_codartf varchar(50) NOT NULL,
+  ae_forn integer NOT NULL DEFAULT 0,
+  ae_codmarc varchar(10) NOT NULL DEFAULT '',
+  ae_descr varchar(80) NOT NULL DEFAULT '',
+  ae_desint varchar(255) NOT NULL DEFAULT '',
+  ae_unmis varchar(3) NOT NULL DEFAULT '',
+  ae_przpubb numeric(18,6) NOT NULL DEFAULT 0,
+  ae_przingr numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, ae_codartf, ae_forn, ae_codmarc)
+);
+
+-- fasi dell'articolo (ValCodiceDb ARTFASI: codice = fase, strPar1 = articolo)
+-- fasi dell'articolo (ValCodiceDb: codice = fase, strPar1 = articolo)
+CREATE TABLE artfasi (
+  codditt varchar(12) NOT NULL,
+  af_fase smallint NOT NULL,
+  af_codart varchar(50) NOT NULL,
+  af_descr varchar(40) NOT NULL DEFAULT '',
+  af_codlavo smallint NOT NULL DEFAULT 0,
+  af_rrfence integer NOT NULL DEFAULT 0,
+  af_fcorrlt numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, af_fase, af_codart)
+);
+
+-- istituti (ValCodiceDb ABI): abicodalf = BIC
+CREATE TABLE abi (
+  abicodabi integer NOT NULL,
+  abicodalf varchar(11) NOT NULL DEFAULT '',
+  PRIMARY KEY (abicodabi)
+);
+
+-- filiali (ValCodiceDb CAB: codice = CAB, strPar1 = ABI): abcstato 'I' o ' ' = in Italia
+CREATE TABLE cab (
+  abccodcab integer NOT NULL,
+  abccodabi integer NOT NULL,
+  abcswift varchar(11) NOT NULL DEFAULT '',
+  abcstato varchar(1) NOT NULL DEFAULT ' ',
+  PRIMARY KEY (abccodcab, abccodabi)
+);
+
+-- destinazioni diverse (ValCodiceDb DESTDIV: codice = destinazione, strPar1 = conto)
+-- destinazioni diverse: codice destinazione, poi conto
+-- destinazioni diverse: codice, poi il conto (strPar1)
+CREATE TABLE destdiv (
+  codditt varchar(12) NOT NULL,
+  dd_coddest integer NOT NULL,
+  dd_conto integer NOT NULL,
+  dd_nomdest varchar(60) NOT NULL DEFAULT '',
+  dd_inddest varchar(60) NOT NULL DEFAULT '',
+  dd_capdest varchar(9) NOT NULL DEFAULT '',
+  dd_locdest varchar(50) NOT NULL DEFAULT '',
+  dd_prodest varchar(2) NOT NULL DEFAULT '',
+  dd_stato varchar(3) NOT NULL DEFAULT '',
+  dd_pariva varchar(20) NOT NULL DEFAULT '',
+  dd_codfis varchar(16) NOT NULL DEFAULT '',
+  dd_nomdest2 varchar(60) NOT NULL DEFAULT '',
+  dd_listino integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, dd_coddest, dd_conto)
+);
+
+-- causali contabili (ValCodiceDb TABCAUC): tb_numregi2 <> 0 = riferimento alla partita
+CREATE TABLE tabcauc (
+  tb_codcauc smallint NOT NULL,
+  tb_numregi2 smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (tb_codcauc)
+);
+
+-- stati (ValCodiceDb TABSTAT): tb_siglacee = sigla ISO a 2 lettere, tb_cod770 = codice paese
+CREATE TABLE tabstat (
+  tb_codstat varchar(3) NOT NULL,
+  tb_siglacee varchar(2) NOT NULL DEFAULT '',
+  tb_cod770 smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (tb_codstat)
+);
+
+-- Liste di prelievo (picking) e numeri di commessa: CreaPicking, GeneraNumCommeca.
+-- magazzini (ValCodiceDb: esistenza del magazzino del documento)
+CREATE TABLE tabmaga (
+  tb_codmaga smallint NOT NULL,
+  tb_desmaga varchar(40) NOT NULL DEFAULT '',
+  PRIMARY KEY (tb_codmaga)
+);
+
+-- vettori: tb_desvett letta con la testata del documento
+CREATE TABLE tabvett (
+  tb_codvett smallint NOT NULL,
+  tb_desvett varchar(40) NOT NULL DEFAULT '',
+  PRIMARY KEY (tb_codvett)
+);
+
+-- tabelle taglie: tb_dest01..24 sono le etichette delle taglie 1..24
+-- taglie: tb_dest01..24 = descrizione della taglia di indice 1..24
+CREATE TABLE tabtagl (
+  tb_codtagl smallint NOT NULL,
+  tb_destagl varchar(40) NOT NULL DEFAULT '',
+  tb_dest01 varchar(10) NOT NULL DEFAULT '',
+  tb_dest02 varchar(10) NOT NULL DEFAULT '',
+  tb_dest03 varchar(10) NOT NULL DEFAULT '',
+  tb_dest04 varchar(10) NOT NULL DEFAULT '',
+  tb_dest05 varchar(10) NOT NULL DEFAULT '',
+  tb_dest06 varchar(10) NOT NULL DEFAULT '',
+  tb_dest07 varchar(10) NOT NULL DEFAULT '',
+  tb_dest08 varchar(10) NOT NULL DEFAULT '',
+  tb_dest09 varchar(10) NOT NULL DEFAULT '',
+  tb_dest10 varchar(10) NOT NULL DEFAULT '',
+  tb_dest11 varchar(10) NOT NULL DEFAULT '',
+  tb_dest12 varchar(10) NOT NULL DEFAULT '',
+  tb_dest13 varchar(10) NOT NULL DEFAULT '',
+  tb_dest14 varchar(10) NOT NULL DEFAULT '',
+  tb_dest15 varchar(10) NOT NULL DEFAULT '',
+  tb_dest16 varchar(10) NOT NULL DEFAULT '',
+  tb_dest17 varchar(10) NOT NULL DEFAULT '',
+  tb_dest18 varchar(10) NOT NULL DEFAULT '',
+  tb_dest19 varchar(10) NOT NULL DEFAULT '',
+  tb_dest20 varchar(10) NOT NULL DEFAULT '',
+  tb_dest21 varchar(10) NOT NULL DEFAULT '',
+  tb_dest22 varchar(10) NOT NULL DEFAULT '',
+  tb_dest23 varchar(10) NOT NULL DEFAULT '',
+  tb_dest24 varchar(10) NOT NULL DEFAULT '',
+  PRIMARY KEY (tb_codtagl)
+);
+
+-- anagrafica lotti: numero lotto, poi articolo; alo_lottox e' il codice alfanumerico
+-- lotti: alo_lotto numerico (per ditta), alo_lottox il codice alfanumerico; senza scadenza = 31/12/2099
+-- anagrafica lotti (ValCodiceDb: codice = lotto, strPar1 = articolo); alo_lottox = codice alfanumerico
+-- Prelievo lotti, blocchi di accesso, negozi disconnessi, barcode, contatti e organizzazioni del CRM.
+-- lotti: alo_lotto (+ articolo) e' il codice, alo_lottox il codice alfanumerico; senza scadenza = 31/12/2099
+CREATE TABLE analotti (
+  codditt varchar(12) NOT NULL,
+  alo_lotto integer NOT NULL,
+  alo_codart varchar(50) NOT NULL,
+  alo_lottox varchar(50) NOT NULL DEFAULT ' ',
+  alo_dtcarbus timestamp NOT NULL DEFAULT '1900-01-01',
+  alo_dtprod timestamp NOT NULL DEFAULT '1900-01-01',
+  alo_dtscad timestamp NOT NULL DEFAULT '2099-12-31',
+  alo_statoprov varchar(3) NOT NULL DEFAULT '',
+  alo_codtlox integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, alo_lotto, alo_codart)
+);
+
+-- testata dei documenti di magazzino; tm_idpick = lista di prelievo del documento
+-- testate dei movimenti di magazzino
+CREATE TABLE testmag (
+  codditt varchar(12) NOT NULL,
+  tm_tipork varchar(1) NOT NULL,
+  tm_anno smallint NOT NULL,
+  tm_serie varchar(3) NOT NULL DEFAULT ' ',
+  tm_numdoc integer NOT NULL,
+  tm_datdoc timestamp NOT NULL DEFAULT '1900-01-01',
+  tm_conto integer NOT NULL DEFAULT 0,
+  tm_conto2 integer NOT NULL DEFAULT 0,
+  tm_coddest integer NOT NULL DEFAULT 0,
+  tm_magaz smallint NOT NULL DEFAULT 0,
+  tm_riferim varchar(50) NOT NULL DEFAULT ' ',
+  tm_vettor smallint NOT NULL DEFAULT 0,
+  tm_aspetto varchar(40) NOT NULL DEFAULT ' ',
+  tm_totcoll integer NOT NULL DEFAULT 0,
+  tm_peso numeric(18,6) NOT NULL DEFAULT 0,
+  tm_pesonetto numeric(18,6) NOT NULL DEFAULT 0,
+  tm_note text NOT NULL DEFAULT '',
+  tm_idpick integer NOT NULL DEFAULT 0,
+  tm_causale smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
+);
+
+-- matricole delle righe dei documenti (mma_rigaa = progressivo nella riga)
+-- matricole movimentate per riga di movimento
+CREATE TABLE movmatr (
+  codditt varchar(12) NOT NULL,
+  mma_tipork varchar(1) NOT NULL,
+  mma_anno smallint NOT NULL,
+  mma_serie varchar(3) NOT NULL DEFAULT ' ',
+  mma_numdoc integer NOT NULL,
+  mma_riga integer NOT NULL,
+  mma_rigaa integer NOT NULL,
+  mma_matric varchar(40) NOT NULL DEFAULT '',
+  mma_quant numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, mma_tipork, mma_anno, mma_serie, mma_numdoc, mma_riga, mma_rigaa)
+);
+
+-- codici a barre degli articoli
+-- barcode degli articoli
+CREATE TABLE barcode (
+  codditt varchar(12) NOT NULL,
+  bc_code varchar(50) NOT NULL,
+  bc_codart varchar(50) NOT NULL DEFAULT '',
+  bc_fase smallint NOT NULL DEFAULT 0,
+  bc_unmis varchar(3) NOT NULL DEFAULT ' ',
+  bc_quant numeric(18,6) NOT NULL DEFAULT 0,
+  bc_tipo varchar(1) NOT NULL DEFAULT ' ',
+  bc_tagl varchar(10) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, bc_code)
+);
+
+-- testate delle liste di prelievo: una per documento (tp_rigapick), tipo P normale o G groupage
+CREATE TABLE testpic (
+  codditt varchar(12) NOT NULL,
+  tp_idpick integer NOT NULL,
+  tp_rigapick integer NOT NULL DEFAULT 0,
+  tp_tiporkp varchar(1) NOT NULL DEFAULT 'P',
+  tp_conto integer NOT NULL DEFAULT 0,
+  tp_mxanno smallint NOT NULL DEFAULT 0,
+  tp_mxserie varchar(3) NOT NULL DEFAULT ' ',
+  tp_mxnumdoc integer NOT NULL DEFAULT 0,
+  tp_mxtipork varchar(1) NOT NULL DEFAULT ' ',
+  tp_datdoc timestamp NOT NULL DEFAULT '1900-01-01',
+  tp_riferim varchar(50) NOT NULL DEFAULT ' ',
+  tp_totcoll integer NOT NULL DEFAULT 0,
+  tp_aspetto varchar(40) NOT NULL DEFAULT ' ',
+  tp_note text NOT NULL DEFAULT '',
+  tp_peso numeric(18,6) NOT NULL DEFAULT 0,
+  tp_pesonetto numeric(18,6) NOT NULL DEFAULT 0,
+  tp_ultagg timestamp NOT NULL DEFAULT now(),
+  tp_opnome varchar(30) NOT NULL DEFAULT ' ',
+  tp_totvolume numeric(18,6) NOT NULL DEFAULT 0,
+  tp_vistato varchar(1) NOT NULL DEFAULT 'N',
+  tp_flchiusa varchar(1) NOT NULL DEFAULT 'N',
+  tp_annpar smallint NOT NULL DEFAULT 0,
+  tp_numpar integer NOT NULL DEFAULT 0,
+  tp_alfpar varchar(3) NOT NULL DEFAULT ' ',
+  PRIMARY KEY (codditt, tp_idpick, tp_rigapick)
+);
+
+-- righe delle liste di prelievo: mp_rigapick = testata, mp_riga = riga nella lista
+CREATE TABLE movpic (
+  codditt varchar(12) NOT NULL,
+  mp_idpick integer NOT NULL,
+  mp_rigapick integer NOT NULL DEFAULT 0,
+  mp_riga integer NOT NULL,
+  mp_codart varchar(50) NOT NULL DEFAULT '',
+  mp_unmis varchar(3) NOT NULL DEFAULT ' ',
+  mp_colli numeric(18,6) NOT NULL DEFAULT 0,
+  mp_quant numeric(18,6) NOT NULL DEFAULT 0,
+  mp_matric varchar(40) NOT NULL DEFAULT ' ',
+  mp_lotto integer NOT NULL DEFAULT 0,
+  mp_codalflot varchar(50) NOT NULL DEFAULT ' ',
+  mp_commeca integer NOT NULL DEFAULT 0,
+  mp_ump varchar(3) NOT NULL DEFAULT ' ',
+  mp_note text NOT NULL DEFAULT '',
+  mp_fase smallint NOT NULL DEFAULT 0,
+  mp_ubicaz varchar(18) NOT NULL DEFAULT ' ',
+  mp_ultagg timestamp NOT NULL DEFAULT now(),
+  mp_tctaglia varchar(10) NOT NULL DEFAULT ' ',
+  mp_tcindtagl smallint NOT NULL DEFAULT 0,
+  mp_mxanno smallint NOT NULL DEFAULT 0,
+  mp_mxnumdoc integer NOT NULL DEFAULT 0,
+  mp_mxserie varchar(3) NOT NULL DEFAULT ' ',
+  mp_mxtipork varchar(1) NOT NULL DEFAULT ' ',
+  mp_mxriga integer NOT NULL DEFAULT 0,
+  mp_subriga integer NOT NULL DEFAULT 0,
+  mp_idpall integer NOT NULL DEFAULT 0,
+  mp_rigapall integer NOT NULL DEFAULT 0,
+  mp_numpack varchar(18) NOT NULL DEFAULT ' ',
+  mp_barcode varchar(50) NOT NULL DEFAULT ' ',
+  mp_barcoder varchar(50) NOT NULL DEFAULT ' ',
+  mp_flevas varchar(1) NOT NULL DEFAULT 'C',
+  mp_rigapack integer NOT NULL DEFAULT 0,
+  mp_flcompl varchar(1) NOT NULL DEFAULT 'N',
+  mp_colliriscr numeric(18,6) NOT NULL DEFAULT 0,
+  mp_quantriscr numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, mp_idpick, mp_rigapick, mp_riga)
+);
+
+-- commesse (scritte da GeneraNumCommeca con ScriviTabellaSemplice)
+CREATE TABLE commess (
+  codditt varchar(12) NOT NULL,
+  co_comme integer NOT NULL,
+  co_descr1 varchar(40) NOT NULL DEFAULT '',
+  co_descr2 varchar(40) NOT NULL DEFAULT '',
+  co_conto integer NOT NULL DEFAULT 0,
+  co_dtaper timestamp NOT NULL DEFAULT '1900-01-01',
+  co_dtagg timestamp NOT NULL DEFAULT '1900-01-01',
+  co_dtchiu timestamp NOT NULL DEFAULT '2099-12-31',
+  co_dtscad timestamp NOT NULL DEFAULT '2099-12-31',
+  co_note text NOT NULL DEFAULT ' ',
+  co_tipork varchar(1) NOT NULL DEFAULT ' ',
+  co_anno smallint NOT NULL DEFAULT 0,
+  co_serie varchar(3) NOT NULL DEFAULT ' ',
+  co_numord integer NOT NULL DEFAULT 0,
+  co_riga integer NOT NULL DEFAULT 0,
+  co_listmat smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, co_comme)
+);
+
+-- sottocommesse: codice sottocommessa, poi commessa
+CREATE TABLE subcomm (
+  codditt varchar(12) NOT NULL,
+  sco_subcommeca varchar(4) NOT NULL,
+  sco_commeca integer NOT NULL,
+  sco_descr varchar(50) NOT NULL DEFAULT '',
+  sco_note text NOT NULL DEFAULT ' ',
+  sco_tipork varchar(1) NOT NULL DEFAULT ' ',
+  sco_anno smallint NOT NULL DEFAULT 0,
+  sco_serie varchar(3) NOT NULL DEFAULT ' ',
+  sco_numord integer NOT NULL DEFAULT 0,
+  sco_riga integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, sco_subcommeca, sco_commeca)
+);
+
+-- budget delle commesse (GeneraNumcommeca_CreaBudget): una testata per commessa
+CREATE TABLE budcomm (
+  codditt varchar(12) NOT NULL,
+  bdc_commeca integer NOT NULL,
+  bdc_descr varchar(40) NOT NULL DEFAULT '',
+  bdc_datcrea timestamp NOT NULL DEFAULT now(),
+  PRIMARY KEY (codditt, bdc_commeca)
+);
+
+-- Statistiche e datawarehouse, aggiornamento listini, contabilita' analitica, lotti.
+-- ValCodiceDb: la prima colonna della chiave (oltre a codditt) e' il codice, poi strPar1..3;
+-- la prima colonna fuori chiave e' la descrizione.
+-- scenari (CheckTabscen/CreaTabscen): uno per scenario, senza ditta
+CREATE TABLE tabscen (
+  tb_codscen smallint NOT NULL,
+  tb_desscen varchar(60) NOT NULL DEFAULT '',
+  PRIMARY KEY (tb_codscen)
+);
+
+-- dimensioni di analisi per scenario: tb_campo = colonna di dwarehe, tb_tipo S/N/D, tb_gruppo H = orizzontale
+CREATE TABLE tabdime (
+  tb_scenario smallint NOT NULL,
+  tb_coddimd integer NOT NULL,
+  tb_desdimd varchar(60) NOT NULL DEFAULT '',
+  tb_campo varchar(30) NOT NULL DEFAULT '',
+  tb_tipo varchar(1) NOT NULL DEFAULT 'S',
+  tb_gruppo varchar(1) NOT NULL DEFAULT ' ',
+  tb_visdim varchar(1) NOT NULL DEFAULT 'S',
+  PRIMARY KEY (tb_scenario, tb_coddimd)
+);
+
+-- datawarehouse: i fatti degli scenari, con le colonne delle dimensioni e le misure dw_quant/dw_importo
+CREATE TABLE dwarehe (
+  codditt varchar(12) NOT NULL,
+  dw_progr integer GENERATED BY DEFAULT AS IDENTITY,
+  dw_scenario smallint NOT NULL DEFAULT 0,
+  dw_tipork varchar(1) NOT NULL DEFAULT ' ',
+  dw_datdoc timestamp NOT NULL DEFAULT '1900-01-01',
+  dw_anno smallint NOT NULL DEFAULT 0,
+  dw_mese smallint NOT NULL DEFAULT 0,
+  dw_conto integer NOT NULL DEFAULT 0,
+  dw_codart varchar(50) NOT NULL DEFAULT '',
+  dw_codcage integer NOT NULL DEFAULT 0,
+  dw_codzona integer NOT NULL DEFAULT 0,
+  dw_quant numeric(18,6) NOT NULL DEFAULT 0,
+  dw_importo numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, dw_progr)
+);
+
+-- statistiche (testata): tb_solofsel S = solo le dimensioni selezionate, tb_selwherem = condizione SQL aggiunta
+CREATE TABLE tabdwim (
+  codditt varchar(12) NOT NULL,
+  tb_coddwim integer NOT NULL,
+  tb_deswim varchar(60) NOT NULL DEFAULT '',
+  tb_dwscenario smallint NOT NULL DEFAULT 0,
+  tb_solofsel varchar(1) NOT NULL DEFAULT 'S',
+  tb_selwherem varchar(4000) NOT NULL DEFAULT '',
+  tb_multid varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, tb_coddwim)
+);
+
+-- dimensioni selezionate della statistica
+CREATE TABLE dwselect (
+  codditt varchar(12) NOT NULL,
+  ds_coddwim integer NOT NULL,
+  ds_coddimd integer NOT NULL,
+  ds_order smallint NOT NULL DEFAULT 0,
+  ds_valcombo varchar(100) NOT NULL DEFAULT '',
+  ds_gruppo varchar(1) NOT NULL DEFAULT ' ',
+  PRIMARY KEY (codditt, ds_coddwim, ds_coddimd)
+);
+
+-- filtri della statistica: df_operat = < <= > >= <> LIKE
+CREATE TABLE dwfilt (
+  codditt varchar(12) NOT NULL,
+  df_coddwim integer NOT NULL,
+  df_riga smallint NOT NULL,
+  df_coddimd integer NOT NULL DEFAULT 0,
+  df_operat varchar(4) NOT NULL DEFAULT '=',
+  df_valore varchar(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, df_coddwim, df_riga)
+);
+
+-- campi calcolati della statistica: dc_funzione SUM/COUNT/AVG/MIN/MAX su dc_campo, colonna dc_nome
+CREATE TABLE dwcamcal (
+  codditt varchar(12) NOT NULL,
+  dc_coddwim integer NOT NULL,
+  dc_riga smallint NOT NULL,
+  dc_nome varchar(30) NOT NULL DEFAULT '',
+  dc_funzione varchar(5) NOT NULL DEFAULT 'SUM',
+  dc_campo varchar(30) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, dc_coddwim, dc_riga)
+);
+
+-- visibilita' nel dettaglio delle dimensioni della statistica
+CREATE TABLE dwselvis (
+  codditt varchar(12) NOT NULL,
+  dsv_coddwim integer NOT NULL,
+  dsv_coddimd integer NOT NULL,
+  dsv_visdet varchar(1) NOT NULL DEFAULT 'S',
+  PRIMARY KEY (codditt, dsv_coddwim, dsv_coddimd)
+);
+
+-- cruscotto della statistica
+CREATE TABLE dwcrus (
+  codditt varchar(12) NOT NULL,
+  dcr_coddwim integer NOT NULL,
+  dcr_riga smallint NOT NULL,
+  dcr_descr varchar(60) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, dcr_coddwim, dcr_riga)
+);
+
+-- layout dell'elenco della statistica
+CREATE TABLE dwlayoute (
+  codditt varchar(12) NOT NULL,
+  dle_coddwim integer NOT NULL,
+  dle_layout varchar(8000) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, dle_coddwim)
+);
+
+-- tipi di anagrafiche esterne (allegati)
+CREATE TABLE tabaext (
+  codditt varchar(12) NOT NULL,
+  tb_codaext integer NOT NULL,
+  tb_desaext varchar(60) NOT NULL DEFAULT '',
+  tb_tipaext varchar(1) NOT NULL DEFAULT ' ',
+  PRIMARY KEY (codditt, tb_codaext)
+);
+
+-- storico delle definizioni: le stesse colonne, piu' la data/ora della versione (*_dataorasto)
+CREATE TABLE dwimsto (
+  codditt varchar(12) NOT NULL,
+  tb_coddwim integer NOT NULL,
+  tb_dataorasto timestamp NOT NULL,
+  tb_deswim varchar(60) NOT NULL DEFAULT '',
+  tb_dwscenario smallint NOT NULL DEFAULT 0,
+  tb_solofsel varchar(1) NOT NULL DEFAULT 'S',
+  tb_selwherem varchar(4000) NOT NULL DEFAULT '',
+  tb_multid varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, tb_coddwim, tb_dataorasto)
+);
+
+CREATE TABLE dwselsto (
+  codditt varchar(12) NOT NULL,
+  ds_coddwim integer NOT NULL,
+  ds_dataorasto timestamp NOT NULL,
+  ds_coddimd integer NOT NULL,
+  ds_order smallint NOT NULL DEFAULT 0,
+  ds_valcombo varchar(100) NOT NULL DEFAULT '',
+  ds_gruppo varchar(1) NOT NULL DEFAULT ' ',
+  PRIMARY KEY (codditt, ds_coddwim, ds_dataorasto, ds_coddimd)
+);
+
+CREATE TABLE dwfilsto (
+  codditt varchar(12) NOT NULL,
+  df_coddwim integer NOT NULL,
+  df_dataorasto timestamp NOT NULL,
+  df_riga smallint NOT NULL,
+  df_coddimd integer NOT NULL DEFAULT 0,
+  df_operat varchar(4) NOT NULL DEFAULT '=',
+  df_valore varchar(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, df_coddwim, df_dataorasto, df_riga)
+);
+
+CREATE TABLE dwcamsto (
+  codditt varchar(12) NOT NULL,
+  dc_coddwim integer NOT NULL,
+  dc_dataorasto timestamp NOT NULL,
+  dc_riga smallint NOT NULL,
+  dc_nome varchar(30) NOT NULL DEFAULT '',
+  dc_funzione varchar(5) NOT NULL DEFAULT 'SUM',
+  dc_campo varchar(30) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, dc_coddwim, dc_dataorasto, dc_riga)
+);
+
+CREATE TABLE dwsevsto (
+  codditt varchar(12) NOT NULL,
+  dsv_coddwim integer NOT NULL,
+  dsv_dataorasto timestamp NOT NULL,
+  dsv_coddimd integer NOT NULL,
+  dsv_visdet varchar(1) NOT NULL DEFAULT 'S',
+  PRIMARY KEY (codditt, dsv_coddwim, dsv_dataorasto, dsv_coddimd)
+);
+
+CREATE TABLE dwlaysto (
+  codditt varchar(12) NOT NULL,
+  dle_coddwim integer NOT NULL,
+  dle_dataorasto timestamp NOT NULL,
+  dle_layout varchar(8000) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, dle_coddwim, dle_dataorasto)
+);
+
+-- tabella ricarichi listini: tb_rica_n = ricarico % del listino n, tb_arro_n = passo di arrotondamento
+-- tabella ricarichi per aggiornamento prezzi: ricarico % e arrotondamento dei listini 1..8
+CREATE TABLE tabpdon (
+  codditt varchar(12) NOT NULL,
+  tb_codpdon smallint NOT NULL,
+  tb_despdon varchar(40) NOT NULL DEFAULT '',
+  tb_rica_1 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_rica_2 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_rica_3 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_rica_4 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_rica_5 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_rica_6 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_rica_7 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_rica_8 numeric(9,4) NOT NULL DEFAULT 0,
+  tb_arro_1 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_arro_2 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_arro_3 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_arro_4 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_arro_5 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_arro_6 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_arro_7 numeric(18,6) NOT NULL DEFAULT 0,
+  tb_arro_8 numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tb_codpdon)
+);
+
+-- sottoconti di contabilita' analitica: ac_rich* S/N = dettaglio richiesto, ac_accperi N/D/S
+CREATE TABLE anagca (
+  codditt varchar(12) NOT NULL,
+  ac_conto integer NOT NULL,
+  ac_descr1 varchar(60) NOT NULL DEFAULT '',
+  ac_accperi varchar(1) NOT NULL DEFAULT 'N',
+  ac_richcena varchar(1) NOT NULL DEFAULT 'N',
+  ac_richcfam varchar(1) NOT NULL DEFAULT 'N',
+  ac_richcomm varchar(1) NOT NULL DEFAULT 'N',
+  ac_richdivi varchar(1) NOT NULL DEFAULT 'N',
+  ac_richstab varchar(1) NOT NULL DEFAULT 'N',
+  ac_richcli varchar(1) NOT NULL DEFAULT 'N',
+  ac_richarti varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, ac_conto)
+);
+
+-- contropartite ditta: tb_concova = conto di CA
+CREATE TABLE tabcove (
+  codditt varchar(12) NOT NULL,
+  tb_codcove smallint NOT NULL,
+  tb_descove varchar(40) NOT NULL DEFAULT '',
+  tb_concova integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tb_codcove)
+);
+
+-- personalizzazione contabilita' analitica ditta (codice 1): conti CA collegati, avere/dare per ac_accperi N/D/S
+CREATE TABLE tabpecx (
+  codditt varchar(12) NOT NULL,
+  tb_codpecx smallint NOT NULL,
+  tb_acontocoll integer NOT NULL DEFAULT 0,
+  tb_acontocolld integer NOT NULL DEFAULT 0,
+  tb_acontocolls integer NOT NULL DEFAULT 0,
+  tb_dcontocoll integer NOT NULL DEFAULT 0,
+  tb_dcontocolld integer NOT NULL DEFAULT 0,
+  tb_dcontocolls integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tb_codpecx)
+);
+
+-- piani di codifica dei lotti: 4 sezioni (tb_tipocodN di lunghezza tb_lencodN), tb_ggscad = giorni alla scadenza
+CREATE TABLE tablotx (
+  codditt varchar(12) NOT NULL,
+  tb_codtlox integer NOT NULL,
+  tb_destlox varchar(40) NOT NULL DEFAULT '',
+  tb_ggscad integer NOT NULL DEFAULT 0,
+  tb_tipocod1 varchar(1) NOT NULL DEFAULT ' ',
+  tb_lencod1 smallint NOT NULL DEFAULT 0,
+  tb_tipocod2 varchar(1) NOT NULL DEFAULT ' ',
+  tb_lencod2 smallint NOT NULL DEFAULT 0,
+  tb_tipocod3 varchar(1) NOT NULL DEFAULT ' ',
+  tb_lencod3 smallint NOT NULL DEFAULT 0,
+  tb_tipocod4 varchar(1) NOT NULL DEFAULT ' ',
+  tb_lencod4 smallint NOT NULL DEFAULT 0,
+  tb_testofisso varchar(30) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, tb_codtlox)
+);
+
+-- lotti per codice alfanumerico (ValCodiceDb "ANALOTTIX"): scritta insieme ad analotti
+CREATE TABLE analottix (
+  codditt varchar(12) NOT NULL,
+  alo_lottox varchar(50) NOT NULL,
+  alo_codart varchar(50) NOT NULL,
+  alo_lotto integer NOT NULL,
+  PRIMARY KEY (codditt, alo_lottox, alo_codart)
+);
+
+-- testata distinta base: il codice distinta e' il codice dell'articolo padre; db_fantasma 'S' = distinta fantasma
+CREATE TABLE distbas (
+  codditt varchar(12) NOT NULL,
+  db_coddb varchar(50) NOT NULL,
+  db_descr varchar(40) NOT NULL DEFAULT '',
+  db_fantasma varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, db_coddb)
+);
+
+-- righe distinta base (materiali)
+-- md_fase = fase del padre in cui si consuma (0 = nessuna); md_interr 'F' = legame fantasma;
+-- md_tctipo C/G = taglia mappata, D/E/G = colore mappato; md_proven 'T' = fornito dal terzista;
+-- validita': date, cliente e commessa (0 = tutti), articolo radice ('' = tutti), indice taglia padre (0 = tutte)
+CREATE TABLE movdis (
+  codditt varchar(12) NOT NULL,
+  md_coddb varchar(50) NOT NULL,
+  md_riga integer NOT NULL,
+  md_codfigli varchar(50) NOT NULL DEFAULT '',
+  md_fasefigli smallint NOT NULL DEFAULT 0,
+  md_unmis varchar(3) NOT NULL DEFAULT '',
+  md_ump varchar(3) NOT NULL DEFAULT '',
+  md_misura1 numeric(18,6) NOT NULL DEFAULT 0,
+  md_misura2 numeric(18,6) NOT NULL DEFAULT 0,
+  md_misura3 numeric(18,6) NOT NULL DEFAULT 0,
+  md_codmaga smallint NOT NULL DEFAULT 0,
+  md_proven varchar(1) NOT NULL DEFAULT ' ',
+  md_note varchar(255) NOT NULL DEFAULT '',
+  md_perpz numeric(18,6) NOT NULL DEFAULT 1,
+  md_quantump numeric(18,6) NOT NULL DEFAULT 0,
+  md_sfrido numeric(18,6) NOT NULL DEFAULT 0,
+  md_ritardo integer NOT NULL DEFAULT 0,
+  md_interr varchar(1) NOT NULL DEFAULT ' ',
+  md_tctipo varchar(1) NOT NULL DEFAULT ' ',
+  md_fase smallint NOT NULL DEFAULT 0,
+  md_dtinval timestamp NOT NULL DEFAULT '1900-01-01',
+  md_dtfival timestamp NOT NULL DEFAULT '2099-12-31',
+  md_codclie integer NOT NULL DEFAULT 0,
+  md_commeca integer NOT NULL DEFAULT 0,
+  md_codroot varchar(50) NOT NULL DEFAULT '',
+  md_indtagl smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, md_coddb, md_riga)
+);
+
+-- cicli di lavorazione del padre (fasi/lavorazioni); ml_fase = fase del padre, ml_tipoop = tipo operazione
+CREATE TABLE movlav (
+  codditt varchar(12) NOT NULL,
+  ml_coddb varchar(50) NOT NULL,
+  ml_riga integer NOT NULL,
+  ml_fase smallint NOT NULL DEFAULT 0,
+  ml_codlavo integer NOT NULL DEFAULT 0,
+  ml_descr varchar(40) NOT NULL DEFAULT '',
+  ml_tipoop smallint NOT NULL DEFAULT 0,
+  ml_tempo numeric(18,6) NOT NULL DEFAULT 0,
+  ml_dtinval timestamp NOT NULL DEFAULT '1900-01-01',
+  ml_dtfival timestamp NOT NULL DEFAULT '2099-12-31',
+  ml_codclie integer NOT NULL DEFAULT 0,
+  ml_commeca integer NOT NULL DEFAULT 0,
+  ml_codroot varchar(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, ml_coddb, ml_riga)
+);
+
+-- taglie del figlio per riga distinta: per indice taglia del padre, indice taglia del figlio composto
+-- e variante taglia (suffisso del codice) del figlio base
+CREATE TABLE movdistg (
+  codditt varchar(12) NOT NULL,
+  mt_coddb varchar(50) NOT NULL,
+  mt_riga integer NOT NULL,
+  mt_indtaglpadr smallint NOT NULL,
+  mt_indtaglfigl smallint NOT NULL DEFAULT 0,
+  mt_vartagl varchar(10) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, mt_coddb, mt_riga, mt_indtaglpadr)
+);
+
+-- colori del figlio per riga distinta: colore del padre -> colore del figlio (senza riga resta quello del padre)
+CREATE TABLE movdisco (
+  codditt varchar(12) NOT NULL,
+  mc_coddb varchar(50) NOT NULL,
+  mc_riga integer NOT NULL,
+  mc_colpadr varchar(10) NOT NULL,
+  mc_colfigl varchar(10) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, mc_coddb, mc_riga, mc_colpadr)
+);
+
+-- causali di magazzino: tb_esist 1 = carico, -1 = scarico, 0 = nessun effetto
+CREATE TABLE tabcaum (
+  tb_codcaum smallint NOT NULL,
+  tb_descaum varchar(40) NOT NULL DEFAULT '',
+  tb_esist smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (tb_codcaum)
+);
+
+-- stampa matricole (RiempiTTStMatr): una riga per matricola movimentata, per istanza di stampa
+CREATE TABLE ttstmatr (
+  instid integer NOT NULL,
+  st_progr integer GENERATED BY DEFAULT AS IDENTITY,
+  codditt varchar(12) NOT NULL,
+  st_codart varchar(50) NOT NULL DEFAULT '',
+  st_descr varchar(40) NOT NULL DEFAULT '',
+  st_fase smallint NOT NULL DEFAULT 0,
+  st_matric varchar(40) NOT NULL DEFAULT '',
+  st_magaz smallint NOT NULL DEFAULT 0,
+  st_datdoc timestamp NOT NULL DEFAULT '1900-01-01',
+  st_tipork varchar(1) NOT NULL DEFAULT ' ',
+  st_anno smallint NOT NULL DEFAULT 0,
+  st_serie varchar(3) NOT NULL DEFAULT ' ',
+  st_numdoc integer NOT NULL DEFAULT 0,
+  st_riga integer NOT NULL DEFAULT 0,
+  st_conto integer NOT NULL DEFAULT 0,
+  st_causale smallint NOT NULL DEFAULT 0,
+  st_quant numeric(18,6) NOT NULL DEFAULT 0,
+  st_saldo numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (instid, st_progr)
+);
+
+-- stampa lotti (RiempiTTStMats): una riga per movimento con lotto, per istanza di stampa
+CREATE TABLE ttstmats (
+  instid integer NOT NULL,
+  st_progr integer GENERATED BY DEFAULT AS IDENTITY,
+  codditt varchar(12) NOT NULL,
+  st_codart varchar(50) NOT NULL DEFAULT '',
+  st_descr varchar(40) NOT NULL DEFAULT '',
+  st_fase smallint NOT NULL DEFAULT 0,
+  st_lotto integer NOT NULL DEFAULT 0,
+  st_lottox varchar(50) NOT NULL DEFAULT '',
+  st_magaz smallint NOT NULL DEFAULT 0,
+  st_datdoc timestamp NOT NULL DEFAULT '1900-01-01',
+  st_tipork varchar(1) NOT NULL DEFAULT ' ',
+  st_anno smallint NOT NULL DEFAULT 0,
+  st_serie varchar(3) NOT NULL DEFAULT ' ',
+  st_numdoc integer NOT NULL DEFAULT 0,
+  st_riga integer NOT NULL DEFAULT 0,
+  st_conto integer NOT NULL DEFAULT 0,
+  st_causale smallint NOT NULL DEFAULT 0,
+  st_quant numeric(18,6) NOT NULL DEFAULT 0,
+  st_saldo numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (instid, st_progr)
+);
+
+-- alert configurati per ditta, programma ed evento (ta_tipoop 0 = ogni operazione)
+CREATE TABLE tabalert (
+  codditt varchar(12) NOT NULL,
+  ta_idalert integer NOT NULL,
+  ta_descr varchar(80) NOT NULL DEFAULT '',
+  ta_programma varchar(50) NOT NULL DEFAULT '',
+  ta_idevento integer NOT NULL DEFAULT 0,
+  ta_tipoop smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, ta_idalert)
+);
+
+-- destinatari di un alert (utente, computer facoltativo)
+CREATE TABLE alertdest (
+  codditt varchar(12) NOT NULL,
+  ad_idalert integer NOT NULL,
+  ad_utente varchar(50) NOT NULL,
+  ad_nomepc varchar(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, ad_idalert, ad_utente)
+);
+
+-- alert generati: uno per messaggio e destinatario (am_letto 'N' = da leggere)
+CREATE TABLE alertmsg (
+  codditt varchar(12) NOT NULL,
+  am_progr integer GENERATED BY DEFAULT AS IDENTITY,
+  am_idalert integer NOT NULL DEFAULT 0,
+  am_utente varchar(50) NOT NULL DEFAULT '',
+  am_nomepc varchar(50) NOT NULL DEFAULT '',
+  am_programma varchar(50) NOT NULL DEFAULT '',
+  am_idevento integer NOT NULL DEFAULT 0,
+  am_tipoop smallint NOT NULL DEFAULT 0,
+  am_datora timestamp NOT NULL DEFAULT now(),
+  am_mitt varchar(50) NOT NULL DEFAULT '',
+  am_testo text NOT NULL DEFAULT '',
+  am_codlead varchar(20) NOT NULL DEFAULT '',
+  am_conto varchar(20) NOT NULL DEFAULT '',
+  am_letto varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, am_progr)
+);
+
+-- esistenza per lotto, articolo, fase e magazzino
+CREATE TABLE lotpro (
+  codditt varchar(12) NOT NULL,
+  lp_codart varchar(50) NOT NULL,
+  lp_fase smallint NOT NULL DEFAULT 0,
+  lp_magaz smallint NOT NULL DEFAULT 0,
+  lp_lotto integer NOT NULL,
+  lp_esist numeric(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, lp_codart, lp_fase, lp_magaz, lp_lotto)
+);
+
+-- dati aggiuntivi della ditta: ac_lotti2 = 'N' lotti solo numerici
+CREATE TABLE anaditac (
+  codditt varchar(12) NOT NULL,
+  ac_lotti2 varchar(1) NOT NULL DEFAULT 'S',
+  PRIMARY KEY (codditt)
+);
+
+-- regole di accesso per operatore: tipo documento '0' = tutti, serie '*' = tutte, 0 = tutti
+CREATE TABLE accconf (
+  codditt varchar(12) NOT NULL,
+  ac_progr integer GENERATED BY DEFAULT AS IDENTITY,
+  ac_opnome varchar(20) NOT NULL DEFAULT '',
+  ac_ruolo varchar(20) NOT NULL DEFAULT '',
+  ac_tipork varchar(1) NOT NULL DEFAULT '0',
+  ac_serie varchar(3) NOT NULL DEFAULT '*',
+  ac_tipobf smallint NOT NULL DEFAULT 0,
+  ac_magaz smallint NOT NULL DEFAULT 0,
+  ac_mmcausale smallint NOT NULL DEFAULT 0,
+  ac_cgcausale smallint NOT NULL DEFAULT 0,
+  ac_ins varchar(1) NOT NULL DEFAULT 'N',
+  ac_vis varchar(1) NOT NULL DEFAULT 'N',
+  ac_mod varchar(1) NOT NULL DEFAULT 'N',
+  ac_canc varchar(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (codditt, ac_progr)
+);
+
+-- installazione disconnessa: ro_tipoinst N nessuna, S server, C negozio ro_codstab
+CREATE TABLE reoffline (
+  codditt varchar(12) NOT NULL,
+  ro_tipoinst varchar(1) NOT NULL DEFAULT 'N',
+  ro_codstab integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt)
+);
+
+-- serie documenti riservate ai negozi disconnessi
+CREATE TABLE reoffser (
+  codditt varchar(12) NOT NULL,
+  rs_serie varchar(3) NOT NULL,
+  rs_codstab integer NOT NULL,
+  PRIMARY KEY (codditt, rs_serie, rs_codstab)
+);
+
+-- lead: le_descr1 e' la descrizione
+CREATE TABLE leads (
+  codditt varchar(12) NOT NULL,
+  le_codlead integer NOT NULL,
+  le_descr1 varchar(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, le_codlead)
+);
+
+-- status commerciali
+CREATE TABLE tabstco (
+  tb_codstco integer NOT NULL,
+  tb_desstco varchar(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (tb_codstco)
+);
+
+-- organizzazioni (persone presso i lead): og_contatto = contatto collegato, og_codlead -1 = nessun lead
+CREATE TABLE organig (
+  codditt varchar(12) NOT NULL,
+  og_progr integer NOT NULL,
+  og_descont varchar(100) NOT NULL DEFAULT '',
+  og_descont2 varchar(100) NOT NULL DEFAULT '',
+  og_titolo varchar(30) NOT NULL DEFAULT '',
+  og_indir varchar(100) NOT NULL DEFAULT '',
+  og_cap varchar(10) NOT NULL DEFAULT '',
+  og_citta varchar(50) NOT NULL DEFAULT '',
+  og_prov varchar(2) NOT NULL DEFAULT '',
+  og_stato varchar(3) NOT NULL DEFAULT '',
+  og_datnasc timestamp,
+  og_codstco integer NOT NULL DEFAULT 0,
+  og_referente integer NOT NULL DEFAULT 0,
+  og_coperat varchar(20) NOT NULL DEFAULT '',
+  og_fbuser varchar(100) NOT NULL DEFAULT '',
+  og_twitteruser varchar(100) NOT NULL DEFAULT '',
+  og_skypeuser varchar(100) NOT NULL DEFAULT '',
+  og_telefpers varchar(30) NOT NULL DEFAULT '',
+  og_faxpers varchar(30) NOT NULL DEFAULT '',
+  og_emailpers varchar(100) NOT NULL DEFAULT '',
+  og_cellpers varchar(30) NOT NULL DEFAULT '',
+  og_contatto integer NOT NULL DEFAULT 0,
+  og_codlead integer NOT NULL DEFAULT -1,
+  og_old varchar(1) NOT NULL DEFAULT 'N',
+  og_dtfine timestamp NOT NULL DEFAULT '2099-12-31',
+  og_authsecure varchar(1) NOT NULL DEFAULT '',
+  og_configu varchar(10) NOT NULL DEFAULT '',
+  og_exchuseru varchar(100) NOT NULL DEFAULT '',
+  og_pwdmailu varchar(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, og_progr)
+);
+
+-- contatti (di tutte le ditte); co_datnasc vuota = NULL
+CREATE TABLE contatti (
+  co_contatto integer GENERATED BY DEFAULT AS IDENTITY,
+  co_descont varchar(100) NOT NULL DEFAULT '',
+  co_descont2 varchar(100) NOT NULL DEFAULT '',
+  co_titolo varchar(30) NOT NULL DEFAULT '',
+  co_indir varchar(100) NOT NULL DEFAULT '',
+  co_cap varchar(10) NOT NULL DEFAULT '',
+  co_citta varchar(50) NOT NULL DEFAULT '',
+  co_prov varchar(2) NOT NULL DEFAULT '',
+  co_stato varchar(3) NOT NULL DEFAULT '',
+  co_datnasc timestamp,
+  co_codstco integer NOT NULL DEFAULT 0,
+  co_referente integer NOT NULL DEFAULT 0,
+  co_coperat varchar(20) NOT NULL DEFAULT '',
+  co_fbuser varchar(100) NOT NULL DEFAULT '',
+  co_twitteruser varchar(100) NOT NULL DEFAULT '',
+  co_skypeuser varchar(100) NOT NULL DEFAULT '',
+  co_telefpers varchar(30) NOT NULL DEFAULT '',
+  co_faxpers varchar(30) NOT NULL DEFAULT '',
+  co_emailpers varchar(100) NOT NULL DEFAULT '',
+  co_cellpers varchar(30) NOT NULL DEFAULT '',
+  PRIMARY KEY (co_contatto)
+);
+
+-- configurazione posta per operatore (trasferita da organig e dalle opzioni)
+CREATE TABLE confposta (
+  codditt varchar(12) NOT NULL,
+  cp_coperat varchar(20) NOT NULL,
+  cp_authsecure varchar(1) NOT NULL DEFAULT 'N',
+  cp_configu varchar(10) NOT NULL DEFAULT 'A',
+  cp_exchuseru varchar(100) NOT NULL DEFAULT '',
+  cp_pwdmailu varchar(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, cp_coperat)
 );
