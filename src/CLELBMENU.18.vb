@@ -267,7 +267,7 @@ Partial Public Class CLELBMENU
 
       Dim _Dummy As Object = Nothing
 
-      Dim MyPars As New ArrayList(New Object() {strDitta, nCodlavo, lConto, nListino, strUnmisin, _
+      Dim MyPars As New ArrayList(New Object() {strDitta, strCodart, nCodlavo, lConto, nListino, strUnmisin, _
                                                 nFase, strTipoval, bConspromo, nCodpromoin, lLottoin, _
                                                 dtDatdoc, nCodvalu, dQuant, dPrezzo, dPrelist, nCodpromo, _
                                                 lProgr, strPrzNet, strTipoOut, nPerqta, dDaQuant, _
