@@ -181,7 +181,7 @@ Partial Public Class CLELBMENU
                 ' The date is stored as a short-date string, so its format follows the current
                 ' culture.
                 .Item("ca_dataes") = Now.ToShortDateString
-                .Item("ca_oraes") = ConvOra60Ora100(NTSCDec(Now.Hour & "," & Now.Minute), oApp.NDecSuTempiDiba)
+                .Item("ca_oraes") = ConvOra60Ora100(NTSCDec(Now.Hour & "," & Now.Minute.ToString("00")), oApp.NDecSuTempiDiba)
                 .Item("ca_opnomeinc") = oApp.User.Nome
 
 

@@ -310,6 +310,8 @@ Partial Public Class CLELBMENU
                         If dttTipoTessera.Rows.Count > 0 Then
                             For Each dtrTipoTesseraApp In dttTipoTessera.Rows
                                 dtrTipoTesseraApp.Item("xx_contratto") = lCodrett
+                                dtrTipoTesseraApp.Item("xx_agente") = lAgente
+                                dtrTipoTesseraApp.Item("xx_nagente") = lNAgente
                             Next
 
                             If dttPromo Is Nothing Then
@@ -320,8 +322,6 @@ Partial Public Class CLELBMENU
                                     ' same promotion can therefore appear once per agent.
                                     If dttPromo.Select("tb_codrepr = " & NTSCInt(dtrTipoTesseraApp("tb_codrepr")) & " AND xx_agente = " & lAgente & " AND xx_nagente = " & lNAgente).Length = 0 Then
                                         dttPromo.Rows.Add(dtrTipoTesseraApp.ItemArray)
-                                        ' Set after Add because ItemArray carries the source row's
-                                        ' values, not this agent's.
                                         dttPromo.Rows(dttPromo.Rows.Count - 1).Item("xx_agente") = lAgente
                                         dttPromo.Rows(dttPromo.Rows.Count - 1).Item("xx_nagente") = lNAgente
                                     End If
@@ -334,7 +334,7 @@ Partial Public Class CLELBMENU
 
             End If
 
-            dttPromo.AcceptChanges()
+            If dttPromo IsNot Nothing Then dttPromo.AcceptChanges()
 
             Return True
 

@@ -349,6 +349,7 @@ Partial Public Class CLELBMENU
                 Next 'End for nIndice = 0 To dtrRow.Length() - 1
 
                 'Nei punti prendo sempre solo la parte intera del risultato della divisione sottaccuta
+                Dim lPuntiPrima As Integer = lPuntiTot
                 lPuntiTot += NTSCInt(Math.Floor(dcmTotValoreRow / NTSCDec(.Item("tb_valric")))) * NTSCInt(.Item("tb_ptiacc"))
                 ' The cap is the first nonzero of the per-document limit, the remaining
                 ' per-promotion count and the remaining per-customer count, lowered by any smaller
@@ -368,12 +369,12 @@ Partial Public Class CLELBMENU
 
                     Next
 
-                    ' The cap is cap count * tb_ptiacc, and it is compared with lPuntiTot, which
-                    ' also holds points from earlier promotions.
+                    ' The cap is cap count * tb_ptiacc, on this promotion's points only: the points
+                    ' of earlier promotions in lPuntiTot stay.
                     Dim nPuntiPotenziali As Integer = (nNumeroPromo * NTSCInt(.Item("tb_ptiacc")))
 
-                    If nPuntiPotenziali < lPuntiTot Then
-                        lPuntiTot = nPuntiPotenziali
+                    If nPuntiPotenziali < lPuntiTot - lPuntiPrima Then
+                        lPuntiTot = lPuntiPrima + nPuntiPotenziali
                     End If
 
                 End If

@@ -102,7 +102,7 @@ Partial Public Class CLELBMENU
                             ' nTotPerc. Example: nTotPerc 10, et_scont1 10, others 0 gives divisor
                             ' 0.9 and price -11.11, and 11.11 less 10% is 10. A header discount of
                             ' 100 makes the divisor zero, and the Catch handles the exception.
-                            dtrRiga("ec_prezzo") = (-nTotPerc) / ((100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont1"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont2"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scopag"))) / 100)
+                            dtrRiga("ec_prezzo") = (-ScorporaIva(nTotPerc, NTSCInt(dtrRiga("ec_codiva")), 0)) / ((100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont1"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont2"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scopag"))) / 100)
                         Else
                             dtrRiga("ec_preziva") = (-nTotPerc) / ((100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont1"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont2"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scopag"))) / 100)
                         End If

@@ -205,9 +205,6 @@ Partial Public Class CLELBMENU
 			' units first.
 			dtrRowStampa = oPromozioni.dttEc.Select("ec_codart IN (" & strArticoli & ") AND ec_stasino = 'S'", "ec_prezzo DESC, ec_riga")
 			For Each dtrRigaScala In dtrRowStampa
-				' Discounts are cancelled on every selected line before counting, even when too
-				' few units leave nothing free.
-				Call CalcolaPromozioni_AnnullaScontiRiga(dtrPromo, dtrRigaScala)
 				dQuantDaScalare += NTSCDec(dtrRigaScala("ec_quant"))
 			Next dtrRigaScala
 
@@ -217,6 +214,10 @@ Partial Public Class CLELBMENU
 			' tb_quantm and tb_quantn divide by zero and end in the Catch.
 			dQuantDaOmaggiareTotale = Math.Floor(dQuantDaScalare * dQuantVendibile / NTSCDec(dtrPromozione("tb_quantm")) / dQuantVendibile) * dQuantVendibile
 			dQuantDaOmaggiare = dQuantDaOmaggiareTotale
+			' Discounts are cancelled on the selected lines only when some unit is free.
+			If dQuantDaOmaggiare >= 1 Then
+				For Each dtrRigaScala In dtrRowStampa : Call CalcolaPromozioni_AnnullaScontiRiga(dtrPromo, dtrRigaScala) : Next
+			End If
 			'la quantita pi grande sempre in base alla promozione la metto a zero e creo riga omaggio, qunatita avanzata se sar possibile la spezzo
 			For i = dtrRowStampa.Length - 1 To 0 Step -1
 				If dQuantDaOmaggiare = 0 Then Exit For

@@ -40,10 +40,11 @@ Partial Public Class CLELBMENU
                     End If
                     dScontoTotalePromo(i) = dSconto
 
-                    ' This is checked once per discount step. It compounds that step with itself
-                    ' only when the row already carries a promotion of type "P".
+                    ' This is checked once per discount step. When the row already carries a
+                    ' promotion of type "P", the step is compounded with the row's discount of the
+                    ' same step (ec_scontp for step 0): 20 then 10 gives 28.
                     If CalcolaPromozioni_ScontoRigaPerc_VerificaAltraPromoApplicata(dtrPromo.Table, dtrRow(nCont)) Then
-                        dScontoTotalePromo(i) = 100 - dScontoTotalePromo(i)
+                        dScontoTotalePromo(i) = 100 - NTSCDec(dtrRow(nCont)(If(i = 0, "ec_scontp", "ec_scont" & i)))
                         dScontoTotalePromo(i) = dScontoTotalePromo(i) * ((100 - dSconto) / 100)
                         dScontoTotalePromo(i) = 100 - dScontoTotalePromo(i)
                     End If

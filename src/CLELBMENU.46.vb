@@ -201,26 +201,20 @@ Partial Public Class CLELBMENU
 			With dtrPromo
 
 				If oPromozioni.dsPromoOmaggi.Tables.Contains("C" & CLN__STD.NTSCInt(.Item("tb_codrepr"))) Then
-					' Only when the quantity is above the QUANT of the table's first row is the
-					' per-article limit looked up. If the article has no matching row, the
+					' The per-article limit is looked up. If the article has no matching row, the
 					' quantity stays as it is.
-					If CLN__STD.NTSCDec(dtrOmaggio("xx_quant")) > CLN__STD.NTSCDec(oPromozioni.dsPromoOmaggi.Tables("C" & CLN__STD.NTSCInt(.Item("tb_codrepr"))).Rows(0)("QUANT")) Then
 						Dim dtrMatch() As DataRow = oPromozioni.dsPromoOmaggi.Tables("C" & CLN__STD.NTSCInt(.Item("tb_codrepr"))).Select("mm_codart = " & CLN__STD.CStrSQL(dtrOmaggio("ar_codart")))
 						If dtrMatch.Length > 0 Then
 							If CLN__STD.NTSCDec(dtrOmaggio("xx_quant")) > CLN__STD.NTSCDec(dtrMatch(0)("QUANT")) Then
 								dtrOmaggio("xx_quant") = dtrMatch(0)("QUANT")
 							End If
 						End If
-					End If
 				End If
 
 				' Both the "C" and "P" caps can apply to the same row, and each one only ever
 				' lowers xx_quant, so the smaller cap wins: with 10 requested, 6 allowed by "C"
 				' and 4 by "P", the row ends at 4.
 				If oPromozioni.dsPromoOmaggi.Tables.Contains("P" & CLN__STD.NTSCInt(.Item("tb_codrepr"))) Then
-					'QUANT è sempre 0 nel caso della promozione 'P'
-					If CLN__STD.NTSCDec(dtrOmaggio("xx_quant")) > CLN__STD.NTSCDec(oPromozioni.dsPromoOmaggi.Tables("P" & CLN__STD.NTSCInt(.Item("tb_codrepr"))).Rows(0)("QUANT")) Then
-
 						Dim dtrMatch() As DataRow = oPromozioni.dsPromoOmaggi.Tables("P" & CLN__STD.NTSCInt(.Item("tb_codrepr"))).Select("mm_codart = " & CLN__STD.CStrSQL(dtrOmaggio("ar_codart")))
 						If dtrMatch.Length > 0 Then
 
@@ -228,7 +222,6 @@ Partial Public Class CLELBMENU
 								dtrOmaggio("xx_quant") = dtrMatch(0)("QUANT")
 							End If
 						End If
-					End If
 				End If
 
 			End With
@@ -258,9 +251,8 @@ Partial Public Class CLELBMENU
 			End If
 
 			For Each dtcColoneFrom In dttFrom.Columns
-				' Columns are added by name only, so they are created as String columns and the
-				' source types are lost.
-				dttTo.Columns.Add(dtcColoneFrom.ColumnName)
+				' Columns keep the source types, so "xx_quant > 0" compares numbers.
+				dttTo.Columns.Add(dtcColoneFrom.ColumnName, dtcColoneFrom.DataType)
 			Next
 
 			For Each dtrRigaFrom In dttFrom.Rows
