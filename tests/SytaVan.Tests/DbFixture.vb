@@ -88,4 +88,11 @@ Public MustInherit Class TestDb
         Return oDal
     End Function
 
+    ' l'entity come la crea il chiamante: Init costruisce CLDLBMENU sul database dei test
+    Protected Function NuovoMenu(Optional ByVal strDitta As String = "PROVA") As CLELBMENU
+        Dim oMenu As New CLELBMENU
+        oMenu.Init(New CLE__APP(strDitta), Nothing, Nothing, "", False, "", "")
+        Return oMenu
+    End Function
+
 End Class
