@@ -707,7 +707,6 @@ CREATE TABLE artest (
 );
 
 -- fasi dell'articolo (ValCodiceDb ARTFASI: codice = fase, strPar1 = articolo)
--- fasi dell'articolo (ValCodiceDb: codice = fase, strPar1 = articolo)
 CREATE TABLE artfasi (
   codditt varchar(12) NOT NULL,
   af_fase smallint NOT NULL,
