@@ -1581,7 +1581,7 @@ CREATE TABLE contatti (
   co_datnasc timestamp,
   co_codstco integer NOT NULL DEFAULT 0,
   co_referente integer NOT NULL DEFAULT 0,
-  co_coperat varchar(20) NOT NULL DEFAULT '',
+  co_coperat varchar(50) NOT NULL DEFAULT '',
   co_fbuser varchar(100) NOT NULL DEFAULT '',
   co_twitteruser varchar(100) NOT NULL DEFAULT '',
   co_skypeuser varchar(100) NOT NULL DEFAULT '',
@@ -1595,7 +1595,7 @@ CREATE TABLE contatti (
 -- configurazione posta per operatore (trasferita da organig e dalle opzioni)
 CREATE TABLE confposta (
   codditt varchar(12) NOT NULL,
-  cp_coperat varchar(20) NOT NULL,
+  cp_coperat varchar(50) NOT NULL,
   cp_authsecure varchar(1) NOT NULL DEFAULT 'N',
   cp_configu varchar(10) NOT NULL DEFAULT 'A',
   cp_exchuseru varchar(100) NOT NULL DEFAULT '',
