@@ -120,9 +120,6 @@ CREATE TABLE perprov (
   PRIMARY KEY (codditt, per_progr)
 );
 
--- spese di trasporto, data valuta, cancellazione registrazione di prima nota).
--- Tabelle tab*, anagra, artico: per ValCodiceDb la prima colonna della chiave (oltre a codditt) e' il codice,
--- la prima fuori chiave la descrizione.
 -- condizioni di pagamento (ValCodiceDb "TABPAGA"); tb_flcondp 'S' = rate personalizzate (tb_*_1..6)
 CREATE TABLE tabpaga (
   codditt varchar(12) NOT NULL,
@@ -206,8 +203,6 @@ CREATE TABLE tabvpar (
 );
 
 -- clienti/fornitori (ValCodiceDb "ANAGRA"): mesi esclusi e giorno fisso delle scadenze
--- clienti e fornitori (ValCodiceDb ANAGRA)
--- anagrafica clienti/fornitori
 -- clienti/fornitori/conti: an_flci vuoto = conto senza analitica duplice contabile
 CREATE TABLE anagra (
   codditt varchar(12) NOT NULL,
@@ -233,13 +228,8 @@ CREATE TABLE anagra (
 
 -- articoli: pesi unitari lordo e netto (CercaPesi)
 -- articoli (ValCodiceDb ARTICO: codice ar_codart, descrizione ar_descr)
--- articoli
 -- articoli: ar_codtlox = piano lotti (TABLOTX)
--- Distinte base, cicli, taglie e colori, stampe matricole e lotti, ricarichi listini, alert.
--- articoli: le colonne lette da distinte, cicli e stampe
 -- ar_codtagl = tabella taglie (0 = articolo base); ar_tipoopz 'G' = articolo modello (codice + colore + variante)
--- Prezzi, sconti, provvigioni, unita' di misura, disponibilita', codici articolo e allegati.
--- listini, sconti e perprov sono in schema.sql.
 -- articoli: ar_descr e' la descrizione di ValCodiceDb; ar_codroot/ar_codvar1/ar_prevar scelgono il codice dei listini
 -- unita' di misura: ar_unmis principale; ar_unmis2 vale ar_conver unita' principali; ar_confez2 vale ar_qtacon2;
 -- ar_unmis4 vale il risultato di ar_formula sulle misure (mis1, mis2, mis3); ar_umintra2 = unita' supplementare Intra
@@ -296,7 +286,6 @@ CREATE TABLE artico (
 );
 
 -- righe dei documenti di magazzino (DDT letti dalla fattura differita)
--- righe dei documenti di magazzino (descrizione, unita' di misura, quantita', valore)
 -- righe dei documenti di magazzino; mm_quant01..24 = quantita' per taglia
 -- righe dei movimenti di magazzino; mm_lotto = progressivo lotto (analotti)
 -- righe dei movimenti di magazzino: mm_segnoesist 1 = carico, -1 = scarico, 0 = non muove l'esistenza
@@ -464,8 +453,6 @@ CREATE TABLE condban (
 );
 
 -- anagrafica ditta (il codice e' la ditta): tb_azdtultca = data ultimo aggiornamento contabilita' analitica
--- File bancari: ditta, banche, ABI/CAB, anagrafiche, destinazioni, causali, stati, scadenze, righe di magazzino.
--- tabvalu (tb_sigla = codice ISO della valuta) e' in schema.sql.
 -- dati della ditta (ValCodiceDb TABANAZ: il codice e' la ditta stessa)
 CREATE TABLE tabanaz (
   codditt varchar(12) NOT NULL,
@@ -666,8 +653,6 @@ CREATE TABLE abpd (
   PRIMARY KEY (codditt, ab_progr)
 );
 
--- Catalogo: lingue, lavorazioni, calendario dei centri, catalogo esterno, articoli e fasi.
--- listini, sconti e perprov sono in schema.sql.
 -- lingue (ValCodiceDb TABLING: codice 1..3, descrizione)
 CREATE TABLE tabling (
   tb_codling smallint NOT NULL,
@@ -735,8 +720,6 @@ CREATE TABLE cab (
 );
 
 -- destinazioni diverse (ValCodiceDb DESTDIV: codice = destinazione, strPar1 = conto)
--- destinazioni diverse: codice destinazione, poi conto
--- destinazioni diverse: codice, poi il conto (strPar1)
 CREATE TABLE destdiv (
   codditt varchar(12) NOT NULL,
   dd_coddest integer NOT NULL,
@@ -769,7 +752,6 @@ CREATE TABLE tabstat (
   PRIMARY KEY (tb_codstat)
 );
 
--- Liste di prelievo (picking) e numeri di commessa: CreaPicking, GeneraNumCommeca.
 -- magazzini (ValCodiceDb: esistenza del magazzino del documento)
 -- magazzini: tb_magconto <> 0 = magazzino del terzista con quel conto
 CREATE TABLE tabmaga (
@@ -822,7 +804,6 @@ CREATE TABLE tabtagl (
 -- anagrafica lotti: numero lotto, poi articolo; alo_lottox e' il codice alfanumerico
 -- lotti: alo_lotto numerico (per ditta), alo_lottox il codice alfanumerico; senza scadenza = 31/12/2099
 -- anagrafica lotti (ValCodiceDb: codice = lotto, strPar1 = articolo); alo_lottox = codice alfanumerico
--- Prelievo lotti, blocchi di accesso, negozi disconnessi, barcode, contatti e organizzazioni del CRM.
 -- lotti: alo_lotto (+ articolo) e' il codice, alo_lottox il codice alfanumerico; senza scadenza = 31/12/2099
 CREATE TABLE analotti (
   codditt varchar(12) NOT NULL,
@@ -838,7 +819,6 @@ CREATE TABLE analotti (
 );
 
 -- testata dei documenti di magazzino; tm_idpick = lista di prelievo del documento
--- testate dei movimenti di magazzino
 -- documenti di magazzino: testata (cliente) e righe con le promozioni applicate
 CREATE TABLE testmag (
   codditt varchar(12) NOT NULL,
@@ -864,7 +844,6 @@ CREATE TABLE testmag (
 );
 
 -- matricole delle righe dei documenti (mma_rigaa = progressivo nella riga)
--- matricole movimentate per riga di movimento
 CREATE TABLE movmatr (
   codditt varchar(12) NOT NULL,
   mma_tipork varchar(1) NOT NULL,
@@ -879,7 +858,6 @@ CREATE TABLE movmatr (
 );
 
 -- codici a barre degli articoli
--- barcode degli articoli
 -- barcode: bc_tipo "U" = unico
 CREATE TABLE barcode (
   codditt varchar(12) NOT NULL,
@@ -1007,9 +985,6 @@ CREATE TABLE budcomm (
   PRIMARY KEY (codditt, bdc_commeca)
 );
 
--- Statistiche e datawarehouse, aggiornamento listini, contabilita' analitica, lotti.
--- ValCodiceDb: la prima colonna della chiave (oltre a codditt) e' il codice, poi strPar1..3;
--- la prima colonna fuori chiave e' la descrizione.
 -- scenari (CheckTabscen/CreaTabscen): uno per scenario, senza ditta
 CREATE TABLE tabscen (
   tb_codscen smallint NOT NULL,
@@ -1521,7 +1496,6 @@ CREATE TABLE leads (
 );
 
 -- status commerciali
--- status commerciali (CRM)
 CREATE TABLE tabstco (
   tb_codstco integer NOT NULL,
   tb_desstco varchar(60) NOT NULL DEFAULT '',
@@ -1723,7 +1697,6 @@ CREATE TABLE allole (
   PRIMARY KEY (codditt, ao_progress)
 );
 
--- Promozioni, tessere, omaggi e passi CRM di CLELBMENU.37 (strato dati CLDLBMENU.Promozioni.vb).
 -- promozioni: tb_tipopr e' la lettera del tipo (V, Q, T, U, M, N, P, L, D, E, O, X, Y, Z, W, F, A);
 -- tb_codrere reparto e tb_codstab negozio (0 = tutti); tb_orini/tb_orfin fascia oraria
 CREATE TABLE tabrepr (
