@@ -47,13 +47,8 @@ Public Class BE__SIAL
                         ' la ditta del messaggio, se indicata, altrimenti quella passata
                         Dim strDitta As String = NTSCStr(dtrMsg("codditt"))
                         If strDitta.Trim = "" Then strDitta = strCodditt
-                        Using dbCmd As New NpgsqlCommand(strSQL, dbConn, dbTrans)
-                            For Each oPar As Object In New Object() {strDitta, NTSCStr(strProgramma), lIdEvento, CShort(nTipoOperazione), lIdAlert, dtOra,
-                                                                     NTSCStr(oApp.User.Nome), NTSCStr(dtrMsg("strMsg")), NTSCStr(dtrMsg("strCodLead")), NTSCStr(dtrMsg("strConto"))}
-                                dbCmd.Parameters.Add(New NpgsqlParameter With {.Value = oPar})
-                            Next
-                            dbCmd.ExecuteNonQuery()
-                        End Using
+                        oCld.EseguiSQLSu(dbConn, strSQL, strDitta, NTSCStr(strProgramma), lIdEvento, CShort(nTipoOperazione), lIdAlert, dtOra,
+                                         NTSCStr(oApp.User.Nome), NTSCStr(dtrMsg("strMsg")), NTSCStr(dtrMsg("strCodLead")), NTSCStr(dtrMsg("strConto")))
                     Next
                     dbTrans.Commit()
                 End Using

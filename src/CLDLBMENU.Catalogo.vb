@@ -98,19 +98,19 @@ Partial Public Class CLDLBMENU
             Dim nFaseListino As Integer = If(bGestFase, nFase, 0)
             Using dbConn As NpgsqlConnection = ApriConnessione()
                 Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
-                    EseguiSQLCatalogo(dbConn, dbTrans, "INSERT INTO artico (codditt, ar_codart, ar_descr, ar_desint, ar_unmis, ar_forn, ar_codmarc, ar_controa, ar_controp, ar_contros, ar_gesfasi) " &
+                    EseguiSQLSu(dbConn, "INSERT INTO artico (codditt, ar_codart, ar_descr, ar_desint, ar_unmis, ar_forn, ar_codmarc, ar_controa, ar_controp, ar_contros, ar_gesfasi) " &
                                       "VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11)",
                                       strDitta, strCodart, NTSCStr(dtrArtest("ae_descr")), NTSCStr(dtrArtest("ae_desint")), NTSCStr(dtrArtest("ae_unmis")),
                                       NTSCInt(dtrArtest("ae_forn")), NTSCInt(dtrArtest("ae_codmarc")), nControa, nControp, nContros, If(bGestFase, "S", "N"))
                     ' prezzi di catalogo: pubblico e ingrosso
                     For Each oListino As Object() In {New Object() {nListPubb, NTSCDec(dtrArtest("ae_przpubb"))}, New Object() {nListIngr, NTSCDec(dtrArtest("ae_przingr"))}}
                         If CDec(oListino(1)) = 0 Then Continue For
-                        EseguiSQLCatalogo(dbConn, dbTrans, "INSERT INTO listini (codditt, lc_codart, lc_fase, lc_listino, lc_unmis, lc_daquant, lc_aquant, lc_datagg, lc_prezzo) " &
+                        EseguiSQLSu(dbConn, "INSERT INTO listini (codditt, lc_codart, lc_fase, lc_listino, lc_unmis, lc_daquant, lc_aquant, lc_datagg, lc_prezzo) " &
                                           "VALUES ($1, $2, $3, $4, $5, 0, $6, $7, $8)",
                                           strDitta, strCodart, nFaseListino, CInt(oListino(0)), NTSCStr(dtrArtest("ae_unmis")), dAquantCatalogo, Date.Today, CDec(oListino(1)))
                     Next
                     If bGestFase Then
-                        EseguiSQLCatalogo(dbConn, dbTrans, "INSERT INTO artfasi (codditt, af_fase, af_codart, af_descr, af_codlavo) VALUES ($1, $2, $3, $4, $5)",
+                        EseguiSQLSu(dbConn, "INSERT INTO artfasi (codditt, af_fase, af_codart, af_descr, af_codlavo) VALUES ($1, $2, $3, $4, $5)",
                                           strDitta, nFase, strCodart, NTSCStr(strDesFase), nLavorazione)
                     End If
                     dbTrans.Commit()
@@ -135,14 +135,6 @@ Partial Public Class CLDLBMENU
         Return strRadice & strProgr.PadLeft(nLungExt, "0"c)
     End Function
 
-    Private Shared Sub EseguiSQLCatalogo(ByVal dbConn As NpgsqlConnection, ByVal dbTrans As NpgsqlTransaction, ByVal strSQL As String, ByVal ParamArray oParam() As Object)
-        Using dbCmd As New NpgsqlCommand(strSQL, dbConn, dbTrans)
-            For Each oPar As Object In oParam
-                dbCmd.Parameters.Add(New NpgsqlParameter With {.Value = If(oPar, DBNull.Value)})
-            Next
-            dbCmd.ExecuteNonQuery()
-        End Using
-    End Sub
 #End Region
 
 #Region "Prezzi, sconti, provvigioni"

@@ -234,12 +234,7 @@ Partial Public Class CLDLBMENU
             Using dbConn As NpgsqlConnection = ApriConnessione()
                 Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
                     For Each strSQL As String In arSQL
-                        Using dbCmd As New NpgsqlCommand(strSQL, dbConn, dbTrans)
-                            dbCmd.Parameters.Add(New NpgsqlParameter With {.Value = strDitta})
-                            dbCmd.Parameters.Add(New NpgsqlParameter With {.Value = dtDatreg})
-                            dbCmd.Parameters.Add(New NpgsqlParameter With {.Value = lNumreg})
-                            dbCmd.ExecuteNonQuery()
-                        End Using
+                        EseguiSQLSu(dbConn, strSQL, strDitta, dtDatreg, lNumreg)
                     Next
                     dbTrans.Commit()
                 End Using

@@ -22,8 +22,8 @@ Partial Public Class CLDLBMENU
         Try
             Using dbConn As NpgsqlConnection = ApriConnessione()
                 Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
-                    PickEseguiInTrans(dbConn, "DELETE FROM movpic WHERE codditt = $1 AND mp_idpick = $2", strDitta, lIdpick)
-                    PickEseguiInTrans(dbConn, "DELETE FROM testpic WHERE codditt = $1 AND tp_idpick = $2", strDitta, lIdpick)
+                    EseguiSQLSu(dbConn, "DELETE FROM movpic WHERE codditt = $1 AND mp_idpick = $2", strDitta, lIdpick)
+                    EseguiSQLSu(dbConn, "DELETE FROM testpic WHERE codditt = $1 AND tp_idpick = $2", strDitta, lIdpick)
                     dbTrans.Commit()
                 End Using
             End Using
@@ -40,10 +40,10 @@ Partial Public Class CLDLBMENU
             Using dbConn As NpgsqlConnection = ApriConnessione()
                 Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
                     ' in due passi (prima negativi) per non urtare la chiave primaria
-                    PickEseguiInTrans(dbConn, "UPDATE testpic SET tp_rigapick = -(tp_rigapick + 1), tp_tiporkp = 'G' WHERE codditt = $1 AND tp_idpick = $2", strDitta, lIdpick)
-                    PickEseguiInTrans(dbConn, "UPDATE testpic SET tp_rigapick = -tp_rigapick WHERE codditt = $1 AND tp_idpick = $2 AND tp_rigapick < 0", strDitta, lIdpick)
-                    PickEseguiInTrans(dbConn, "UPDATE movpic SET mp_rigapick = -(mp_rigapick + 1) WHERE codditt = $1 AND mp_idpick = $2", strDitta, lIdpick)
-                    PickEseguiInTrans(dbConn, "UPDATE movpic SET mp_rigapick = -mp_rigapick WHERE codditt = $1 AND mp_idpick = $2 AND mp_rigapick < 0", strDitta, lIdpick)
+                    EseguiSQLSu(dbConn, "UPDATE testpic SET tp_rigapick = -(tp_rigapick + 1), tp_tiporkp = 'G' WHERE codditt = $1 AND tp_idpick = $2", strDitta, lIdpick)
+                    EseguiSQLSu(dbConn, "UPDATE testpic SET tp_rigapick = -tp_rigapick WHERE codditt = $1 AND tp_idpick = $2 AND tp_rigapick < 0", strDitta, lIdpick)
+                    EseguiSQLSu(dbConn, "UPDATE movpic SET mp_rigapick = -(mp_rigapick + 1) WHERE codditt = $1 AND mp_idpick = $2", strDitta, lIdpick)
+                    EseguiSQLSu(dbConn, "UPDATE movpic SET mp_rigapick = -mp_rigapick WHERE codditt = $1 AND mp_idpick = $2 AND mp_rigapick < 0", strDitta, lIdpick)
                     dbTrans.Commit()
                 End Using
             End Using
@@ -156,15 +156,6 @@ Partial Public Class CLDLBMENU
         End Try
     End Function
 
-    ' comando sulla connessione che ha la transazione aperta (Npgsql la lega da se')
-    Private Function PickEseguiInTrans(ByVal dbConn As NpgsqlConnection, ByVal strSQL As String, ByVal ParamArray oParam() As Object) As Integer
-        Using dbCmd As New NpgsqlCommand(strSQL, dbConn)
-            For Each oPar As Object In oParam
-                dbCmd.Parameters.Add(New NpgsqlParameter With {.Value = If(oPar, DBNull.Value)})
-            Next
-            Return dbCmd.ExecuteNonQuery()
-        End Using
-    End Function
 
     ' INSERT delle righe Added; le colonne sono quelle della tabella (da GetTableStructure)
     Private Sub PickInserisciNuove(ByVal dbConn As NpgsqlConnection, ByVal strTabella As String, ByVal dtt As DataTable)
@@ -173,7 +164,7 @@ Partial Public Class CLDLBMENU
             String.Join(", ", lstColonne.Select(Function(c, i) "$" & (i + 1))) & ")"
         For Each dtrRiga As DataRow In dtt.Rows
             If dtrRiga.RowState <> DataRowState.Added Then Continue For
-            PickEseguiInTrans(dbConn, strSQL, lstColonne.Select(Function(c) dtrRiga(c)).ToArray)
+            EseguiSQLSu(dbConn, strSQL, lstColonne.Select(Function(c) dtrRiga(c)).ToArray)
         Next
     End Sub
 #End Region

@@ -54,6 +54,11 @@ Public Class CLD__BASE
         End Using
     End Function
 
+    ' comando sulla connessione data: con una transazione aperta vi partecipa
+    Public Function EseguiSQLSu(ByVal dbConn As NpgsqlConnection, ByVal strSQL As String, ByVal ParamArray oParam() As Object) As Integer
+        Return CreaComando(dbConn, strSQL, oParam).ExecuteNonQuery()
+    End Function
+
     ' primo valore della prima riga, Nothing se non ci sono righe
     Public Function LeggiValore(ByVal strSQL As String, ByVal ParamArray oParam() As Object) As Object
         Using dbConn As NpgsqlConnection = ApriConnessione()
