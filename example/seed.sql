@@ -8,3 +8,6 @@ ON CONFLICT (tb_codciva) DO UPDATE SET tb_desciva = EXCLUDED.tb_desciva, tb_aliq
 INSERT INTO tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga) VALUES
   ('DEMO', 1, 'Contanti', 4)
 ON CONFLICT (codditt, tb_codpaga) DO UPDATE SET tb_despaga = EXCLUDED.tb_despaga, tb_tippaga = EXCLUDED.tb_tippaga;
+-- Stamp-duty table of company DEMO (row 1, no thresholds): the totals always read it.
+INSERT INTO tabbotr (codditt, tb_codbotr, tb_desbotr) VALUES ('DEMO', 1, 'Bolli')
+ON CONFLICT (codditt, tb_codbotr) DO NOTHING;

@@ -294,7 +294,7 @@ Partial Public Class CLELBMENU
             If Not oPar.bSbloccaIva Then
 
                 'CALCOLA LE SPESE DI BOLLO
-                If oPar.bCalcolaBolli OrElse oPar.nCodese <> 0 OrElse oPar.bDeterminaBolliSuOperazEsenti Then
+                If oPar.bCalcolaBolli OrElse oPar.nCodese <> 0 OrElse Not oPar.bDeterminaBolliSuOperazEsenti Then
 
                     ' This program dates stamp duty by et_datcom; all others use et_datdoc.
                     If oParams.strNomProg = "BSREGSRE" Then

@@ -27,6 +27,8 @@ Public Class DocumentiTests
 
     Private Sub SemaIva()
         oDb.Esegui("INSERT INTO tabciva (tb_codciva, tb_aliq) VALUES (22, 22), (10, 10), (8, 0), (15, 0)")
+        ' tabella bolli senza soglie: il calcolo dei bolli la legge sempre
+        oDb.Esegui("INSERT INTO tabbotr (codditt, tb_codbotr) VALUES ('PROVA', 1)")
     End Sub
 
     ' testata di un DDT di vendita (BSVEBOLL) come la tiene la videata: flag "N", importi 0, data 15/03/2024
@@ -411,7 +413,7 @@ Public Class DocumentiTests
     <Fact>
     Public Sub CalcolaBolli_OperazioneEsenteSopraSogliaEntraNelDocumento()
         SemaIva()
-        oDb.Esegui("INSERT INTO tabbotr (codditt, tb_codbotr, tb_impboes, tb_impftes, tb_codesb_1) VALUES ('PROVA', 1, 2, 77.47, 8)")
+        oDb.Esegui("UPDATE tabbotr SET tb_impboes = 2, tb_impftes = 77.47, tb_codesb_1 = 8")
         Dim oPar As CLELBMENU.Parametri = NuoviParametri()
         oPar.bCalcolaBolli = True
         Dim dtrTestata As DataRow = NuovaTestata()
@@ -437,7 +439,7 @@ Public Class DocumentiTests
     <Fact>
     Public Sub CalcolaBolli_BolloSulleRateArrotondatoConMinimo()
         SemaIva()
-        oDb.Esegui("INSERT INTO tabbotr (codditt, tb_codbotr, tb_botrita, tb_arrot, tb_minimo) VALUES ('PROVA', 1, 0.5, 1, 3)")
+        oDb.Esegui("UPDATE tabbotr SET tb_botrita = 0.5, tb_arrot = 1, tb_minimo = 3")
         ' due rate, la prima e' l'IVA
         oDb.Esegui("INSERT INTO tabpaga (codditt, tb_codpaga, tb_tippaga, tb_numrate, tb_gioperi, tb_prirata) VALUES ('PROVA', 1, 1, 2, 30, 1)")
         Dim oPar As CLELBMENU.Parametri = NuoviParametri()
@@ -460,6 +462,7 @@ Public Class DocumentiTests
     <Fact>
     Public Sub CalcolaBolli_SenzaTabellaBolliRifiuta()
         SemaIva()
+        oDb.Esegui("DELETE FROM tabbotr")
         Dim oPar As CLELBMENU.Parametri = NuoviParametri()
         oPar.bCalcolaBolli = True
         Dim dttCorpo As DataTable = NuovoCorpo()
