@@ -231,14 +231,7 @@ Partial Public Class CLDLBMENU
                 "DELETE FROM priana WHERE codditt = $1 AND pa_datreg = $2 AND pa_numreg = $3",
                 "DELETE FROM priana2 WHERE codditt = $1 AND pa2_datreg = $2 AND pa2_numreg = $3",
                 "DELETE FROM prinot WHERE codditt = $1 AND pn_datreg = $2 AND pn_numreg = $3"}
-            Using dbConn As NpgsqlConnection = ApriConnessione()
-                Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
-                    For Each strSQL As String In arSQL
-                        EseguiSQLSu(dbConn, strSQL, strDitta, dtDatreg, lNumreg)
-                    Next
-                    dbTrans.Commit()
-                End Using
-            End Using
+            EseguiInTransazione(arSQL, strDitta, dtDatreg, lNumreg)
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))

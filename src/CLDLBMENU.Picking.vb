@@ -20,13 +20,8 @@ Partial Public Class CLDLBMENU
     ' cancella righe e testate della lista, in una transazione
     Public Overridable Function CreaPickingCancellaVecchio(ByVal strDitta As String, ByVal lIdpick As Integer) As Boolean
         Try
-            Using dbConn As NpgsqlConnection = ApriConnessione()
-                Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
-                    EseguiSQLSu(dbConn, "DELETE FROM movpic WHERE codditt = $1 AND mp_idpick = $2", strDitta, lIdpick)
-                    EseguiSQLSu(dbConn, "DELETE FROM testpic WHERE codditt = $1 AND tp_idpick = $2", strDitta, lIdpick)
-                    dbTrans.Commit()
-                End Using
-            End Using
+            EseguiInTransazione({"DELETE FROM movpic WHERE codditt = $1 AND mp_idpick = $2",
+                                 "DELETE FROM testpic WHERE codditt = $1 AND tp_idpick = $2"}, strDitta, lIdpick)
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
@@ -37,16 +32,11 @@ Partial Public Class CLDLBMENU
     ' per lasciare il posto 0 al documento che si aggiunge
     Public Overridable Function CraePickingGroupage(ByVal strDitta As String, ByVal lIdpick As Integer) As Boolean
         Try
-            Using dbConn As NpgsqlConnection = ApriConnessione()
-                Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
-                    ' in due passi (prima negativi) per non urtare la chiave primaria
-                    EseguiSQLSu(dbConn, "UPDATE testpic SET tp_rigapick = -(tp_rigapick + 1), tp_tiporkp = 'G' WHERE codditt = $1 AND tp_idpick = $2", strDitta, lIdpick)
-                    EseguiSQLSu(dbConn, "UPDATE testpic SET tp_rigapick = -tp_rigapick WHERE codditt = $1 AND tp_idpick = $2 AND tp_rigapick < 0", strDitta, lIdpick)
-                    EseguiSQLSu(dbConn, "UPDATE movpic SET mp_rigapick = -(mp_rigapick + 1) WHERE codditt = $1 AND mp_idpick = $2", strDitta, lIdpick)
-                    EseguiSQLSu(dbConn, "UPDATE movpic SET mp_rigapick = -mp_rigapick WHERE codditt = $1 AND mp_idpick = $2 AND mp_rigapick < 0", strDitta, lIdpick)
-                    dbTrans.Commit()
-                End Using
-            End Using
+            ' in due passi (prima negativi) per non urtare la chiave primaria
+            EseguiInTransazione({"UPDATE testpic SET tp_rigapick = -(tp_rigapick + 1), tp_tiporkp = 'G' WHERE codditt = $1 AND tp_idpick = $2",
+                                 "UPDATE testpic SET tp_rigapick = -tp_rigapick WHERE codditt = $1 AND tp_idpick = $2 AND tp_rigapick < 0",
+                                 "UPDATE movpic SET mp_rigapick = -(mp_rigapick + 1) WHERE codditt = $1 AND mp_idpick = $2",
+                                 "UPDATE movpic SET mp_rigapick = -mp_rigapick WHERE codditt = $1 AND mp_idpick = $2 AND mp_rigapick < 0"}, strDitta, lIdpick)
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))

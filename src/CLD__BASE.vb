@@ -59,6 +59,18 @@ Public Class CLD__BASE
         Return CreaComando(dbConn, strSQL, oParam).ExecuteNonQuery()
     End Function
 
+    ' i comandi, tutti con gli stessi parametri, in una sola transazione
+    Public Sub EseguiInTransazione(ByVal arSQL() As String, ByVal ParamArray oParam() As Object)
+        Using dbConn As NpgsqlConnection = ApriConnessione()
+            Using dbTrans As NpgsqlTransaction = dbConn.BeginTransaction()
+                For Each strSQL As String In arSQL
+                    EseguiSQLSu(dbConn, strSQL, oParam)
+                Next
+                dbTrans.Commit()
+            End Using
+        End Using
+    End Sub
+
     ' primo valore della prima riga, Nothing se non ci sono righe
     Public Function LeggiValore(ByVal strSQL As String, ByVal ParamArray oParam() As Object) As Object
         Using dbConn As NpgsqlConnection = ApriConnessione()
