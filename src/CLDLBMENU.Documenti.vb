@@ -1,4 +1,3 @@
-Imports Npgsql
 
 ''' <summary>
 ''' Strato dati dei documenti: pesi articolo, aliquote IVA, righe dei DDT per la fattura differita,
