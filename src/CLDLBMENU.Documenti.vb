@@ -1,4 +1,3 @@
-
 ''' <summary>
 ''' Strato dati dei documenti: pesi articolo, aliquote IVA, righe dei DDT per la fattura differita,
 ''' spese di trasporto, condizioni banca, controlli e cancellazione di una registrazione di prima nota.
