@@ -194,7 +194,8 @@ Partial Public Class CLDLBMENU
                                            ByVal lDaConto As Integer, ByVal lAConto As Integer, ByVal strTipork As String, ByVal strSerie As String,
                                            ByVal nCausale As Integer, ByVal nGruppo As Integer, ByVal nSotGru As Integer, ByVal nCodmarcIni As Integer,
                                            ByVal nCodmarcFin As Integer, ByVal strCodcfam As String, ByVal nQualeMatr As Integer, ByVal strQuery As String,
-                                           ByVal arClasLiv() As String, ByVal strCodart As String, ByVal strConto As String) As String
+                                           ByVal arClasLiv() As String, ByVal strCodart As String, ByVal strConto As String,
+                                           ByVal nCodlsar As Integer, ByVal nCodlsel As Integer) As String
         Dim strWhere As String = ""
         ' aggiunge "colonna operatore $n" con il valore come parametro
         Dim Aggiungi = Sub(strCol As String, strOp As String, oValore As Object)
@@ -227,6 +228,15 @@ Partial Public Class CLDLBMENU
         For i As Integer = 0 To arClasLiv.Length - 1
             If NTSCStr(arClasLiv(i)).Trim <> "" Then Aggiungi("ar_clasliv" & (i + 1), "=", arClasLiv(i))
         Next
+        ' solo gli articoli della lista (LISTSAR) o della lista selezionata (LISTSEL)
+        If nCodlsar <> 0 Then
+            lstParam.Add(nCodlsar)
+            strWhere &= " AND mm_codart IN (SELECT lsa_codart FROM listsar l WHERE l.codditt = mov_saldo.codditt AND l.lsa_codlsar = $" & lstParam.Count & ")"
+        End If
+        If nCodlsel <> 0 Then
+            lstParam.Add(nCodlsel)
+            strWhere &= " AND mm_codart IN (SELECT lse_codart FROM listsel l WHERE l.codditt = mov_saldo.codditt AND l.lse_lista = $" & lstParam.Count & ")"
+        End If
         ' quali: 1 = ancora in giacenza (saldo > 0), 2 = non piu' in giacenza
         If nQualeMatr = 1 Then strWhere &= " AND saldo > 0"
         If nQualeMatr = 2 Then strWhere &= " AND saldo <= 0"
@@ -260,7 +270,8 @@ Partial Public Class CLDLBMENU
             Dim lstParam As New List(Of Object) From {lIITTStMatr, strDitta}
             Dim strWhere As String = FiltriStampaMatricole(lstParam, "mma_matric", strDaMatr, strAMatr, strDatIni, strDatFin, nDaMagaz, nAMagaz, strDaCodart, strACodart,
                                                            nDaFase, nAFase, lDaConto, lAConto, strTipork, strSerie, nCausale, nGruppo, nSotGru, nCodmarcIni, nCodmarcFin,
-                                                           strCodcfam, nQualeMatr, strQuery, {strClasLiv1, strClasLiv2, strClasLiv3, strClasLiv4, strClasLiv5}, strCodart, strConto)
+                                                           strCodcfam, nQualeMatr, strQuery, {strClasLiv1, strClasLiv2, strClasLiv3, strClasLiv4, strClasLiv5}, strCodart, strConto,
+                                                           nCodlsar, nCodlsel)
             ' svuota l'istanza e la riempie in un solo comando; quantita' con il segno della causale, saldo per articolo e matricola
             EseguiSQL("WITH canc AS (DELETE FROM " & strTabella & " WHERE instid = $1), " &
                 "mov AS (SELECT x.codditt, x.mma_tipork, x.mma_anno, x.mma_serie, x.mma_numdoc, x.mma_riga, x.mma_matric, " &
@@ -305,7 +316,8 @@ Partial Public Class CLDLBMENU
             Dim lstParam As New List(Of Object) From {lIITTStMats, strDitta}
             Dim strWhere As String = FiltriStampaMatricole(lstParam, "alo_lottox", strDaMatr, strAMatr, strDatIni, strDatFin, nDaMagaz, nAMagaz, strDaCodart, strACodart,
                                                            nDaFase, nAFase, lDaConto, lAConto, strTipork, strSerie, nCausale, nGruppo, nSotGru, nCodmarcIni, nCodmarcFin,
-                                                           strCodcfam, nQualeMatr, strQuery, {strClasLiv1, strClasLiv2, strClasLiv3, strClasLiv4, strClasLiv5}, strCodart, strConto)
+                                                           strCodcfam, nQualeMatr, strQuery, {strClasLiv1, strClasLiv2, strClasLiv3, strClasLiv4, strClasLiv5}, strCodart, strConto,
+                                                           nCodlsar, nCodlsel)
             ' svuota l'istanza e la riempie in un solo comando; quantita' con il segno della causale, saldo per articolo e lotto
             EseguiSQL("WITH canc AS (DELETE FROM " & strTabella & " WHERE instid = $1), " &
                 "mov AS (SELECT mm.codditt, mm.mm_tipork, mm.mm_anno, mm.mm_serie, mm.mm_numdoc, mm.mm_riga, mm.mm_lotto, COALESCE(l.alo_lottox, '') AS alo_lottox, " &

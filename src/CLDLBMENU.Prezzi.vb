@@ -285,7 +285,7 @@ Partial Public Class CLDLBMENU
 
             Dim dttSco As DataTable = LeggiTabella("SELECT * FROM sconti WHERE codditt = $1 " &
                 "AND ((so_codart <> '' AND so_codart = ANY($2)) OR (so_codart = '' AND so_clscar IN (0, $3))) " &
-                "AND (so_conto = $4 OR (so_conto = 0 AND so_clscan IN (0, $5))) AND ($6 = 999999999 OR so_listino IN (0, $6)) AND so_coddest = 0 " &
+                "AND ((so_conto = $4 AND $4 <> 0) OR (so_conto = 0 AND so_clscan IN (0, $5))) AND ($6 = 999999999 OR so_listino IN (0, $6)) AND so_coddest = 0 " &
                 "AND so_datagg <= $7 AND so_datscad >= $7 AND so_daquant <= $8 AND (so_aquant = 0 OR so_aquant >= $8) " &
                 "AND (so_codtpro = 0 OR ($9 AND ($10 = 0 OR so_codtpro = $10))) AND ($11 <> 'C' OR so_conto <> 0) AND ($11 <> 'G' OR so_conto = 0) " &
                 "ORDER BY (so_conto <> 0) DESC, (so_codart <> '') DESC, (so_clscan <> 0) DESC, (so_clscar <> 0) DESC, (so_codtpro <> 0) DESC, " &
@@ -335,7 +335,7 @@ Partial Public Class CLDLBMENU
             strTipovalout = ""
             Dim dttProvv As DataTable = LeggiTabella("SELECT * FROM perprov WHERE codditt = $1 AND per_codcage IN (0, $2) " &
                 "AND ((per_codart <> '' AND per_codart = ANY($3)) OR (per_codart = '' AND per_clprar IN (0, $4))) " &
-                "AND (per_conto = $5 OR (per_conto = 0 AND per_clpran IN (0, $6))) AND per_coddest = 0 AND ($7 = '' OR per_unmis IN ('', $7)) " &
+                "AND ((per_conto = $5 AND $5 <> 0) OR (per_conto = 0 AND per_clpran IN (0, $6))) AND per_coddest = 0 AND ($7 = '' OR per_unmis IN ('', $7)) " &
                 "AND per_datagg <= $8 AND per_datscad >= $8 AND (per_codtpro = 0 OR ($9 AND ($10 = 0 OR per_codtpro = $10))) " &
                 "AND ($11 <> 'C' OR per_conto <> 0) AND ($11 <> 'G' OR per_conto = 0) " &
                 "ORDER BY (per_codcage <> 0) DESC, (per_conto <> 0) DESC, (per_codart <> '') DESC, (per_clpran <> 0) DESC, (per_clprar <> 0) DESC, " &

@@ -151,8 +151,9 @@ Public Class CLD__BASE
 
     Public Overridable Function GetSettingBusDitt(ByVal strDitta As String, ByVal strProgramma As String, ByVal strSezione As String, ByVal strSottosez As String, ByVal strChiave As String, ByVal strDefault As String, ByVal strDescr As String, ByVal strDefault2 As String) As String
         Try
-            Dim oValore As Object = LeggiValore("SELECT im_valore FROM impostazioni WHERE codditt = $1 AND im_programma = $2 AND im_sezione = $3 AND im_sottosez = $4 AND im_chiave = $5",
-                                                NTSCStr(strDitta), strProgramma, strSezione, strSottosez, strChiave)
+            ' la sezione OPZIONIUT e' dell'operatore corrente
+            Dim oValore As Object = LeggiValore("SELECT im_valore FROM impostazioni WHERE codditt = $1 AND im_programma = $2 AND im_sezione = $3 AND im_sottosez = $4 AND im_chiave = $5 AND im_utente = $6",
+                                                NTSCStr(strDitta), strProgramma, strSezione, strSottosez, strChiave, IIf(strSezione = "OPZIONIUT", NTSCStr(oApp.User.Nome), "").ToString)
             If oValore Is Nothing Then Return strDefault
             Return NTSCStr(oValore)
         Catch ex As Exception

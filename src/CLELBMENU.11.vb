@@ -277,8 +277,8 @@ Partial Public Class CLELBMENU
 
 					' A blank document series compares as a single space. If the series' first
 					' letter matches the RiapriPartiteRaggPartita setting (default "X", case
-					' ignored), record 50 uses the statement wording with a fixed "/X". Otherwise
-					' it uses the invoice wording.
+					' ignored), record 50 uses the statement wording with "/" and that letter.
+					' Otherwise it uses the invoice wording.
 					If IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", " ", Left(.Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strCancFileAbi.ToUpper Then
 						If bStampaRiferimentiFatture And Not bAccodaCIGCUPPinDescr Then
 							writer.WriteLine(" 50" & Format(lNumeff, "0000000") & Left(NTSCStr(.Item("sc_descr")) & Space(80), 80) & Space(10) & Left(NTSCStr(strCodiceAssociato) & Space(16), 16) & Space(4))
@@ -298,7 +298,7 @@ Partial Public Class CLELBMENU
 							End If
 							' The document number is right-aligned in the chosen width, so 123 at
 							' width 5 gives "  123".
-							strRiga = " 50" & Format(lNumeff, "0000000") & strRootDescrizione & Right("".PadLeft(nDimCamponeNumDoc) & CStr(.Item("sc_numdoc")), nDimCamponeNumDoc) & "/X DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strRiga & "".PadLeft(10) & Left(NTSCStr(strCodiceAssociato) & "".PadLeft(16), 16) & "".PadLeft(4)
+							strRiga = " 50" & Format(lNumeff, "0000000") & strRootDescrizione & Right("".PadLeft(nDimCamponeNumDoc) & CStr(.Item("sc_numdoc")), nDimCamponeNumDoc) & "/" & strCancFileAbi & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strRiga & "".PadLeft(10) & Left(NTSCStr(strCodiceAssociato) & "".PadLeft(16), 16) & "".PadLeft(4)
 							writer.WriteLine(strRiga)
 						End If
 					Else

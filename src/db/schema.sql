@@ -2,7 +2,7 @@
 -- ValCodiceDb: la prima colonna della chiave primaria (oltre a codditt) e' il codice cercato,
 -- le altre strPar1..3; la prima colonna fuori chiave e' la descrizione.
 
--- opzioni (GetSettingBus: codditt vuota)
+-- opzioni (GetSettingBus: codditt vuota; im_utente vuoto ma per la sezione OPZIONIUT)
 CREATE TABLE impostazioni (
   codditt varchar(12) NOT NULL DEFAULT '',
   im_programma varchar(50) NOT NULL,
@@ -10,7 +10,8 @@ CREATE TABLE impostazioni (
   im_sottosez varchar(50) NOT NULL,
   im_chiave varchar(80) NOT NULL,
   im_valore varchar(255) NOT NULL DEFAULT '',
-  PRIMARY KEY (codditt, im_programma, im_sezione, im_sottosez, im_chiave)
+  im_utente varchar(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (codditt, im_programma, im_sezione, im_sottosez, im_chiave, im_utente)
 );
 
 -- numeratori (LegNuma/AggNuma)

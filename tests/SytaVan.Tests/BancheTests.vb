@@ -376,6 +376,18 @@ Public Class BancheTests
 
 #Region "Regole, rami ed errori"
     <Fact>
+    Public Sub GenAbiRiba_SerieDellEstrattoConto_Record50ConLaLetteraDellOpzione()
+        oDb.Esegui("INSERT INTO impostazioni VALUES ('PROVA', 'BSCGINSO', 'OPZIONI', '.', 'RiapriPartiteRaggPartita', 'S')")
+        Banca()
+        Scadenza(100, 1, New Date(2024, 3, 31), 10D, "2", "sc_numdoc", 348, "sc_alfdoc", "S")
+        Dim strFile As String = "", strErr As String = ""
+
+        Assert.True(Distinta(Menu(), "A", "2", strFile, strErr))
+        Dim r() As String = Record120(strFile, 9)
+        Assert.Equal("RIF.ESTR.CONTO N.   348/S DEL 05/03/24", Col(r(5), 11, 48))
+    End Sub
+
+    <Fact>
     Public Sub BonificiRaggruppati_UnaDisposizionePerFornitoreConTutteLeFatture()
         Banca()
         Scadenza(200, 1, New Date(2024, 3, 31), 100D, "3")

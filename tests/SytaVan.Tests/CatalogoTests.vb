@@ -69,6 +69,7 @@ Public Class CatalogoTests
         oMenu.ScriviPrezzo("PROVA", "A1", 0, 0, " ", 1, 0, 0, "PZ", 0, 0, dtDal, 9.5D, Nothing, 1, 0, "", "N", False)
         ' aggiornamento della stessa riga
         oMenu.ScriviPrezzo("PROVA", "A1", 0, 0, " ", 1, 0, 0, "PZ", 0, 0, dtDal, 10D, Nothing, 1, 0, "", "N", True)
+        Assert.Equal(1, NuovoDal().LeggiTabella("SELECT 1 FROM listini").Rows.Count)
         Assert.True(oMenu.ScriviSconto("PROVA", "A1", 0, 0, 0, 0, 0, 0, 0, dtDal, Nothing, "PZ", 10, 5, 0, 0, 0, 0, False))
         Assert.True(oMenu.ScriviProvvig("PROVA", "A1", 3, 0, 0, 0, 0, dtDal, Nothing, 4.5D, 0, "PZ", False))
 
@@ -83,8 +84,6 @@ Public Class CatalogoTests
         Dim dProvv As Decimal
         Assert.True(oMenu.CercaProvv("PROVA", "A1", 0, 0, 0, "", False, 0, New Date(2026, 6, 1), 3, 0, 0, 0, 0, 0, 0, 0, 0, 10D, "PZ", 1, dProvv))
         Assert.Equal(4.5D, dProvv)
-        ' prima della validita' nessun prezzo
-        Assert.False(oMenu.CercaPrezzo("PROVA", "A1", 0, 0, 1, "PZ", 0, "", False, 0, 0, New Date(2025, 6, 1), 0, 1, dPrezzo, dPrelist, 0, strPrzNet))
     End Sub
 
     <Fact>

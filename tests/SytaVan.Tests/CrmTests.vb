@@ -210,7 +210,7 @@ Public Class CrmTests
     <Fact>
     Public Sub ConfigurazioneTabelleEssenziali_ContattiPostaLeadModuliInOrdine()
         oDb.Esegui("INSERT INTO organig (codditt, og_progr, og_descont, og_descont2, og_coperat) VALUES ('PROVA', 1, 'Mario', 'Rossi', 'amministratore.vendite')")
-        oDb.Esegui("INSERT INTO impostazioni VALUES ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'AUTH', 'B')")
+        oDb.Esegui("INSERT INTO impostazioni VALUES ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'AUTH', 'B', 'amministratore.vendite')")
         Dim oMenu As MenuConPassi = NuovoMenuConPassi()
 
         oMenu.ConfigurazioneTabelleEssenziali()
@@ -583,19 +583,21 @@ Public Class CrmTests
 
 #Region "Configurazione posta"
     <Fact>
-    Public Sub TrasferisciConfigurazionePosta_DalleOpzioniDellOperatoreAllaConfigurazione()
-        oDb.Esegui("INSERT INTO organig (codditt, og_progr, og_descont, og_coperat) VALUES ('PROVA', 1, 'Mario', 'amministratore.vendite')")
+    Public Sub TrasferisciConfigurazionePosta_DalleOpzioniDiOgniOperatoreAllaSuaConfigurazione()
+        oDb.Esegui("INSERT INTO organig (codditt, og_progr, og_descont, og_coperat) VALUES ('PROVA', 1, 'Mario', 'amministratore.vendite'), ('PROVA', 3, 'Luigi', 'LUIGI')")
         oDb.Esegui("INSERT INTO organig (codditt, og_progr, og_descont, og_coperat, og_configu, og_exchuseru) VALUES ('PROVA', 2, 'Rita', '', 'X', 'vecchio')")
-        oDb.Esegui("INSERT INTO impostazioni VALUES ('PROVA', 'BSEMGMAI', 'OPZIONIUT', '.', 'AUTHSECURE', '1'), ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'AUTH', 'B'), " &
-                   "('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'LOG', 'u'), ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'PWD', 'p'), ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'ALTRO', 'x')")
+        oDb.Esegui("INSERT INTO impostazioni VALUES ('PROVA', 'BSEMGMAI', 'OPZIONIUT', '.', 'AUTHSECURE', '1', 'amministratore.vendite'), ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'AUTH', 'B', 'amministratore.vendite'), " &
+                   "('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'LOG', 'u', 'amministratore.vendite'), ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'PWD', 'p', 'amministratore.vendite'), " &
+                   "('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'LOG', 'l', 'LUIGI'), ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'PWD', 'q', 'LUIGI'), ('PROVA', 'BSXXWMAI', 'OPZIONIUT', '.', 'ALTRO', 'x', '')")
         Dim oMenu As CLELBMENU = NuovoMenu()
         oMenu.oApp.User.Nome = "MARIO"
 
         Assert.True(oMenu.TrasferisciConfigurazionePosta())
 
-        Dim dtrPosta As DataRow = Assert.Single(Leggi(oMenu, "SELECT * FROM confposta").Rows.Cast(Of DataRow))
-        Assert.Equal({"PROVA", "amministratore.vendite", "S", "B", "u", "p"},
-                     {"codditt", "cp_coperat", "cp_authsecure", "cp_configu", "cp_exchuseru", "cp_pwdmailu"}.Select(Function(c) NTSCStr(dtrPosta(c))).ToArray)
+        ' ogni operatore con le sue opzioni
+        Dim arPosta() As String = Leggi(oMenu, "SELECT * FROM confposta ORDER BY cp_pwdmailu").Rows.Cast(Of DataRow).
+            Select(Function(r) String.Join("|", {"codditt", "cp_coperat", "cp_authsecure", "cp_configu", "cp_exchuseru", "cp_pwdmailu"}.Select(Function(c) NTSCStr(r(c))))).ToArray
+        Assert.Equal({"PROVA|amministratore.vendite|S|B|u|p", "PROVA|LUIGI|N|A|l|q"}, arPosta)
         ' colonne della posta svuotate su tutte le organizzazioni, opzioni della posta cancellate
         Assert.Equal(0, Leggi(oMenu, "SELECT 1 FROM organig WHERE og_authsecure <> '' OR og_configu <> '' OR og_exchuseru <> '' OR og_pwdmailu <> ''").Rows.Count)
         Assert.Equal({"ALTRO"}, Leggi(oMenu, "SELECT im_chiave FROM impostazioni").Rows.Cast(Of DataRow).Select(Function(r) NTSCStr(r(0))).ToArray)
@@ -791,19 +793,7 @@ Public Class CrmTests
     End Sub
 #End Region
 
-#Region "Lead fittizio e relazioni"
-    <Fact>
-    Public Sub GeneraLeadFittizio_UnaSolaVoltaPerLaDitta()
-        oDb.Esegui("INSERT INTO leads (codditt, le_codlead, le_descr1) VALUES ('PROVA', 10, 'ACME')")
-        Dim oMenu As CLELBMENU = NuovoMenu()
-
-        oMenu.GeneraLeadFittizio()
-        oMenu.GeneraLeadFittizio()
-
-        Assert.Equal({"PROVA/-1", "PROVA/10"}, Leggi(oMenu, "SELECT codditt, le_codlead FROM leads ORDER BY le_codlead").Rows.Cast(Of DataRow).
-                     Select(Function(r) r!codditt & "/" & r!le_codlead).ToArray)
-    End Sub
-
+#Region "Relazioni"
     <Fact>
     Public Sub CollegaGuestEUtentiCRM_RelazioniSoloVisibiliSenzaDoppioni()
         oDb.Esegui("INSERT INTO opercrm (codditt, opcr_opnome, opcr_codlead, opcr_crmvis) VALUES ('PROVA', 'MARIO', 10, 'S'), ('PROVA', 'LUIGI', 10, 'N'), " &

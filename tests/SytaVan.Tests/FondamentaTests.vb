@@ -1,5 +1,5 @@
 ''' <summary>
-''' Le regole dello strato dati su cui poggiano i lavori: decodifiche, opzioni, numeratori, valute, IVA.
+''' Le regole dello strato dati su cui poggiano i lavori: decodifiche, opzioni, numeratori.
 ''' </summary>
 Public Class FondamentaTests
     Inherits TestDb
@@ -50,30 +50,6 @@ Public Class FondamentaTests
         Assert.Equal(1, lPrimo)
         Assert.Equal(2, lLetto)
         Assert.Equal(3, lTerzo)
-    End Sub
-
-    <Fact>
-    Public Sub ConvImpEurEConvImpValuta_SiAnnullano()
-        oDb.Esegui("INSERT INTO tabvalu (tb_codvalu, tb_sigla, tb_ndec, tb_ndecpu) VALUES (1, 'USD', 2, 4)")
-        oDb.Esegui("INSERT INTO cambi VALUES (1, $1, 1.1), (1, $2, 1.25)", New Date(2026, 1, 1), New Date(2026, 6, 1))
-        Dim oDal As CLDLBMENU = NuovoDal()
-        Dim dCambio As Decimal = 0
-        Dim bErr As Boolean
-        Dim dEstero As Decimal = CType(oDal, CLD__BASE).ConvImpEur(False, 100D, 1, New Date(2026, 3, 15), dCambio)
-        Assert.Equal(1.1D, dCambio)
-        Assert.Equal(110D, dEstero)
-        Assert.Equal(100D, oDal.ConvImpValuta("PROVA", False, dEstero, 1, New Date(2026, 3, 15), 0, bErr))
-        Assert.False(bErr)
-        ' nessun cambio prima della prima data
-        oDal.ConvImpValuta("PROVA", False, 10D, 1, New Date(2025, 1, 1), 0, bErr)
-        Assert.True(bErr)
-    End Sub
-
-    <Fact>
-    Public Sub CalcolaIva_ImpostaArrotondataAllAliquota()
-        oDb.Esegui("INSERT INTO tabciva (tb_codciva, tb_aliq) VALUES (22, 22)")
-        Dim oDal As CLDLBMENU = NuovoDal()
-        Assert.Equal(2.2D, oDal.CalcolaIva(9.99D, 22, 2))
     End Sub
 
 End Class

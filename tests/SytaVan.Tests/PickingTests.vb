@@ -49,7 +49,7 @@ Public Class PickingTests
     End Sub
 
     Private Sub Opzione(ByVal strDitta As String, ByVal strProgramma As String, ByVal strSezione As String, ByVal strChiave As String, ByVal strValore As String)
-        oDb.Esegui("INSERT INTO impostazioni VALUES ($1, $2, $3, '.', $4, $5) ON CONFLICT (codditt, im_programma, im_sezione, im_sottosez, im_chiave) DO UPDATE SET im_valore = EXCLUDED.im_valore",
+        oDb.Esegui("INSERT INTO impostazioni VALUES ($1, $2, $3, '.', $4, $5) ON CONFLICT (codditt, im_programma, im_sezione, im_sottosez, im_chiave, im_utente) DO UPDATE SET im_valore = EXCLUDED.im_valore",
                    strDitta, strProgramma, strSezione, strChiave, strValore)
     End Sub
 

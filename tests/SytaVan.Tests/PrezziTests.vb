@@ -32,7 +32,7 @@ Public Class PrezziTests
         Return CInt(Tabella(strSQL, oParam).Rows(0)(0))
     End Function
 
-    ' CercaPrezzo (forma corta, 18:147): prezzo, inizio validita' e fascia trovati
+    ' CercaPrezzo (forma corta): prezzo, inizio validita' e fascia trovati
     Private Shared Function Prezzo(ByVal oMenu As CLELBMENU, ByVal strCodart As String, ByVal dtData As Date, ByVal dQuant As Decimal,
                                    ByRef dPrezzo As Decimal, Optional ByRef dtDatAgg As Date = Nothing, Optional ByRef dDaQuant As Decimal = 0) As Boolean
         Dim dPrelist, dAquant, dPerqta As Decimal
@@ -188,12 +188,13 @@ Public Class PrezziTests
 #Region "Sconti, provvigioni, condizioni commerciali"
     <Fact>
     Public Sub CercaSconti_ArticoloClienteClasseEPrezzoNetto()
-        oDb.Esegui("INSERT INTO sconti (codditt, so_codart, so_conto, so_clscar, so_sconto1, so_sconto2) VALUES " &
-                   "('PROVA', 'A1', 0, 0, 10, 5), ('PROVA', 'A1', 7, 0, 20, 0), ('PROVA', '', 0, 2, 3, 0)")
+        oDb.Esegui("INSERT INTO sconti (codditt, so_codart, so_conto, so_clscar, so_clscan, so_sconto1, so_sconto2) VALUES " &
+                   "('PROVA', 'A1', 0, 0, 0, 10, 5), ('PROVA', 'A1', 7, 0, 0, 20, 0), ('PROVA', '', 0, 2, 0, 3, 0), ('PROVA', 'A1', 0, 0, 7, 15, 0)")
         Dim oMenu As CLELBMENU = NuovoMenu()
         Dim dSc1, dSc2, dSc3, dSc4, dSc5, dSc6 As Decimal, nPromo As Integer
         Dim dtData As New Date(2024, 6, 1)
 
+        ' senza cliente: non la riga della classe sconto cliente 7
         Assert.True(oMenu.CercaSconti("PROVA", "A1", 0, 0, 0, "", False, 0, dtData, 1D, dSc1, dSc2, dSc3, dSc4, dSc5, dSc6, nPromo, "N"))
         Assert.Equal((10D, 5D), (dSc1, dSc2))
         ' la riga del cliente prevale
@@ -209,13 +210,14 @@ Public Class PrezziTests
 
     <Fact>
     Public Sub CercaProvv_AgenteOTuttiGliAgentiNellaValidita()
-        oDb.Esegui("INSERT INTO perprov (codditt, per_codcage, per_codart, per_datagg, per_provv) VALUES ('PROVA', 5, 'A1', $1, 3), ('PROVA', 0, '', $1, 1)",
-                   New Date(2024, 1, 1))
+        oDb.Esegui("INSERT INTO perprov (codditt, per_codcage, per_codart, per_clpran, per_datagg, per_provv) VALUES ('PROVA', 5, 'A1', 0, $1, 3), ('PROVA', 0, '', 0, $1, 1), " &
+                   "('PROVA', 0, '', 7, $1, 2.5)", New Date(2024, 1, 1))
         Dim oMenu As CLELBMENU = NuovoMenu()
         Dim dProvv As Decimal
 
         Assert.True(oMenu.CercaProvv("PROVA", "A1", 0, 0, 0, "", False, 0, New Date(2024, 6, 1), 5, 0, 0, 0, 0, 0, 0, 0, 0, 10D, "PZ", 1D, dProvv))
         Assert.Equal(3D, dProvv)
+        ' senza cliente: non la riga della classe provvigione cliente 7
         Assert.True(oMenu.CercaProvv("PROVA", "A1", 0, 0, 0, "", False, 0, New Date(2024, 6, 1), 6, 0, 0, 0, 0, 0, 0, 0, 0, 10D, "PZ", 1D, dProvv))
         Assert.Equal(1D, dProvv)
         ' prima della validita'

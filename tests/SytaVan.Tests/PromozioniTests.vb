@@ -166,7 +166,7 @@ Public Class PromozioniTests
     End Class
 #End Region
 
-#Region "16. Caricamento, contratti e compatibilita'"
+#Region "Caricamento, contratti e compatibilita'"
     <Fact>
     Public Sub CaricaPromozioni_TessereUniteFiltrateEPromoDelCliente()
         Promo(10, "P", "Sconto marzo")
@@ -347,7 +347,7 @@ Public Class PromozioniTests
     End Sub
 #End Region
 
-#Region "16. Calcolo, omaggi e annullamento"
+#Region "Calcolo, omaggi e annullamento"
     <Fact>
     Public Sub CalcolaPromozioni_ScontoDiRiga_SoloSeSuperaGliScontiDellaRiga()
         Promo(10, "P", "Sconto A", "tb_fltutti", "N", "tb_codart", "A", "tb_sconto", 10D, "tb_scont2", 5D, "tb_flscontsup", "S", "tb_flnosconti", "S")
@@ -630,7 +630,7 @@ Public Class PromozioniTests
     End Sub
 #End Region
 
-#Region "17. IVA e nome file"
+#Region "IVA e nome file"
     <Fact>
     Public Sub AliquotaAggiungiScorporaIva_ArrotondamentiCacheECodiceSconosciuto()
         Dim oMenu As CLELBMENU = NuovoMenu(DITTA)
