@@ -153,7 +153,7 @@ Public Class CLD__BASE
         Try
             ' la sezione OPZIONIUT e' dell'operatore corrente
             Dim oValore As Object = LeggiValore("SELECT im_valore FROM impostazioni WHERE codditt = $1 AND im_programma = $2 AND im_sezione = $3 AND im_sottosez = $4 AND im_chiave = $5 AND im_utente = $6",
-                                                NTSCStr(strDitta), strProgramma, strSezione, strSottosez, strChiave, IIf(strSezione = "OPZIONIUT", NTSCStr(oApp.User.Nome), "").ToString)
+                                                NTSCStr(strDitta), strProgramma, strSezione, strSottosez, strChiave, If(strSezione = "OPZIONIUT", NTSCStr(oApp.User.Nome), ""))
             If oValore Is Nothing Then Return strDefault
             Return NTSCStr(oValore)
         Catch ex As Exception
