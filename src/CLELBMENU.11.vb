@@ -217,7 +217,7 @@ Partial Public Class CLELBMENU
 						' A delivery destination replaces the name, address and place, while the
 						' tax code stays from the registry.
 						If NTSCInt(.Item("sc_coddest")) > 0 Then
-							If (.Item("sc_tippaga").ToString = "1" Or .Item("sc_tippaga").ToString = "2") And .Item("sc_darave").ToString = "D" Then
+							If (.Item("sc_tippaga").ToString = "1" Or .Item("sc_tippaga").ToString = "2") And .Item("sc_darave").ToString = "D" And NTSCInt(.Item("sc_controp")) <> 0 Then
 								oCldComm.ValCodiceDb(.Item("sc_coddest").ToString, strDitta, "DESTDIV", "N", "", dttDestdiv, .Item("sc_controp").ToString, "", "")
 							Else
 								oCldComm.ValCodiceDb(.Item("sc_coddest").ToString, strDitta, "DESTDIV", "N", "", dttDestdiv, .Item("sc_conto").ToString, "", "")
@@ -335,15 +335,15 @@ Partial Public Class CLELBMENU
 			writer.Flush()
 			writer.Close()
 
-			' strEstensione is reused here as the copy folder. A doubled backslash from a folder
-			' ending in "\" is collapsed. The copy overwrites, and any failure is ignored, which
-			' leaves strNomeFile without the copy note.
+			' strEstensione is reused here as the copy folder. A folder ending in "\" loses that
+			' backslash before the join, so a "\\server" share keeps its own. The copy overwrites,
+			' and any failure is ignored, which leaves strNomeFile without the copy note.
 			strEstensione = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBICopiaIn", "", " ", "").Trim
 			If strEstensione <> "" Then
 				Try
-					File.Copy(strNomeFile, (strEstensione & "\" & strNomeFileAbi).Replace("\\", "\"), True)
+					File.Copy(strNomeFile, strEstensione.TrimEnd("\"c) & "\" & strNomeFileAbi, True)
 					' From here strNomeFile holds display text with a line break, not only a path.
-					strNomeFile &= vbCrLf & "e copiato in " & (strEstensione & "\" & strNomeFileAbi).Replace("\\", "\")
+					strNomeFile &= vbCrLf & "e copiato in " & strEstensione.TrimEnd("\"c) & "\" & strNomeFileAbi
 				Catch ex As Exception
 				End Try
 			End If

@@ -394,8 +394,8 @@ Partial Public Class CLELBMENU
         ' Copy errors are ignored and the method still returns True. After a successful copy,
         ' strNomeFile also carries the message text, so it is no longer a bare path.
         Try
-          System.IO.File.Copy(strNomeFile, (strExt & "\" & strFileName).Replace("\\", "\"), True)
-          strNomeFile &= vbCrLf & "e copiato in " & (strExt & "\" & strFileName).Replace("\\", "\")
+          System.IO.File.Copy(strNomeFile, strExt.TrimEnd("\"c) & "\" & strFileName, True)
+          strNomeFile &= vbCrLf & "e copiato in " & strExt.TrimEnd("\"c) & "\" & strFileName
         Catch ex As Exception
           ' Solo warning....
         End Try

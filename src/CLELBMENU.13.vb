@@ -648,8 +648,8 @@ Partial Public Class CLELBMENU
                 If strNomeFileBigliett <> "" Then
                     Try
                         ' effettuo la copia del file attuale
-                        System.IO.File.Copy(strPathBig, (strNomeFileBigliett + "\" + strPathFileXml).Replace("\\", "\"), True)
-                        strPathBig = strPathBig & vbCrLf & "e copiato in " & (strNomeFileBigliett + "\" + strPathFileXml).Replace("\\", "\")
+                        System.IO.File.Copy(strPathBig, strNomeFileBigliett.TrimEnd("\"c) + "\" + strPathFileXml, True)
+                        strPathBig = strPathBig & vbCrLf & "e copiato in " & strNomeFileBigliett.TrimEnd("\"c) + "\" + strPathFileXml
                     Catch exCprFileBigC As Exception
                     End Try
                 End If

@@ -341,8 +341,8 @@ Partial Public Class CLELBMENU
 
          If Not strExtFile = "" Then
             Try
-               File.Copy(strNomeFile, (strExtFile & "\" & strFile).Replace("\\", "\"), True)
-               strNomeFile &= ControlChars.NewLine & "e copiato in " & (strExtFile & "\" & strFile).Replace("\\", "\")
+               File.Copy(strNomeFile, strExtFile.TrimEnd("\"c) & "\" & strFile, True)
+               strNomeFile &= ControlChars.NewLine & "e copiato in " & strExtFile.TrimEnd("\"c) & "\" & strFile
             Catch ex As Exception
 
             End Try

@@ -137,6 +137,13 @@ Partial Public Class CLELBMENU
                 Return False
             End If
 
+            ' The header declares one message type, so B2B and CORE items can't share a file.
+            If datScadDist.Select("sc_tiporid = 'C'").Length > 0 And datScadDist.Select("sc_tiporid <> 'C'").Length > 0 Then
+                strErr &= vbCrLf & oApp.Tr(Me, 130198371471376787, "Tra le scadenze selezionate sono presenti sia RID B2B che CORE: generare distinte separate")
+
+                Return False
+            End If
+
             'Controlli su L'IBAN NS. BANCA : 
             If NTSCStr(datBankPresCbi.Rows(0).Item("tb_prefiban")) = "" Then
                 strErr &= vbCrLf & oApp.Tr(Me, 130198383208670678, "Non è indicato il 'prefisso IBAN' nel cod. ns. banca |" & datBankPresCbi.Rows(0).Item("tb_codbanc").ToString & "|")
@@ -241,8 +248,7 @@ Partial Public Class CLELBMENU
             sOut.Append("<CBIBdySDDReq xsi:schemaLocation=""urn:CBI:xsd:CBIBdySDDReq.00.01.00 CBIBdySDDReq.00.01.00.xsd "" xmlns=""urn:CBI:xsd:CBIBdySDDReq.00.01.00"" xmlns:BODY=""urn:CBI:xsd:CBIBdySDDReq.00.01.00"" xmlns:RLM=""urn:CBI:xsd:CBISDDReqLogMsg.00.01.00"" xmlns:SGNT=""urn:CBI:xsd:CBISgnInf.001.04"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">" & vbCrLf)
             'Apre struttura XML header
             sOut.Append("<BODY:PhyMsgInf>" & vbCrLf)
-            ' The message type code comes from the first sorted item only. When both types are
-            ' present, the header carries "B".
+            ' The message type code comes from the first item: all items share it.
             sOut.Append("<BODY:PhyMsgTpCd>INC-SDD" & NTSCStr(arrScade(0).Item("sc_tiporid")).ToUpper & "-01</BODY:PhyMsgTpCd>" & vbCrLf)
             sOut.Append("<BODY:NbOfLogMsg>1</BODY:NbOfLogMsg>" & vbCrLf)
             sOut.Append("</BODY:PhyMsgInf>" & vbCrLf)
@@ -697,8 +703,8 @@ Partial Public Class CLELBMENU
             ' strNomeFile gets the "copiato in" note only when the copy succeeds.
             If strEstensFileAbi <> "" Then
                 Try
-                    File.Copy(strNomeFile, (strEstensFileAbi & "\" & strNomeFileAbi).Replace("\\", "\"), True)
-                    strNomeFile &= vbCrLf & "e copiato in " & (strEstensFileAbi & "\" & strNomeFileAbi).Replace("\\", "\")
+                    File.Copy(strNomeFile, strEstensFileAbi.TrimEnd("\"c) & "\" & strNomeFileAbi, True)
+                    strNomeFile &= vbCrLf & "e copiato in " & strEstensFileAbi.TrimEnd("\"c) & "\" & strNomeFileAbi
                 Catch exc As Exception
                     'Lasciare proseguire
                 End Try

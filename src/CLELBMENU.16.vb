@@ -390,16 +390,16 @@ Partial Public Class CLELBMENU
 
             'Aggiunta opzione per la copia del file destinato al commercialista..
             strEstensione113 = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBICopiaIn", "", " ", "").Trim
-            ' strEstensione113 now holds the copy folder, and an empty value means no copy.
-            ' Doubled backslashes are collapsed, and an existing copy is overwritten.
+            ' strEstensione113 now holds the copy folder, and an empty value means no copy. Its
+            ' trailing backslash is dropped before the join, and an existing copy is overwritten.
             If strEstensione113 <> "" Then
                 ' A failed copy is ignored: the main file exists and True is still returned,
                 ' without the extra line.
                 Try
-                    File.Copy(strNomeFile, (strEstensione113 & "\" & m_nomeFileTmp).Replace("\\", "\"), True)
+                    File.Copy(strNomeFile, strEstensione113.TrimEnd("\"c) & "\" & m_nomeFileTmp, True)
                     ' strNomeFile gains a second line for display. The path is only its first
                     ' line.
-                    strNomeFile &= vbCrLf & "e copiato in " & (strEstensione113 & "\" & m_nomeFileTmp).Replace("\\", "\")
+                    strNomeFile &= vbCrLf & "e copiato in " & strEstensione113.TrimEnd("\"c) & "\" & m_nomeFileTmp
                 Catch ex As Exception
                 End Try
             End If

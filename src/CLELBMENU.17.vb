@@ -391,15 +391,15 @@ Partial Public Class CLELBMENU
             sw.Flush()
             sw.Close()
 
-            ' strEstBon is reused here for the copy folder. A doubled backslash from the join is
-            ' collapsed to one.
+            ' strEstBon is reused here for the copy folder. Its trailing backslash is dropped before
+            ' the join, so a "\\server" share keeps its own.
             strEstBon = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBICopiaIn", "", " ", "").Trim
             If strEstBon <> "" Then
                 Try
-                    File.Copy(strNomeFile, (strEstBon & "\" & strRecvalda).Replace("\\", "\"), True)
+                    File.Copy(strNomeFile, strEstBon.TrimEnd("\"c) & "\" & strRecvalda, True)
                     ' strNomeFile gains a line break and a note only when the copy succeeds. A
                     ' failed copy is ignored and the method still returns True.
-                    strNomeFile &= vbCrLf & "e copiato in " & (strEstBon & "\" & strRecvalda).Replace("\\", "\")
+                    strNomeFile &= vbCrLf & "e copiato in " & strEstBon.TrimEnd("\"c) & "\" & strRecvalda
                 Catch e As Exception
                 End Try
             End If

@@ -107,11 +107,11 @@ Partial Public Class CLELBMENU
                 Dim strPercorsoFile1 As String = ""
                 Dim strNomeFile As String = ""
                 Dim temp As String
-                ' The prefix match ignores case. The +2 skips the folder and the separator that
-                ' follows it. Example: folder "C:\Doc" and path "C:\Doc\a\b\f.pdf" give temp
-                ' "a\b\f.pdf". A path outside the folder is stored whole as the name, with an
-                ' empty subfolder.
-                If LCase(Mid(strPercorsoFile, 1, Len(strCartella))) = LCase(strCartella) Then
+                ' The prefix match, folder and separator, ignores case. The +2 skips both.
+                ' Example: folder "C:\Doc" and path "C:\Doc\a\b\f.pdf" give temp "a\b\f.pdf". A
+                ' path outside the folder, "C:\Doc2\f.pdf" too, is stored whole as the name, with
+                ' an empty subfolder.
+                If LCase(Mid(strPercorsoFile, 1, Len(strCartella) + 1)) = LCase(strCartella & "\") Then
                     temp = Mid(strPercorsoFile, Len(strCartella) + 2)
                     If InStr(1, temp, "\", CompareMethod.Binary) <> 0 Then
                         ' Everything after the last backslash is the file name. In the example

@@ -333,8 +333,9 @@ Partial Public Class CLELBMENU
                             ' mm_unmis are sent; otherwise the quantity and mm_ump. For example, 3
                             ' packs of 36 send 3 and then 36. The location comes from the row when
                             ' ar_gesubic is S, otherwise from the article.
-                            strComando = "2|" & strDitta & "|" & strTipork & "|" & nAnno & "|" & strSerie & "|" & lNumdoc & "|" & myRow.Item("mm_riga") & "|0|" & NTSCStr(myRow.Item("mm_codart")) & "|" & IIf(NTSCDec(myRow.Item("mm_colli")) <> 0, NTSCStr(myRow.Item("mm_unmis")), NTSCStr(myRow.Item("mm_ump"))).ToString & "|" & NTSCStr(myRow.Item("mm_descr")) & "|" & IIf(NTSCDec(myRow.Item("mm_colli")) <> 0, CStr(myRow.Item("mm_colli")), CStr(myRow.Item("mm_quant"))).ToString & "|" & myRow.Item("mm_quant") & "|" & strBarcode & "|" & NTSCStr(myRow.Item("mm_stasino")) & "|0|0|" & myRow.Item("mm_lotto") & "|" & NTSCStr(myRow.Item("mm_desint")) & "|" & NTSCStr(myRow.Item("mm_ump")) & "|" & NTSCStr(myRow.Item("mm_note")) & "|" & myRow.Item("mm_fase") & "|" & NTSCStr(IIf(myRow.Item("ar_gesubic").ToString = "S", myRow.Item("mm_ubicaz"), myRow.Item("ar_ubicaz"))) & "|" & NTSCStr(myRow("ar_gestmatr")) & "|" & NTSCStr(myRow("ar_geslotti")) & "|" & nRigaFile & "||" & NTSCStr(myRow("ar_unmis2")) & "|" & myRow("ar_conver") & "|" & NTSCStr(myRow("ar_confez2")) & "|" & myRow("ar_qtacon2") & "||" & strLMS & "|" & myRow("ar_gesubic") & "|" & myRow("mm_commeca")
+                            strComando = "2|" & strDitta & "|" & strTipork & "|" & nAnno & "|" & strSerie & "|" & lNumdoc & "|" & myRow.Item("mm_riga") & "|0|" & NTSCStr(myRow.Item("mm_codart")) & "|" & IIf(NTSCDec(myRow.Item("mm_colli")) <> 0, NTSCStr(myRow.Item("mm_unmis")), NTSCStr(myRow.Item("mm_ump"))).ToString & "|" & NTSCStr(myRow.Item("mm_descr")) & "|" & IIf(NTSCDec(myRow.Item("mm_colli")) <> 0, CStr(myRow.Item("mm_colli")), CStr(myRow.Item("mm_quant"))).ToString & "|" & myRow.Item("mm_quant") & "|" & strBarcode & "|" & NTSCStr(myRow.Item("mm_stasino")) & "|0|0|" & myRow.Item("mm_lotto") & "|" & NTSCStr(myRow.Item("mm_desint")) & "|" & NTSCStr(myRow.Item("mm_ump")) & "|" & Replace(NTSCStr(myRow.Item("mm_note")), vbCrLf, " ") & "|" & myRow.Item("mm_fase") & "|" & NTSCStr(IIf(myRow.Item("ar_gesubic").ToString = "S", myRow.Item("mm_ubicaz"), myRow.Item("ar_ubicaz"))) & "|" & NTSCStr(myRow("ar_gestmatr")) & "|" & NTSCStr(myRow("ar_geslotti")) & "|" & nRigaFile & "||" & NTSCStr(myRow("ar_unmis2")) & "|" & myRow("ar_conver") & "|" & NTSCStr(myRow("ar_confez2")) & "|" & myRow("ar_qtacon2") & "||" & strLMS & "|" & myRow("ar_gesubic") & "|" & myRow("mm_commeca")
                             swPick.WriteLine(strComando)
+                            nRigaFile = nRigaFile + 1
                         Else
                             tbMovPic.Rows.Add()
                             With tbMovPic.Rows(tbMovPic.Rows.Count - 1)
@@ -392,8 +393,9 @@ Partial Public Class CLELBMENU
                                 ' Each serial becomes one record, with its mma_quant in both
                                 ' quantity fields and its serial in the field left empty for rows
                                 ' without serials.
-                                strComando = "2|" & strDitta & "|" & strTipork & "|" & nAnno & "|" & strSerie & "|" & lNumdoc & "|" & myRow.Item("mm_riga") & "|" & nSub & "|" & NTSCStr(myRow.Item("mm_codart")) & "|" & NTSCStr(myRow.Item("mm_ump")) & "|" & NTSCStr(myRow.Item("mm_descr")) & "|" & myRow2.Item("mma_quant") & "|" & myRow2.Item("mma_quant") & "|" & strBarcode & "|" & NTSCStr(myRow.Item("mm_stasino")) & "|0|0|" & myRow.Item("mm_lotto") & "|" & NTSCStr(myRow.Item("mm_desint")) & "|" & NTSCStr(myRow.Item("mm_ump")) & "|" & NTSCStr(myRow.Item("mm_note")) & "|" & myRow.Item("mm_fase") & "|" & NTSCStr(IIf(myRow.Item("ar_gesubic").ToString = "S", myRow.Item("mm_ubicaz"), myRow.Item("ar_ubicaz"))) & "|" & NTSCStr(myRow("ar_gestmatr")) & "|" & NTSCStr(myRow("ar_geslotti")) & "|" & nRigaFile & "||" & NTSCStr(myRow("ar_unmis2")) & "|" & myRow("ar_conver") & "|" & NTSCStr(myRow("ar_confez2")) & "|" & myRow("ar_qtacon2") & "|" & NTSCStr(myRow2("mma_matric")) & "|" & strLMS & "|" & myRow("ar_gesubic") & "|" & myRow("mm_commeca")
+                                strComando = "2|" & strDitta & "|" & strTipork & "|" & nAnno & "|" & strSerie & "|" & lNumdoc & "|" & myRow.Item("mm_riga") & "|" & nSub & "|" & NTSCStr(myRow.Item("mm_codart")) & "|" & NTSCStr(myRow.Item("mm_ump")) & "|" & NTSCStr(myRow.Item("mm_descr")) & "|" & myRow2.Item("mma_quant") & "|" & myRow2.Item("mma_quant") & "|" & strBarcode & "|" & NTSCStr(myRow.Item("mm_stasino")) & "|0|0|" & myRow.Item("mm_lotto") & "|" & NTSCStr(myRow.Item("mm_desint")) & "|" & NTSCStr(myRow.Item("mm_ump")) & "|" & Replace(NTSCStr(myRow.Item("mm_note")), vbCrLf, " ") & "|" & myRow.Item("mm_fase") & "|" & NTSCStr(IIf(myRow.Item("ar_gesubic").ToString = "S", myRow.Item("mm_ubicaz"), myRow.Item("ar_ubicaz"))) & "|" & NTSCStr(myRow("ar_gestmatr")) & "|" & NTSCStr(myRow("ar_geslotti")) & "|" & nRigaFile & "||" & NTSCStr(myRow("ar_unmis2")) & "|" & myRow("ar_conver") & "|" & NTSCStr(myRow("ar_confez2")) & "|" & myRow("ar_qtacon2") & "|" & NTSCStr(myRow2("mma_matric")) & "|" & strLMS & "|" & myRow("ar_gesubic") & "|" & myRow("mm_commeca")
                                 swPick.WriteLine(strComando)
+                                nRigaFile = nRigaFile + 1
                             Else
                                 tbMovPic.Rows.Add()
                                 With tbMovPic.Rows(tbMovPic.Rows.Count - 1)
@@ -481,8 +483,9 @@ Partial Public Class CLELBMENU
                 ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         Finally
-            ' The working tables are emptied on every exit path, including early returns and
-            ' errors.
+            ' The working tables are emptied and the file closed on every exit path, including
+            ' early returns and errors.
+            If swPick IsNot Nothing Then swPick.Close()
             tbNota.Clear()
             tbRighe.Clear()
             tbTmp.Clear()

@@ -59,6 +59,7 @@ Partial Public Class CLELBMENU
 			End If
 			
 		Finally
+			If Writer IsNot Nothing Then Writer.Close()
 			dtbBarcode.Clear()
 		End Try
 		
@@ -433,7 +434,7 @@ Partial Public Class CLELBMENU
 				oCldComm.ValCodiceDb(strApp5, strDitta, "SUBCOMM", "S", strValRet, orCodart, lProgr.ToString, "", "")
 				If orCodart.Rows.Count > 0 Then
 					orCodart.Clear()
-					strError = oApp.Tr(Me, lProgr, "La sottocommessa '|" & strApp5 & "|' è già presente in archivio.")
+					strError = oApp.Tr(Me, 128552414998292501, "La sottocommessa '|" & strApp5 & "|' è già presente in archivio.")
 					
 					strDescrOut = strApp3
 					strRetSubcommeca = strApp5

@@ -233,13 +233,12 @@ Partial Public Class CLELBMENU
             ' every later lookup and insert.
             If Not oCldComm.SelezionaNuovoPrezzo(strDitta, strCodart, nCodvalu, _
                                         strDtinvigore, nListino, nCodlavo, strTipoArrot, nFase, dtListini) Then
-                ' With bSilent True (the default), a missing base list does not stop the run.
-                ' Price, per-quantity and note stay 0 or empty, and the follow-on lists are still
-                ' computed from them.
+                ' A missing base list stops the run, with no follow-on list written. With bSilent
+                ' True (the default) no message is raised.
                 If Not bSilent Then
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129231639595958580, "Non trovato listino di partenza.")))
-                    Return False
                 End If
+                Return False
             Else
                 ldPrzLst = CLN__STD.NTSCDec(dtListini.Rows(0).Item("lc_prezzo"))
                 ldPerqta = CLN__STD.NTSCDec(dtListini.Rows(0).Item("lc_perqta"))

@@ -257,7 +257,8 @@ Partial Public Class CLELBMENU
             ' Commits the deletions so deleted rows disappear from Rows before the table is
             ' returned.
             dttPromo.AcceptChanges()
-            If lCausalePromoPiede > 0 Then
+            ' With no footer reason (0) the footer promotions loaded are listed as not applied.
+            If lCausalePromoPiede >= 0 Then
                 If dttPromo.Columns.Count > 2 Then
                     Dim cnd() As DataRow = dttPromo.Select("tb_tipopr IN ('T','U')")
                     If cnd.Length > 0 Then

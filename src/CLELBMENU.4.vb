@@ -327,6 +327,7 @@ Partial Public Class CLELBMENU
                             oTestata.dImponibciva(i) = aImpCalci(i)
                         Next i
                         bOk = Calcola2(strDitta)
+                        If Not bOk Then Return False
 
                     Else
                         ' With no stamp duty, the currency amount is cleared so a stale value does

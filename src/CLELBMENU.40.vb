@@ -264,7 +264,7 @@ Partial Public Class CLELBMENU
                         strSelect &= " AND ec_codcfam = " & CStrSQL(.Item("tb_codcfam"))
 
                         'Tolgo il primo and e unisco il filtro al resto della select
-                        strSelect = strSelect.Substring(5)
+                        If strSelect <> "" Then strSelect = strSelect.Substring(5)
 
                     End If
                 End If

@@ -300,7 +300,7 @@ Partial Public Class CLELBMENU
                                                         "AND ec_tiporiga = 'O' " & _
                                                         "AND ec_codrepr1out = " & NTSCInt(dtrAppoggio("tb_codrepr")))
 
-                If drOmaggi.Length > 0 Then : nNumArtAvalPromoOutCorrente = NTSCDec(drOmaggi(0)("ec_quant")) : End If
+                For Each dtrRigaOmg As DataRow In drOmaggi : nNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
 
                 If oPromozioni.dttOmaggi.Rows.Count = 0 Then
 
@@ -371,7 +371,7 @@ Partial Public Class CLELBMENU
 
                             ' The already-given quantity is summed over all list articles and then
                             ' compared with each article's own quantity.
-                            If drOmaggi.Length > 0 Then : nNumArtAvalPromoOutCorrente += NTSCDec(drOmaggi(0)("ec_quant")) : End If
+                            For Each dtrRigaOmg As DataRow In drOmaggi : nNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
 
                         Next
 
@@ -401,7 +401,7 @@ Partial Public Class CLELBMENU
                                     "AND ec_tiporiga = 'O' " & _
                                     "AND ec_codrepr1out = " & NTSCInt(dtrAppoggio("tb_codrepr")))
 
-                            If drOmaggi.Length > 0 Then : nNumArtAvalPromoOutCorrente += NTSCDec(drOmaggi(0)("ec_quant")) : End If
+                            For Each dtrRigaOmg As DataRow In drOmaggi : nNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
 
                         Next
 

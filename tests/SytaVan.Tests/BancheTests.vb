@@ -371,6 +371,13 @@ Public Class BancheTests
         Assert.Equal("DE02120300000000202051".PadRight(34) & Space(11), Col(r(9), 61, 105))
         Assert.Equal("EMI", Col(r(12), 17, 19))
         Assert.Equal("0000002" & Space(12) & "000000000014234,50" & "0000014", Col(r(13), 46, 89))
+
+        ' copia in una cartella di rete "\\server\..." (qui un nome nella cartella del test): le sue due barre restano
+        Dim strCopia As String = strCartella & "\\srv\bon\"
+        oDb.Esegui("INSERT INTO impostazioni VALUES ('PROVA', 'OPZIONI', '.', '.', 'FileABICBICopiaIn', $1)", strCopia)
+        Assert.True(Menu().GenBonifEst("PROVA", "op", DATA_DIST, "", strFile, "P", "3", 2024, 42, " ", False, strCartella, strErr))
+        Assert.EndsWith("e copiato in " & strCopia & "Bone0042.asc", strFile)
+        Assert.True(File.Exists(strCopia & "Bone0042.asc"))
     End Sub
 #End Region
 
@@ -502,6 +509,12 @@ Public Class BancheTests
         strErr = ""
         Assert.False(oMenu.GenRidSepa("PROVA", "op", DATA_DIST, strFile, "A", "1", 2024, 42, " ", False, True, False, False, False, strCartella, strErr))
         Assert.Contains("'Tipo RID' = 'NO RID'", strErr)
+        ' SDD con scadenze CORE e B2B insieme: un file ha un solo tipo
+        oDb.Esegui("UPDATE scaden SET sc_tiporid = 'C'")
+        Scadenza(100, 2, New Date(2024, 3, 31), 10D, "1", "sc_tiporid", "B")
+        strErr = ""
+        Assert.False(oMenu.GenRidSepa("PROVA", "op", DATA_DIST, strFile, "A", "1", 2024, 42, " ", False, True, False, False, False, strCartella, strErr))
+        Assert.Contains("sia RID B2B che CORE", strErr)
         Assert.Empty(Directory.GetFiles(strCartella))
     End Sub
 

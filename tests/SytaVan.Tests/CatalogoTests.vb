@@ -99,6 +99,9 @@ Public Class CatalogoTests
         Assert.Equal("ZOOMTABVALU", oMenu.TrovaNomeZoomHlvl("CAMBI.WX_CODVALU"))
         Assert.Equal("ZOOMTABVALU", oMenu.TrovaNomeZoomHlvl("PRINOT.PN_CODVALU"))
         Assert.Equal("ZOOMHLVL", oMenu.TrovaNomeZoomHlvl("ARTICO.AR_NONESISTE"))
+        ' i nomi elencati vincono sui frammenti: il conto del cliente/fornitore, un altro CONTO al fornitore
+        Assert.Equal("ZOOMANAGRAC", oMenu.TrovaNomeZoomHlvl("ANAGRA.AN_CONTO"))
+        Assert.Equal("ZOOMANAGRAF", oMenu.TrovaNomeZoomHlvl("XYZ.XY_CONTO"))
     End Sub
 
 End Class

@@ -104,17 +104,19 @@ Public Class PickingTests
         SeminaAnagrafiche()
         SeminaDocumento(15)
         oDb.Esegui("INSERT INTO tabnuma VALUES ('PROVA', 'PK', ' ', 0, 41)")
+        oDb.Esegui("UPDATE movmag SET mm_note = $1 WHERE mm_riga = 2", "Due" & vbCrLf & "pezzi")
         Dim oMenu As CLELBMENU = NuovoMenuPicking()
         Dim lIdpick As Integer = 0
 
         Assert.True(oMenu.CreaPicking("", "PROVA", "W", 2026, "A", 15, lIdpick))
 
+        ' la nota a capo resta nel suo record; ogni record di riga ha il suo numero di riga del file
         Assert.Equal(42, lIdpick)
         Assert.Equal(New String() {
             "1|PROVA|42|1001|2|Magazzino Rossi|Reparto B|Via Po 5|10100|Torino|TO|W|2026|A|15|300326|0|RIF1|3|Scatole|4|12,500000|11,000000|Fragile Alto|N|-1|mario|Corriere Veloce",
             RIGA_VITE,
-            "2|PROVA|W|2026|A|15|2|0|PC|PZ|Computer|1,000000|1,000000|900|S|0|0|0||PZ||0|B2|S|N|1|| |0,000000| |0,000000|SN1|S|N|0",
-            "2|PROVA|W|2026|A|15|2|1|PC|PZ|Computer|1,000000|1,000000|900|S|0|0|0||PZ||0|B2|S|N|1|| |0,000000| |0,000000|SN2|S|N|0",
+            "2|PROVA|W|2026|A|15|2|0|PC|PZ|Computer|1,000000|1,000000|900|S|0|0|0||PZ|Due pezzi|0|B2|S|N|2|| |0,000000| |0,000000|SN1|S|N|0",
+            "2|PROVA|W|2026|A|15|2|1|PC|PZ|Computer|1,000000|1,000000|900|S|0|0|0||PZ|Due pezzi|0|B2|S|N|3|| |0,000000| |0,000000|SN2|S|N|0",
             "3|PROVA|900|PC|0|CT|1,500000",
             "3|PROVA|A-PZ|VITE|0|PZ|1,000000",
             "3|PROVA|B-CF|VITE|0|CF|12,000000"}, File.ReadAllLines(strTmp & "pik/PIK000000042.PIK"))
@@ -184,6 +186,10 @@ Public Class PickingTests
 
         Assert.False(oMenu.CreaPicking("", "PROVA", "W", 2026, "A", 15, 0))
         Assert.False(oMenu.CreaPicking("", "PROVA", "W", 2026, "A", 99, 0))
+        ' file: il documento mancante lascia il file vuoto, ma chiuso
+        Opzione("PROVA", "OPZIONI", ".", "UsaNuovoPicking", "N")
+        Assert.False(oMenu.CreaPicking("", "PROVA", "W", 2026, "A", 99, 0))
+        File.Open(Directory.GetFiles(strTmp & "pik/").Single, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
 
         Assert.Equal(0, Conta("SELECT count(*) FROM testpic"))
         Assert.Equal(0, Conta("SELECT count(*) FROM movpic"))

@@ -52,6 +52,21 @@ Public Class PrezziTests
         oCond.Input.strUmp = "PZ"
         Return oCond
     End Function
+
+    ' classe personalizzata del chiamante: risponde alla CercaPrezzo con bNoPrelist
+    Public Class PrezzoPersonalizzato
+        Public Function CercaPrezzo(ByVal strDitta As String, ByVal strCodart As String, ByVal nCodlavo As Integer, ByVal lConto As Integer, ByVal nListino As Integer,
+                                    ByVal strUnmisin As String, ByVal nFase As Integer, ByVal strTipoval As String, ByVal bConspromo As Boolean, ByVal nCodpromoin As Integer,
+                                    ByVal lLottoin As Integer, ByVal dtDatdoc As Date, ByVal nCodvalu As Integer, ByVal dQuant As Decimal, ByRef dPrezzo As Decimal,
+                                    ByRef dPrelist As Decimal, ByRef nCodpromo As Integer, ByRef lProgr As Integer, ByRef strPrzNet As String, ByRef strTipoOut As String,
+                                    ByRef nPerqta As Integer, ByRef dDaQuant As Decimal, ByRef dAquant As Decimal, ByRef dPerqta As Decimal, ByRef strUnmisout As String,
+                                    ByRef strTipovalout As String, ByRef strCodCas As String, ByRef strErr As String, ByRef dtDatAggOut As Date, ByRef dtAData As Date,
+                                    ByVal bNoPrelist As Boolean) As Boolean
+            If strCodart <> "A1" Then Return False
+            dPrezzo = dQuant * 2 : lProgr = 9 : strUnmisout = strUnmisin : dtDatAggOut = dtDatdoc : dtAData = dtDatdoc.AddDays(30)
+            Return True
+        End Function
+    End Class
 #End Region
 
 #Region "Listini"
@@ -101,6 +116,20 @@ Public Class PrezziTests
         Dim dPrezzo As Decimal
         Assert.True(Prezzo(oMenu, "DEF01", New Date(2024, 6, 1), 1D, dPrezzo))
         Assert.Equal(250D, dPrezzo)
+    End Sub
+
+    <Fact>
+    Public Sub CercaPrezzo_ClassePersonalizzata_RendeIRisultatiAlPostoGiusto()
+        Dim oMenu As CLELBMENU = NuovoMenu()
+        oMenu.CustomClass = New PrezzoPersonalizzato
+        Dim dPrezzo, dPrelist, dDaQuant, dAquant, dPerqta As Decimal
+        Dim nCodpromo, lProgr, nPerqta As Integer
+        Dim strPrzNet As String = "", strTipoOut As String = "", strUnmisout As String = "", strTipovalout As String = "", strCodCas As String = "", strErr As String = ""
+        Dim dtDatAgg, dtAData As Date
+
+        Assert.True(oMenu.CercaPrezzo("PROVA", "A1", 0, 0, 1, "PZ", 0, "", False, 0, 0, New Date(2024, 6, 1), 0, 3D, dPrezzo, dPrelist, nCodpromo, lProgr,
+                                      strPrzNet, strTipoOut, nPerqta, dDaQuant, dAquant, dPerqta, strUnmisout, strTipovalout, strCodCas, strErr, dtDatAgg, dtAData, True))
+        Assert.Equal((6D, 9, "PZ", New Date(2024, 6, 1), New Date(2024, 7, 1)), (dPrezzo, lProgr, strUnmisout, dtDatAgg, dtAData))
     End Sub
 
     <Fact>

@@ -189,7 +189,9 @@ Public Class PromozioniTests
         ' 11 viene da tutte e due le tessere: resta quella della prima; 13 scaduta, 14 fuori orario
         Assert.Equal({10, 11, 12, 15}, Codici(dttPromo))
         Assert.Equal({1, 1, 2, 0}, dttPromo.Rows.Cast(Of DataRow).Select(Function(r) CInt(r!xx_contratto)).ToArray)
-        Assert.Equal(New String() {"|La promozione 10 - 'Sconto marzo' derivata da un premio non sarà valutata, in quanto è già presente tra le promozione attive"}, oEventi.ToArray)
+        ' senza causale di piede (0) la promozione di piede 11 e' segnalata come non applicata
+        Assert.Equal(New String() {"|La promozione 10 - 'Sconto marzo' derivata da un premio non sarà valutata, in quanto è già presente tra le promozione attive",
+                                   "|Le promozioni: " & vbCrLf & "Sconto piede" & vbCrLf & "Non saranno applicate in quanto non è stata indicata la causale di magazzino per le promozioni di piede nella Personalizzazione GPV"}, oEventi.ToArray)
         Assert.Equal(0, dsOmaggi.Tables.Count)
         Assert.True(dttPromo.Columns.Contains("backcolor_row"))
 
@@ -392,6 +394,35 @@ Public Class PromozioniTests
         Assert.Equal(28D, CDec(RigaDi(oPromo, 10)!ec_scontp))
         Assert.Equal({10, 11}, {CInt(RigaDi(oPromo, 10)!ec_codrepr1), CInt(RigaDi(oPromo, 10)!ec_codrepr2)})
         Assert.Equal(10D, CDec(RigaDi(oPromo, 20)!ec_scontp))
+    End Sub
+
+    <Fact>
+    Public Sub CalcolaPromozioni_FiltroNonTuttiSenzaCriteri_ValeSuOgniRiga()
+        Promo(10, "P", "Sconto senza criteri", "tb_fltutti", "N", "tb_sconto", 10D)
+        Tessera(1, "Oro", 10)
+        Dim oMenu As CLELBMENU = NuovoMenu(DITTA)
+        Dim oPromo As NTSPromozioni = NuovoDocumento(Carica(oMenu, {1}))
+        Riga(oPromo, 10, "A", 1, 100, 22)
+        Riga(oPromo, 20, "B", 1, 100, 22)
+
+        Assert.True(oMenu.CalcolaPromozioni(oPromo))
+        Assert.Equal({10D, 10D}, {CDec(RigaDi(oPromo, 10)!ec_scontp), CDec(RigaDi(oPromo, 20)!ec_scontp)})
+    End Sub
+
+    <Fact>
+    Public Sub CalcolaPromozioni_PuntiPerValore_IlTettoDiUnaPromozioneNonTogliePuntiAlleAltre()
+        Promo(40, "V", "Punti A", "tb_fltutti", "N", "tb_codart", "A", "tb_valric", 10D, "tb_ptiacc", 1)
+        Promo(41, "V", "Punti doppi B una volta", "tb_fltutti", "N", "tb_codart", "B", "tb_valric", 10D, "tb_ptiacc", 2, "tb_nprdoc", 1)
+        Tessera(1, "Oro", 40, 41)
+        Dim oMenu As CLELBMENU = NuovoMenu(DITTA)
+        Dim oPromo As NTSPromozioni = NuovoDocumento(Carica(oMenu, {1}))
+        Riga(oPromo, 10, "A", 1, 100, 22)
+        Riga(oPromo, 20, "B", 1, 50, 10)
+        Dim oChiamante As New Chiamante(oMenu, oPromo)
+
+        Assert.True(oMenu.CalcolaPromozioni(oPromo))
+        ' A: 122 ivati, 12 punti; B: 55 ivati, 5 x 2 = 10 ma al massimo una volta, 2: in tutto 14
+        Assert.Equal(14, CInt(oPromo.dttEt.Rows(0)!xx_totpunti))
     End Sub
 
     <Fact>

@@ -403,10 +403,12 @@ Public Class StatisticheTests
         Assert.False(oMenu.AggiornaListini("PROVA", "ART1", 0, "01/03/2025", 1, False, 0, "01/03/2025", 1, 0, 0, "", "", False))
         Assert.Equal({"Non trovato listino di partenza."}, lstMsg)
         Assert.Equal("0", Valore("SELECT count(*) FROM listini"))
-        ' silenzioso (default): va avanti da prezzo 0
-        Assert.True(oMenu.AggiornaListini("PROVA", "ART1", 0, "01/03/2025", 1, False, 0, "01/03/2025", 1, 0, 0))
-        Assert.Equal("01/03/2025 31/12/2099 0.00 PZ N", Listino(2))
-        ' tabella ricarichi o articolo inesistenti
+        ' silenzioso (default): si ferma lo stesso, senza messaggio e senza listini a prezzo 0
+        Assert.False(oMenu.AggiornaListini("PROVA", "ART1", 0, "01/03/2025", 1, False, 0, "01/03/2025", 1, 0, 0))
+        Assert.Single(lstMsg)
+        Assert.Equal("0", Valore("SELECT count(*) FROM listini"))
+        ' con il listino di partenza: tabella ricarichi o articolo inesistenti
+        ListinoBase()
         Assert.Throws(Of NTSException)(Function() oMenu.AggiornaListini("PROVA", "ART1", 0, "01/04/2025", 1, False, 0, "01/04/2025", 9, 0, 0))
         Assert.Throws(Of NTSException)(Function() oMenu.AggiornaListini("PROVA", "NONCE", 0, "01/04/2025", 1, False, 0, "01/04/2025", 1, 0, 0))
     End Sub
