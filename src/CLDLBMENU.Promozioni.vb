@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Strato dati delle promozioni (tipi tessera, contratti, limiti d'uso, omaggi, liste articoli)
-''' e dei passi CRM di CLELBMENU.37 (attivita' automatiche, lead fittizio, relazioni tra operatori).
+''' e dei passi CRM di CLELBMENU (attivita' automatiche, lead fittizio, relazioni tra operatori).
 ''' </summary>
 Partial Public Class CLDLBMENU
 

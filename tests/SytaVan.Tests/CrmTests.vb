@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Prelievo lotti, blocchi di accesso, negozi disconnessi, barcode EAN-128, contatti, configurazione posta,
-''' attivita' automatiche del CRM, lead fittizio e relazioni guest/utenti CRM (CLELBMENU.33-37).
+''' attivita' automatiche del CRM, lead fittizio e relazioni guest/utenti CRM.
 ''' </summary>
 Public Class CrmTests
     Inherits TestDb

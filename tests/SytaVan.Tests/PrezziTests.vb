@@ -2,7 +2,7 @@ Imports Npgsql
 
 ''' <summary>
 ''' Prezzi, sconti, provvigioni, unita' di misura, disponibilita', codici articolo e allegati:
-''' i lavori di CLELBMENU.18-21 sul database dei test.
+''' i lavori di CLELBMENU sul database dei test.
 ''' </summary>
 Public Class PrezziTests
     Inherits TestDb

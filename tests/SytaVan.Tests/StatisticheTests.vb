@@ -1,6 +1,5 @@
 ''' <summary>
-''' Scenari e statistiche del datawarehouse, aggiornamento listini da ricarichi, contabilita' analitica duplice, lotti
-''' (CLELBMENU.29 - .32).
+''' Scenari e statistiche del datawarehouse, aggiornamento listini da ricarichi, contabilita' analitica duplice, lotti.
 ''' </summary>
 Public Class StatisticheTests
     Inherits TestDb
