@@ -25,16 +25,12 @@ Partial Public Class CLELBMENU
 		Dim oMemberInfo As System.Reflection.MemberInfo = Nothing
 		Dim oDelegate As [Delegate] = Nothing
 		Try
-			Dim oTypeEntityObject As Type
 			Dim oMethodInfo As System.Reflection.MethodInfo
 			Dim strErr As String = ""
-			Dim oEntity As Object = Nothing
 
-			If NTSIstanziaDll(oApp.ServerDir, oApp.NetDir, "BELBMENU", "BE__SIAL", oEntity, strErr, False, "", "") = False Then
+			If NTSIstanziaDll(oApp.ServerDir, oApp.NetDir, "BELBMENU", "BE__SIAL", oEntityObject, strErr, False, "", "") = False Then
 				Throw New NTSException(oApp.Tr(Me, 128939609643700729, "ERRORE in fase di creazione Entity:" & vbCrLf & "|" & strErr & "|"))
 			End If
-
-			oEntityObject = oEntity
 
 			' GetMethod by name alone finds only public members, so GestisciEventiEntitySial must
 			' stay Public. Its signature must match the event's handler type, or CreateDelegate
@@ -502,7 +498,7 @@ Partial Public Class CLELBMENU
 
 		Dim drRigheDimensioni() As DataRow
 		Dim i As Integer
-		Dim dRigaDwselect As DataRow
+		Dim dtrRigaDwselect As DataRow
 
 		Try
 
@@ -510,15 +506,15 @@ Partial Public Class CLELBMENU
 			' updated. Codes with no match are ignored. If two DWSELECT rows share a code, the
 			' later one wins.
 			For i = 0 To dttDwselect.Rows.Count - 1
-				dRigaDwselect = dttDwselect.Rows(i)
-				drRigheDimensioni = dttTabdime.Select("tb_coddimd = " & NTSCStr(dRigaDwselect.Item("ds_coddimd")))
+				dtrRigaDwselect = dttDwselect.Rows(i)
+				drRigheDimensioni = dttTabdime.Select("tb_coddimd = " & NTSCStr(dtrRigaDwselect.Item("ds_coddimd")))
 				If drRigheDimensioni.Length > 0 Then
-					drRigheDimensioni(0).Item("xx_order") = NTSCStr(dRigaDwselect.Item("ds_order"))
+					drRigheDimensioni(0).Item("xx_order") = NTSCStr(dtrRigaDwselect.Item("ds_order"))
 					drRigheDimensioni(0).Item("xx_selez") = "S"
-					drRigheDimensioni(0).Item("xx_valcombo") = NTSCStr(dRigaDwselect.Item("ds_valcombo"))
-					drRigheDimensioni(0).Item("tb_gruppo") = NTSCStr(dRigaDwselect.Item("ds_gruppo"))
+					drRigheDimensioni(0).Item("xx_valcombo") = NTSCStr(dtrRigaDwselect.Item("ds_valcombo"))
+					drRigheDimensioni(0).Item("tb_gruppo") = NTSCStr(dtrRigaDwselect.Item("ds_gruppo"))
 				End If
-				dRigaDwselect = Nothing
+				dtrRigaDwselect = Nothing
 			Next
 
 			dttTabdime.AcceptChanges()
@@ -540,7 +536,7 @@ Partial Public Class CLELBMENU
 	Public Overridable Function AggiornaTabdimeVisDet(ByRef dttTabdime As DataTable, ByRef dttDwselvis As DataTable) As Boolean
 
 		Dim drRigheDimensioni() As DataRow
-		Dim dRigaTabdime, dRigaDwselvis As DataRow
+		Dim dtrRigaTabdime, dtrRigaDwselvis As DataRow
 		Dim i As Integer
 
 		Try
@@ -548,17 +544,17 @@ Partial Public Class CLELBMENU
 			' With no per-dimension settings, every row takes its default tb_visdim. Otherwise
 			' only matched rows change, and the rest keep their current xx_visdet.
 			If dttDwselvis.Rows.Count = 0 Then
-				For Each dRigaTabdime In dttTabdime.Rows
-					dRigaTabdime.Item("xx_visdet") = dRigaTabdime.Item("tb_visdim")
+				For Each dtrRigaTabdime In dttTabdime.Rows
+					dtrRigaTabdime.Item("xx_visdet") = dtrRigaTabdime.Item("tb_visdim")
 				Next
 			Else
 				For i = 0 To dttDwselvis.Rows.Count - 1
-					dRigaDwselvis = dttDwselvis.Rows(i)
-					drRigheDimensioni = dttTabdime.Select("tb_coddimd = " & NTSCStr(dRigaDwselvis.Item("dsv_coddimd")))
+					dtrRigaDwselvis = dttDwselvis.Rows(i)
+					drRigheDimensioni = dttTabdime.Select("tb_coddimd = " & NTSCStr(dtrRigaDwselvis.Item("dsv_coddimd")))
 					If drRigheDimensioni.Length > 0 Then
-						drRigheDimensioni(0).Item("xx_visdet") = NTSCStr(dRigaDwselvis.Item("dsv_visdet"))
+						drRigheDimensioni(0).Item("xx_visdet") = NTSCStr(dtrRigaDwselvis.Item("dsv_visdet"))
 					End If
-					dRigaDwselvis = Nothing
+					dtrRigaDwselvis = Nothing
 				Next
 			End If
 

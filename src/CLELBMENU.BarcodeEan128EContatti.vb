@@ -306,8 +306,8 @@ Partial Public Class CLELBMENU
 
     Public Overridable Function CollegaOrganizzazioneAContatto(ByVal dtrOrganig As DataRow) As Boolean
         Try
-            Dim dttOgMan As DataTable = Nothing
-            Dim dtrOgMan As DataRow = Nothing
+            Dim dttContatti As DataTable = Nothing
+            Dim dtrContattoMigliore As DataRow = Nothing
             ' nTentativoPrecedente holds the best score found so far.
             Dim nTentativoPrecedente As Integer = 0, nTentativo As Integer, nScartaGeneriche As Integer
             Dim dtr As DataRow
@@ -319,14 +319,14 @@ Partial Public Class CLELBMENU
             End If
 
             ' cerco un contatto con Nome-cognome COME l'organizzazione
-            If Not oCldComm.CercaContattiPerNomeCognomeEsatto(NTSCStr(dtrOrganig("og_descont")), NTSCStr(dtrOrganig("og_descont2")), dttOgMan) Then
+            If Not oCldComm.CercaContattiPerNomeCognomeEsatto(NTSCStr(dtrOrganig("og_descont")), NTSCStr(dtrOrganig("og_descont2")), dttContatti) Then
                 ' When the search fails, nothing is created for this organization.
                 Return False
             End If
 
             ' cerco tra tutti i contatti trovati se ce n'è uno che si collega
             '  e ricerco quello col punteggio massimo su cui poter collegare l'organizz.
-            For Each dtr In dttOgMan.Rows
+            For Each dtr In dttContatti.Rows
                 ' Reset for each candidate so one candidate's score never carries over.
                 nTentativo = 0
                 nScartaGeneriche = 0
@@ -337,16 +337,16 @@ Partial Public Class CLELBMENU
                 If nScartaGeneriche = 0 AndAlso _
                         nTentativo > nTentativoPrecedente AndAlso nTentativo > 2 Then
                     ' evito di collegare le organizzazioni col flag G se non ha una identica corrispondenza
-                    dtrOgMan = dtr
+                    dtrContattoMigliore = dtr
                     nTentativoPrecedente = nTentativo
                 End If
             Next
 
             ' se non ho trovato nessun contatto gli apro un esercente nuovo, altrimenti collego col massimo punteggio
-            If dtrOgMan Is Nothing Then
+            If dtrContattoMigliore Is Nothing Then
                 oCldComm.CreaNuovoContatto(dtrOrganig)
             Else
-                oCldComm.CollegaOrganizzazioneAContatto(dtrOrganig, dtrOgMan)
+                oCldComm.CollegaOrganizzazioneAContatto(dtrOrganig, dtrContattoMigliore)
             End If
             Return True
         Catch ex As Exception

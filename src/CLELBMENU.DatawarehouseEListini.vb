@@ -192,20 +192,20 @@ Partial Public Class CLELBMENU
                                                 , Optional ByVal bSilent As Boolean = True _
                                                 ) As Boolean
 
-        Dim ldPrzLst As Decimal
-        Dim ldPerqta As Decimal
+        Dim dPrzLst As Decimal
+        Dim dPerqta As Decimal
         Dim dPrezzoLst As Decimal
         Dim bEsisteListini As Boolean = False
-        Dim bEsisteListiniQ2 As Boolean = False
+        Dim bAggListinoConPercZero As Boolean = False
         Dim strArrot As String = ""
-        Dim strTipoArrot As String = ""
+        Dim strUnmisIns As String = ""
         Dim strNettoIns As String = "N"
         Dim strNote As String = ""
-        Dim strFamAss As String = ""
-        Dim dtListini As New DataTable
-        Dim dtTabpdon As New DataTable
+        Dim strDatscad As String = ""
+        Dim dttListini As New DataTable
+        Dim dttTabpdon As New DataTable
         Dim nProgressivo As Integer = 2
-        Dim ldApp As Integer = 0
+        Dim nRiga As Integer = 0
 
         Try
             ' The rounding mode defaults to "E" when the company setting is absent, and it is
@@ -213,26 +213,26 @@ Partial Public Class CLELBMENU
             strArrot = UCase(oCldComm.GetSettingBusDitt(strDitta, "BSMGELAR", "OPZIONI", ".", "TipoArrotondamento", "E", " ", "E"))
             ' The stored setting goes through CBool, so the default "0" means lists with zero
             ' markup are skipped.
-            bEsisteListiniQ2 = CBool(oCldComm.GetSettingBusDitt(strDitta, "BSMGELAR", "OPZIONI", ".", "AggListinoConPercZero", "0", " ", "0"))
+            bAggListinoConPercZero = CBool(oCldComm.GetSettingBusDitt(strDitta, "BSMGELAR", "OPZIONI", ".", "AggListinoConPercZero", "0", " ", "0"))
             ' With no unit given, the item's ar_unmis is used. An item code not found in ARTICO
             ' makes Rows(0) raise.
             If strUnmis.Trim = "" Then
-                oCldComm.ValCodiceDb(strCodart, strDitta, "ARTICO", "S", "", dtListini, "", "", "")
-                strTipoArrot = CLN__STD.NTSCStr(dtListini.Rows(0).Item("ar_unmis"))
-                dtListini.Clear()
-                dtListini.Dispose()
+                oCldComm.ValCodiceDb(strCodart, strDitta, "ARTICO", "S", "", dttListini, "", "", "")
+                strUnmisIns = CLN__STD.NTSCStr(dttListini.Rows(0).Item("ar_unmis"))
+                dttListini.Clear()
+                dttListini.Dispose()
             Else
-                strTipoArrot = strUnmis
+                strUnmisIns = strUnmis
             End If
 
             If strNetto.Trim <> "" Then
                 strNettoIns = strNetto
             End If
 
-            ' strTipoArrot holds the unit of measure here, and this same value is the unit key in
+            ' strUnmisIns holds the unit of measure here, and this same value is the unit key in
             ' every later lookup and insert.
             If Not oCldComm.SelezionaNuovoPrezzo(strDitta, strCodart, nCodvalu, _
-                                        strDtinvigore, nListino, nCodlavo, strTipoArrot, nFase, dtListini) Then
+                                        strDtinvigore, nListino, nCodlavo, strUnmisIns, nFase, dttListini) Then
                 ' A missing base list stops the run, with no follow-on list written. With bSilent
                 ' True (the default) no message is raised.
                 If Not bSilent Then
@@ -240,14 +240,14 @@ Partial Public Class CLELBMENU
                 End If
                 Return False
             Else
-                ldPrzLst = CLN__STD.NTSCDec(dtListini.Rows(0).Item("lc_prezzo"))
-                ldPerqta = CLN__STD.NTSCDec(dtListini.Rows(0).Item("lc_perqta"))
-                strNote = CLN__STD.NTSCStr(dtListini.Rows(0).Item("lc_note"))
+                dPrzLst = CLN__STD.NTSCDec(dttListini.Rows(0).Item("lc_prezzo"))
+                dPerqta = CLN__STD.NTSCDec(dttListini.Rows(0).Item("lc_perqta"))
+                strNote = CLN__STD.NTSCStr(dttListini.Rows(0).Item("lc_note"))
             End If
-            dtListini.Clear()
-            dtListini.Dispose()
+            dttListini.Clear()
+            dttListini.Dispose()
 
-            oCldComm.ValCodiceDb(nCodpdon.ToString, strDitta, "TABPDON", "N", "", dtTabpdon, "", "", "")
+            oCldComm.ValCodiceDb(nCodpdon.ToString, strDitta, "TABPDON", "N", "", dttTabpdon, "", "", "")
             nProgressivo = 2
 
             For nProgressivo = 2 To 8
@@ -255,57 +255,57 @@ Partial Public Class CLELBMENU
                 ' TABPDON row of nCodpdon. A zero markup skips the list unless
                 ' AggListinoConPercZero is set. Because of Rows(0), a TABPDON code that is not
                 ' found raises and ends in the Catch.
-                If Not bEsisteListiniQ2 And CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_rica_" & CStr(nProgressivo))) = 0 Then
+                If Not bAggListinoConPercZero And CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_rica_" & CStr(nProgressivo))) = 0 Then
                 Else
                     ' ricerco eventuali listini successivi (lcr*) che devono essere sostituiti perchè ricalcolati
                     '
-                    bEsisteListini = oCldComm.SelectLISTINIQ1(strDitta, strCodart, nCodvalu, strDatavalidita, nProgressivo, nCodlavo, strTipoArrot, nFase, dtListini)
+                    bEsisteListini = oCldComm.SelectLISTINIQ1(strDitta, strCodart, nCodvalu, strDatavalidita, nProgressivo, nCodlavo, strUnmisIns, nFase, dttListini)
                     If bEsisteListini Then
-                        For ldApp = 0 To dtListini.Rows.Count - 1
+                        For nRiga = 0 To dttListini.Rows.Count - 1
                             '
                             ' disabilito quello che causerebbe sovrapposizioni di date (situazione di errore SQL)
-                            If CDate(dtListini.Rows(ldApp).Item("lc_datagg")) < DateAdd("d", -1, strDatavalidita) Then
-                                oCldComm.UpdateLISTINIQ1(strDitta, strDatavalidita, CLN__STD.NTSCInt(dtListini.Rows(ldApp).Item("lc_progr")))
+                            If CDate(dttListini.Rows(nRiga).Item("lc_datagg")) < DateAdd("d", -1, strDatavalidita) Then
+                                oCldComm.UpdateLISTINIQ1(strDitta, strDatavalidita, CLN__STD.NTSCInt(dttListini.Rows(nRiga).Item("lc_progr")))
                             End If
                         Next
                     End If
 
-                    If CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_rica_" & CStr(nProgressivo))) <> 0 Then
+                    If CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_rica_" & CStr(nProgressivo))) <> 0 Then
                         ' The follow-on price is the base price plus tb_rica_n percent, rounded to
                         ' the currency's unit-price decimals. For example, base 10.00 with markup
                         ' 25 gives 12.50.
-                        dPrezzoLst = CLN__STD.ArrDbl(ldPrzLst + ((ldPrzLst * CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_rica_" & CStr(nProgressivo)))) / 100), oCldComm.TrovaNdecSuPrzUn(nCodvalu))
-                        If CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo))) <> 0 Then
+                        dPrezzoLst = CLN__STD.ArrDbl(dPrzLst + ((dPrzLst * CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_rica_" & CStr(nProgressivo)))) / 100), oCldComm.TrovaNdecSuPrzUn(nCodvalu))
+                        If CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo))) <> 0 Then
                             ' Rounding applies only when the price is not already a multiple of
                             ' the step tb_arro_n. Fix truncates the quotient, and with mode "E"
                             ' one more step is added: 12.50 with step 0.20 gives 62.5, then 62,
                             ' then 63, so the price becomes 12.60.
-                            If (dPrezzoLst / CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo)))) <> Fix(dPrezzoLst / CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo)))) Then
+                            If (dPrezzoLst / CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo)))) <> Fix(dPrezzoLst / CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo)))) Then
                                 Dim dMultp As Decimal
-                                dMultp = Fix(dPrezzoLst / CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo))))
+                                dMultp = Fix(dPrezzoLst / CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo))))
                                 If strArrot = "E" Then
                                     dMultp = dMultp + 1
                                 Else
                                     dMultp = CLN__STD.ArrDbl(dMultp, 0)
                                 End If
-                                dPrezzoLst = CLN__STD.ArrDbl(dMultp * CLN__STD.NTSCDec(dtTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo))), oCldComm.TrovaNdecSuPrzUn(nCodvalu))
+                                dPrezzoLst = CLN__STD.ArrDbl(dMultp * CLN__STD.NTSCDec(dttTabpdon.Rows(0).Item("tb_arro_" & CStr(nProgressivo))), oCldComm.TrovaNdecSuPrzUn(nCodvalu))
                             End If
                         End If
-                        strFamAss = oCldComm.SelectLISTINIQ2(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, 0, strTipoArrot, nFase, 0)
+                        strDatscad = oCldComm.SelectLISTINIQ2(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, 0, strUnmisIns, nFase, 0)
                         ' An existing list for the same key and date is never overwritten. Only
                         ' missing lists are inserted, with a quantity range from 0 to 9999999999.
                         If Not oCldComm.ListinoGiaPresente(strDitta, strCodart, nCodlavo, 0, nProgressivo, nCodvalu, 0, strDatavalidita, 0, nFase, 0) Then
-                            oCldComm.InsertLISTINI(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, " ", dPrezzoLst, strFamAss, 0, 9999999999D, ldPerqta, strTipoArrot, strNote, strNettoIns, nFase, 0)
+                            oCldComm.InsertLISTINI(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, " ", dPrezzoLst, strDatscad, 0, 9999999999D, dPerqta, strUnmisIns, strNote, strNettoIns, nFase, 0)
                         End If
                     Else
                         ' This branch is reached only with AggListinoConPercZero set and a zero
                         ' markup. The base price is copied unchanged, and only when follow-on
                         ' lists already existed for this list number.
                         If bEsisteListini Then
-                            dPrezzoLst = ldPrzLst
-                            strFamAss = oCldComm.SelectLISTINIQ2(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, 0, strTipoArrot, nFase, 0)
+                            dPrezzoLst = dPrzLst
+                            strDatscad = oCldComm.SelectLISTINIQ2(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, 0, strUnmisIns, nFase, 0)
                             If Not oCldComm.ListinoGiaPresente(strDitta, strCodart, nCodlavo, 0, nProgressivo, nCodvalu, 0, strDatavalidita, 0, nFase, 0) Then
-                                oCldComm.InsertLISTINI(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, " ", dPrezzoLst, strFamAss, 0, 9999999999D, ldPerqta, strTipoArrot, strNote, strNettoIns, nFase, 0)
+                                oCldComm.InsertLISTINI(strDitta, strCodart, nCodlavo, 0, nCodvalu, 0, nProgressivo, strDatavalidita, " ", dPrezzoLst, strDatscad, 0, 9999999999D, dPerqta, strUnmisIns, strNote, strNettoIns, nFase, 0)
                             End If
                         End If
                     End If
@@ -324,10 +324,10 @@ Partial Public Class CLELBMENU
         Finally
             ' Both tables are released here on every path, including the early Return False and
             ' errors.
-            dtListini.Clear()
-            dtListini.Dispose()
-            dtTabpdon.Clear()
-            dtTabpdon.Dispose()
+            dttListini.Clear()
+            dttListini.Dispose()
+            dttTabpdon.Clear()
+            dttTabpdon.Dispose()
         End Try
 
 
@@ -338,21 +338,21 @@ Partial Public Class CLELBMENU
         ' dd_listino is kept even if it is 0. The lookup falls back to the customer only when
         ' lDestdiv is 0 or its row is missing.
         Dim nListino As Integer = -9999
-        Dim oDtTemp As New DataTable
+        Dim dttTemp As New DataTable
         Try
             If lDestdiv <> 0 Then
-                ocldBase.ValCodiceDb(lDestdiv.ToString, strDitta, "DESTDIV", "N", "", oDtTemp, lConto.ToString, "", "")
-                If oDtTemp.Rows.Count > 0 Then
-                    nListino = CLN__STD.NTSCInt(oDtTemp.Rows(0).Item("dd_listino"))
+                ocldBase.ValCodiceDb(lDestdiv.ToString, strDitta, "DESTDIV", "N", "", dttTemp, lConto.ToString, "", "")
+                If dttTemp.Rows.Count > 0 Then
+                    nListino = CLN__STD.NTSCInt(dttTemp.Rows(0).Item("dd_listino"))
                 End If
             End If
             If nListino = -9999 Then
                 ' This is the customer fallback, and a customer that is not found yields list 0.
                 ' When an error is handled by remote event instead of a throw, the method returns
                 ' -9999.
-                ocldBase.ValCodiceDb(lConto.ToString, strDitta, "ANAGRA", "N", "", oDtTemp, "", "", "")
-                If oDtTemp.Rows.Count > 0 Then
-                    nListino = CLN__STD.NTSCInt(oDtTemp.Rows(0).Item("an_listino"))
+                ocldBase.ValCodiceDb(lConto.ToString, strDitta, "ANAGRA", "N", "", dttTemp, "", "", "")
+                If dttTemp.Rows.Count > 0 Then
+                    nListino = CLN__STD.NTSCInt(dttTemp.Rows(0).Item("an_listino"))
                 Else
                     nListino = 0
                 End If

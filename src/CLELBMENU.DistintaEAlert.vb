@@ -414,12 +414,12 @@ Partial Public Class CLELBMENU
         'per permettere il corretto funzionamento della procedura.
 
         Dim bDllGood As Boolean = False
-        Dim a_Entity As Object = Nothing
+        Dim oEntity As Object = Nothing
         Dim objEventHook As EventInfo = Nothing
         Dim objDelegate As [Delegate] = Nothing
         Dim objEvent_MethodInfo As MethodInfo = Nothing
-        Dim Connettiti_Methodinfo As MethodInfo = Nothing
-        Dim field_oParent As MemberInfo = Nothing
+        Dim oMethodInfo As MethodInfo = Nothing
+        Dim oMemberInfo As MemberInfo = Nothing
 
         Dim strErrore As String = ""
 
@@ -427,7 +427,7 @@ Partial Public Class CLELBMENU
             ' BE__SIAL is loaded from BELBMENU at run time and is driven only through reflection
             ' below. A load failure throws with the error text returned by the loader.
             If Not NTSIstanziaDll(oApp.ServerDir, oApp.NetDir, _
-                                      "BELBMENU", "BE__SIAL", a_Entity, strErrore, False, "", "") Then
+                                      "BELBMENU", "BE__SIAL", oEntity, strErrore, False, "", "") Then
                 Throw New NTSException(oApp.Tr(Me, 128939609581198729, "ERRORE in fase di creazione Entity:" & vbCrLf & "|" & strErrore & "|"))
             End If
 
@@ -435,20 +435,20 @@ Partial Public Class CLELBMENU
             'dal padre ...
             objEvent_MethodInfo = Me.GetType.GetMethod("GestisciEventiEntitySial")
 
-            objEventHook = a_Entity.GetType().GetEvent("RemoteEvent")
+            objEventHook = oEntity.GetType().GetEvent("RemoteEvent")
             objDelegate = [Delegate].CreateDelegate(objEventHook.EventHandlerType, _
                Me, objEvent_MethodInfo)
 
-            objEventHook.AddEventHandler(a_Entity, objDelegate)
+            objEventHook.AddEventHandler(oEntity, objDelegate)
 
             ' This flag is set only after the handler is attached, so Finally removes it only when
             ' AddEventHandler succeeded. That holds on the early Return False and on errors too.
             bDllGood = True
 
-            Connettiti_Methodinfo = a_Entity.GetType().GetMethod("Init")
+            oMethodInfo = oEntity.GetType().GetMethod("Init")
             ' Init receives this object as its third argument. A False result returns without
             ' calling the alert check.
-            If Not CBool(Connettiti_Methodinfo.Invoke(a_Entity, _
+            If Not CBool(oMethodInfo.Invoke(oEntity, _
                                                New Object() {oApp, _
                                               oScript, Me, "", False, _
                                                 "", ""})) Then
@@ -456,20 +456,20 @@ Partial Public Class CLELBMENU
             End If
 
             'passo i riferimenti alle variabili di menu
-            field_oParent = a_Entity.GetType.GetMember("oMenu")(0)
-            CType(field_oParent, FieldInfo).SetValue(a_Entity, oMenu)
-            Connettiti_Methodinfo = a_Entity.GetType.GetMethod("Verifica_Genera_Alert")
+            oMemberInfo = oEntity.GetType.GetMember("oMenu")(0)
+            CType(oMemberInfo, FieldInfo).SetValue(oEntity, oMenu)
+            oMethodInfo = oEntity.GetType.GetMethod("Verifica_Genera_Alert")
             ' Exceptions from the invoked method arrive wrapped in TargetInvocationException, and
             ' that wrapper is what the handler below passes to GestError.
-            Return CBool(Connettiti_Methodinfo.Invoke(a_Entity, New Object() {nTipoOperazione, strCodditt, strProgramma, lIdEvento, lIdAlert, dttMsgOutParam}))
+            Return CBool(oMethodInfo.Invoke(oEntity, New Object() {nTipoOperazione, strCodditt, strProgramma, lIdEvento, lIdAlert, dttMsgOutParam}))
 
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Finally
             ' Detaching stops the loaded entity from calling back into this object once the check
             ' is done.
-            If bDllGood Then objEventHook.RemoveEventHandler(a_Entity, objDelegate)
-            If a_Entity IsNot Nothing Then a_Entity = Nothing
+            If bDllGood Then objEventHook.RemoveEventHandler(oEntity, objDelegate)
+            If oEntity IsNot Nothing Then oEntity = Nothing
 
         End Try
 

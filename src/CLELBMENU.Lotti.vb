@@ -130,9 +130,8 @@ Partial Public Class CLELBMENU
         Dim strStatoProv As String = ""
         Dim lProgr As Integer = 0
         Dim strLottox As String = ""
-        Dim intTid As Integer = 0
-        Dim dtmOmog As DateTime
-        Dim dtmRegScad As DateTime
+        Dim dtDatProd As DateTime
+        Dim dtDatScad As DateTime
         Dim cnTemp As DbConnection
         strErr = ""
         strLottoxOut = ""
@@ -146,9 +145,9 @@ Partial Public Class CLELBMENU
                         Return True
                 End Select
                 'Utilizziamo come data Produzione la data della conferma evasione
-                dtmOmog = CLN__STD.NTSCDate(dtrT.Item("et_datdoc"))
+                dtDatProd = CLN__STD.NTSCDate(dtrT.Item("et_datdoc"))
                 'Trasformiamo come stringa
-                strDatProd = dtmOmog.ToShortDateString()
+                strDatProd = dtDatProd.ToShortDateString()
                 oCldComm.ValCodiceDb(CLN__STD.NTSCStr(dtrC.Item("ec_codart")), strDitta, "ARTICO", "S", "", dttLotticx)
                 If dttLotticx.Rows.Count > 0 Then
                     nTablo = CLN__STD.NTSCInt(dttLotticx.Rows(0).Item("ar_codtlox"))
@@ -162,13 +161,13 @@ Partial Public Class CLELBMENU
 
                 If dttLotticx.Rows.Count = 0 Then Return True
                 'Prima teniamo in memoria la data prod dell'OF 
-                dtmOmog = CLN__STD.NTSCDate(strDatProd)
+                dtDatProd = CLN__STD.NTSCDate(strDatProd)
                 'Sommiamo i giorni di scadenza della tabella
-                dtmRegScad = dtmOmog.AddDays(CLN__STD.NTSCInt(dttLotticx.Rows(0).Item("tb_ggscad")))
+                dtDatScad = dtDatProd.AddDays(CLN__STD.NTSCInt(dttLotticx.Rows(0).Item("tb_ggscad")))
                 ' strDatProd now holds the document date plus tb_ggscad. For example, 1 March plus
                 ' 30 days gives 31 March. This is the value passed as the production date when the
                 ' lot is created.
-                strDatProd = dtmRegScad.ToShortDateString()
+                strDatProd = dtDatScad.ToShortDateString()
                 'Troviamo Id
                 oCldComm.LottoxCreaID(strDitta, lProgr, cnTemp)
                 ' strLottoxOut is passed as the prefix so far, so a "P" section counts per prefix.
@@ -208,12 +207,10 @@ Partial Public Class CLELBMENU
     ''' <summary>
     ''' Produces one section in strOut. Unknown types, and lookups that find no row, leave it empty.
     ''' </summary>
-    Public Overridable Function CreaAnalottiDaDoc_CompilaSezione(strDitta As String, strTipo As String, ByRef dtrT As DataRow, ByRef dtrC As DataRow, strCodFisso As String, strPrefissoTmp As String, strSezLen As Integer, ByRef strOut As String) As Boolean
+    Public Overridable Function CreaAnalottiDaDoc_CompilaSezione(strDitta As String, strTipo As String, ByRef dtrT As DataRow, ByRef dtrC As DataRow, strCodFisso As String, strPrefissoTmp As String, nSezLen As Integer, ByRef strOut As String) As Boolean
         Dim dttTemp As New DataTable
         strOut = ""
         Try
-            Dim intTemp As Integer
-            Dim dtmTemp As DateTime
             Dim longTemp As Long
 
             Select Case strTipo
@@ -227,7 +224,7 @@ Partial Public Class CLELBMENU
                 Case "Y"
                     ' Day of the year, counted from 1 January. For example, 1 February is 31 days
                     ' later plus 1, giving "032".
-                    longTemp = DateDiff(DateInterval.Day, CLN__STD.NTSCDate(CLN__STD.IntSetDate("01/01/" & CLN__STD.NTSCDate(dtrT.Item("et_datdoc")).Year.ToString)), CLN__STD.NTSCDate(dtrT.Item("et_datdoc"))) + 1
+                    longTemp = DateDiff(DateInterval.Day, CLN__STD.IntSetDate("01/01/" & CLN__STD.NTSCDate(dtrT.Item("et_datdoc")).Year.ToString), CLN__STD.NTSCDate(dtrT.Item("et_datdoc"))) + 1
                     strOut = longTemp.ToString("000")
                 Case "F"
                     ' The customer account is zero-padded to 9 digits. Numbers with more digits
@@ -236,22 +233,22 @@ Partial Public Class CLELBMENU
                 Case "N"
                     oCldComm.ValCodiceDb(CLN__STD.NTSCInt(dtrT.Item("et_conto")).ToString, strDitta, "ANAGRA", "N", "", dttTemp)
                     If dttTemp.Rows.Count > 0 Then
-                        ' Text sections are padded with spaces and cut to exactly strSezLen. For
+                        ' Text sections are padded with spaces and cut to exactly nSezLen. For
                         ' example, "AB" with length 4 gives "AB  ". Length 0 gives an empty
                         ' section, and a negative length throws.
-                        strOut = CLN__STD.NTSCStr(dttTemp.Rows(0).Item("an_stato")).PadRight(strSezLen).Substring(0, strSezLen)
+                        strOut = CLN__STD.NTSCStr(dttTemp.Rows(0).Item("an_stato")).PadRight(nSezLen).Substring(0, nSezLen)
                     End If
                 Case "C"
-                    strOut = CLN__STD.NTSCStr(dtrC.Item("ec_codart")).PadRight(strSezLen).Substring(0, strSezLen)
+                    strOut = CLN__STD.NTSCStr(dtrC.Item("ec_codart")).PadRight(nSezLen).Substring(0, nSezLen)
                 Case "X"
                     ' The same tb_testofisso text is passed for every section, but only "X" uses
                     ' it.
-                    strOut = strCodFisso.PadRight(strSezLen).Substring(0, strSezLen)
+                    strOut = strCodFisso.PadRight(nSezLen).Substring(0, nSezLen)
                 Case "G"
                     oCldComm.ValCodiceDb(CLN__STD.NTSCStr(dtrC.Item("ec_codart")), strDitta, "ARTICO", "S", "", dttTemp)
                     If dttTemp.Rows.Count > 0 Then
                         ' Group and subgroup use fixed minimum widths of 2 and 4 digits and ignore
-                        ' strSezLen.
+                        ' nSezLen.
                         strOut = CLN__STD.NTSCInt(dttTemp.Rows(0).Item("ar_gruppo")).ToString("00")
                     End If
                 Case "S"
@@ -262,7 +259,7 @@ Partial Public Class CLELBMENU
                 Case "I"
                     oCldComm.ValCodiceDb(CLN__STD.NTSCStr(dtrC.Item("ec_codart")), strDitta, "ARTICO", "S", "", dttTemp)
                     If dttTemp.Rows.Count > 0 Then
-                        strOut = CLN__STD.NTSCStr(dttTemp.Rows(0).Item("ar_famprod")).PadRight(strSezLen).Substring(0, strSezLen)
+                        strOut = CLN__STD.NTSCStr(dttTemp.Rows(0).Item("ar_famprod")).PadRight(nSezLen).Substring(0, nSezLen)
                     End If
                 Case "P"
                     ' The running number is read for the prefix built from earlier sections and

@@ -16,9 +16,9 @@ Partial Public Class CLELBMENU
         Dim dttAcca As New DataTable
         Dim nProgr2 As Integer = 0
         Dim dttTabPecx As New DataTable
-        Dim strAccSupC As String = ""
+        Dim strAccCA As String = ""
         Dim strAccCG As String = ""
-        Dim lContoCaConSconto As Integer = 0
+        Dim lContoCaPrincipale As Integer = 0
 
         Try
             Dim oMyInfo As Object = Nothing
@@ -96,19 +96,19 @@ Partial Public Class CLELBMENU
                         strErr = oApp.Tr(Me, 129291163717656250, "ATTENZIONE: errore in fase di scrittura 'Contabilità analitica duplice contabile' sulla riga del |" & strDescrMsg & "|:" & vbCrLf & "Conto di CA |" & lContoCa.ToString & "| non trovato nell'anagrafica sottoconti CA")
                         Return False
                     Else
-                        strAccSupC = dttAcca.Rows(0).Item("ac_accperi").ToString
+                        strAccCA = dttAcca.Rows(0).Item("ac_accperi").ToString
 
                         ' The accrual setting (ac_accperi / an_accperi) of the CA account must
                         ' equal that of the GL account. The check runs only when lContoCG is
                         ' non-zero, which needs origin "C".
-                        If strAccCG <> strAccSupC And lContoCG <> 0 Then
+                        If strAccCG <> strAccCA And lContoCG <> 0 Then
                             strErr = oApp.Tr(Me, 129291852447421875, "ATTENZIONE: errore in fase di scrittura 'Contabilità analitica duplice contabile' sulla riga del |" & strDescrMsg & "|:" & vbCrLf & "Conto di CA |" & lContoCa.ToString & "| ha una gestione date di competenza diverso rispetto a quelli di CG (|" & lContoCG.ToString & "|)")
                             Return False
                         End If
 
                         ' Keeps the main CA account for the error message below, because lContoCa
                         ' is overwritten with the linked account.
-                        lContoCaConSconto = lContoCa
+                        lContoCaPrincipale = lContoCa
 
                         'Legge condizioni e imposta valori default sul conto di CA principale
                         If Not WriPriana2_TestContoCa(dttAcca, strDescrMsg, nCodcena, strLinea, lCommeca, nCoddivi, lCodstab, lCodcli, strCodart, nFaseart, strDatini, strDatfin, bChiusureAnnuali, strErr) Then
@@ -164,7 +164,7 @@ Partial Public Class CLELBMENU
                         .Item("pa2_quant") = IIf(strDarave = "D", dQta, -dQta)
                         .Item("pa2_quantda") = dQta
                         .Item("pa2_importo") = IIf(strDarave = "D", dImporto, -dImporto)
-                        .Item("pa2_importoda") = CDec(dImporto)
+                        .Item("pa2_importoda") = dImporto
                         .Item("pa2_origine") = strOrigine
                         .Item("pa2_datreg") = strDatregCG
                         .Item("pa2_numreg") = lNumregCG
@@ -225,8 +225,8 @@ Partial Public Class CLELBMENU
                         Else
                             ' The linked account must have the same accrual setting as the main CA
                             ' account.
-                            If strAccSupC <> dttAcca.Rows(0).Item("ac_accperi").ToString Then
-                                strErr = oApp.Tr(Me, 129291796965498047, "ATTENZIONE: errore in fase di scrittura 'Contabilità analitica duplice contabile' sulla riga del |" & strDescrMsg & "|:" & vbCrLf & "Conto di contropartita CA |" & lContoCa.ToString & "| con gestione date di competenza diversa da quella impostata sul conto di CA principale (|" & lContoCaConSconto.ToString & "|)")
+                            If strAccCA <> dttAcca.Rows(0).Item("ac_accperi").ToString Then
+                                strErr = oApp.Tr(Me, 129291796965498047, "ATTENZIONE: errore in fase di scrittura 'Contabilità analitica duplice contabile' sulla riga del |" & strDescrMsg & "|:" & vbCrLf & "Conto di contropartita CA |" & lContoCa.ToString & "| con gestione date di competenza diversa da quella impostata sul conto di CA principale (|" & lContoCaPrincipale.ToString & "|)")
                                 Return False
                             Else
                                 'Legge condizioni e imposta valori default sul conto di CA collegato al CG
@@ -273,7 +273,7 @@ Partial Public Class CLELBMENU
                                     .Item("pa2_quant") = IIf(strDarave = "D", -dQta, dQta)
                                     .Item("pa2_quantda") = dQta
                                     .Item("pa2_importo") = IIf(strDarave = "D", -dImporto, dImporto)
-                                    .Item("pa2_importoda") = CDec(dImporto)
+                                    .Item("pa2_importoda") = dImporto
                                     .Item("pa2_origine") = strOrigine
                                     .Item("pa2_datreg") = strDatregCG
                                     .Item("pa2_numreg") = lNumregCG
