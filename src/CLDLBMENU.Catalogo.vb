@@ -8,8 +8,6 @@ Partial Public Class CLDLBMENU
 
     ' fine validita' quando non ne viene data una (come il default delle tabelle)
     Private Shared ReadOnly dtScadenzaCatalogo As New Date(2099, 12, 31)
-    ' quantita' finale di uno scaglione senza limite
-    Private Const dAquantCatalogo As Decimal = 9999999999D
 
 #Region "Calendario"
     ''' <summary>
@@ -28,23 +26,23 @@ Partial Public Class CLDLBMENU
             Next
 
             Dim nPasso As Integer = If(nNumGG < 0, -1, 1)
-            Dim dGiorno As Date = Data
+            Dim dtGiorno As Date = Data
             For nIndex As Integer = 1 To Math.Abs(nNumGG)
                 Do
-                    dGiorno = dGiorno.AddDays(nPasso)
-                Loop Until GiornoLavorativoCatalogo(dicGiorni, dGiorno)
+                    dtGiorno = dtGiorno.AddDays(nPasso)
+                Loop Until GiornoLavorativoCatalogo(dicGiorni, dtGiorno)
             Next
-            dRet = dGiorno
+            dRet = dtGiorno
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Function
 
-    Private Shared Function GiornoLavorativoCatalogo(ByVal dicGiorni As Dictionary(Of Date, Boolean), ByVal dGiorno As Date) As Boolean
+    Private Shared Function GiornoLavorativoCatalogo(ByVal dicGiorni As Dictionary(Of Date, Boolean), ByVal dtGiorno As Date) As Boolean
         Dim bLavora As Boolean
-        If dicGiorni.TryGetValue(dGiorno.Date, bLavora) Then Return bLavora
-        Return dGiorno.DayOfWeek <> DayOfWeek.Saturday AndAlso dGiorno.DayOfWeek <> DayOfWeek.Sunday
+        If dicGiorni.TryGetValue(dtGiorno.Date, bLavora) Then Return bLavora
+        Return dtGiorno.DayOfWeek <> DayOfWeek.Saturday AndAlso dtGiorno.DayOfWeek <> DayOfWeek.Sunday
     End Function
 #End Region
 
@@ -107,7 +105,7 @@ Partial Public Class CLDLBMENU
                         If CDec(oListino(1)) = 0 Then Continue For
                         EseguiSQLSu(dbConn, "INSERT INTO listini (codditt, lc_codart, lc_fase, lc_listino, lc_unmis, lc_daquant, lc_aquant, lc_datagg, lc_prezzo) " &
                                           "VALUES ($1, $2, $3, $4, $5, 0, $6, $7, $8)",
-                                          strDitta, strCodart, nFaseListino, CInt(oListino(0)), NTSCStr(dtrArtest("ae_unmis")), dAquantCatalogo, Date.Today, CDec(oListino(1)))
+                                          strDitta, strCodart, nFaseListino, CInt(oListino(0)), NTSCStr(dtrArtest("ae_unmis")), QTA_ILLIMITATA, Date.Today, CDec(oListino(1)))
                     Next
                     If bGestFase Then
                         EseguiSQLSu(dbConn, "INSERT INTO artfasi (codditt, af_fase, af_codart, af_descr, af_codlavo) VALUES ($1, $2, $3, $4, $5)",

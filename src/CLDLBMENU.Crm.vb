@@ -205,10 +205,10 @@ Partial Public Class CLDLBMENU
             Next
             lstParam.Add(NTSCStr(dtrOrganig("codditt")))
             lstParam.Add(NTSCInt(dtrOrganig("og_progr")))
-            Dim nDitta As Integer = arCampiContatto.Length + 1
+            Dim nParDitta As Integer = arCampiContatto.Length + 1
             Dim strSQL As String = "WITH nuovo AS (INSERT INTO contatti (" & String.Join(", ", arCampiContatto.Select(Function(c) "co_" & c)) & ") VALUES (" &
                 String.Join(", ", arCampiContatto.Select(Function(c, i) "$" & (i + 1))) & ") RETURNING co_contatto), " &
-                "agg AS (UPDATE organig SET og_contatto = (SELECT co_contatto FROM nuovo) WHERE codditt = $" & nDitta & " AND og_progr = $" & (nDitta + 1) & ") " &
+                "agg AS (UPDATE organig SET og_contatto = (SELECT co_contatto FROM nuovo) WHERE codditt = $" & nParDitta & " AND og_progr = $" & (nParDitta + 1) & ") " &
                 "SELECT co_contatto FROM nuovo"
             Return NTSCInt(LeggiValore(strSQL, lstParam.ToArray))
         Catch ex As Exception

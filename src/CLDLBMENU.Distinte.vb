@@ -203,8 +203,8 @@ Partial Public Class CLDLBMENU
                            strWhere &= " AND " & strCol & " " & strOp & " $" & lstParam.Count
                        End Sub
         ' estremi vuoti (o 0) = nessun limite
-        If NTSCStr(strDaCod).Trim <> "" Then Aggiungi(strColCodice, ">=", NTSCStr(strDaCod))
-        If NTSCStr(strACod).Trim <> "" Then Aggiungi(strColCodice, "<=", NTSCStr(strACod))
+        If NTSCStr(strDaCod).Trim <> "" Then Aggiungi(strColCodice, ">=", strDaCod)
+        If NTSCStr(strACod).Trim <> "" Then Aggiungi(strColCodice, "<=", strACod)
         If NTSCStr(strDatIni).Trim <> "" Then Aggiungi("tm_datdoc", ">=", NTSCDate(strDatIni))
         If NTSCStr(strDatFin).Trim <> "" Then Aggiungi("tm_datdoc", "<=", NTSCDate(strDatFin))
         If nDaMagaz <> 0 Then Aggiungi("tm_magaz", ">=", nDaMagaz)
@@ -250,7 +250,7 @@ Partial Public Class CLDLBMENU
         If Not ColonneTabella(NTSCStr(strTabella)).Contains("instid") Then
             Throw New NTSException(oApp.Tr(Me, 0, "Tabella di stampa |" & strTabella & "| inesistente"))
         End If
-        Return """" & NTSCStr(strTabella).ToLower & """"
+        Return """" & strTabella.ToLower & """"
     End Function
 
     ' riempie la tabella di stampa strTTStMatr (istanza lIITTStMatr) con le matricole movimentate che rispettano i filtri

@@ -89,7 +89,7 @@ Partial Public Class CLDLBMENU
                 strUnmisout = NTSCStr(strUnmisin)
                 strTipovalout = ""
                 dtDatAggOut = New Date(1900, 1, 1)
-                dtAData = New Date(2099, 12, 31)
+                dtAData = dtScadenzaCatalogo
             Else
                 dPrezzo = NTSCDec(dtrList("lc_prezzo"))
                 nCodpromo = NTSCInt(dtrList("lc_codtpro"))
@@ -280,7 +280,7 @@ Partial Public Class CLDLBMENU
             strUnmisout = ""
             strTipovalout = ""
             dtDaData = New Date(1900, 1, 1)
-            dtAData = New Date(2099, 12, 31)
+            dtAData = dtScadenzaCatalogo
             If NTSCStr(strPrzNet) = "S" Then Return False
 
             Dim dttSco As DataTable = LeggiTabella("SELECT * FROM sconti WHERE codditt = $1 " &

@@ -91,10 +91,10 @@ Partial Public Class CLDLBMENU
             strErrore = ""
             Dim strValore As String = NTSCStr(strData).Trim
             If strValore <> "" AndAlso ControllaPresenzadttPar(dttPar, strValore) Then strValore = LeggidttPar(dttPar, strValore).Trim
-            Dim dData As Date
-            If Date.TryParseExact(strValore, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, dData) OrElse
-               Date.TryParse(strValore, CultureInfo.CurrentCulture, DateTimeStyles.None, dData) Then
-                Return dData.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+            Dim dtData As Date
+            If Date.TryParseExact(strValore, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, dtData) OrElse
+               Date.TryParse(strValore, CultureInfo.CurrentCulture, DateTimeStyles.None, dtData) Then
+                Return dtData.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
             End If
             strErrore = "Data non valida: |" & strData & "|"
             Return ""
@@ -431,13 +431,13 @@ Partial Public Class CLDLBMENU
     Public Function CreaAnalottiDaLottox(ByVal strDitta As String, ByVal strCodart As String, ByVal strDatdoc As String, ByVal strLottox As String, ByVal strStatoProv As String, ByRef lId As Integer, ByRef strErr As String, ByVal strDatProd As String, ByVal strDatScad As String) As Boolean
         Try
             strErr = ""
-            Dim dScad As Date = If(NTSCStr(strDatScad).Trim = "", IntSetDate("31/12/2099"), NTSCDate(strDatScad))
+            Dim dtScad As Date = If(NTSCStr(strDatScad).Trim = "", IntSetDate("31/12/2099"), NTSCDate(strDatScad))
             lId = NTSCInt(LeggiValore("WITH nuovo AS (SELECT COALESCE(MAX(alo_lotto), 0) + 1 AS id FROM analotti WHERE codditt = $1), " &
                                       "ins AS (INSERT INTO analotti (codditt, alo_lotto, alo_codart, alo_lottox, alo_dtcarbus, alo_dtprod, alo_dtscad, alo_statoprov) " &
                                       "SELECT $1, id, $2, $3, $4, $5, $6, $7 FROM nuovo RETURNING alo_lotto), " &
                                       "insx AS (INSERT INTO analottix (codditt, alo_lottox, alo_codart, alo_lotto) SELECT $1, $3, $2, alo_lotto FROM ins) " &
                                       "SELECT alo_lotto FROM ins",
-                                      strDitta, strCodart, strLottox, NTSCDate(strDatdoc), NTSCDate(strDatProd), dScad, NTSCStr(strStatoProv)))
+                                      strDitta, strCodart, strLottox, NTSCDate(strDatdoc), NTSCDate(strDatProd), dtScad, NTSCStr(strStatoProv)))
             Return lId <> 0
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
@@ -447,11 +447,11 @@ Partial Public Class CLDLBMENU
     ' crea il lotto lProgr del piano nTablo: prodotto e caricato il giorno del documento, scadenza strDatScad
     Public Function CreaAnalottiDaLottoxDoc(ByVal strDitta As String, ByVal strCodart As String, ByVal strDatdoc As String, ByVal strLottox As String, ByVal strDatScad As String, ByVal nTablo As Integer, ByVal lProgr As Integer, ByVal strStatoProv As String) As Boolean
         Try
-            Dim dScad As Date = If(NTSCStr(strDatScad).Trim = "", IntSetDate("31/12/2099"), NTSCDate(strDatScad))
+            Dim dtScad As Date = If(NTSCStr(strDatScad).Trim = "", IntSetDate("31/12/2099"), NTSCDate(strDatScad))
             Return EseguiSQL("WITH ins AS (INSERT INTO analotti (codditt, alo_lotto, alo_codart, alo_lottox, alo_dtcarbus, alo_dtprod, alo_dtscad, alo_statoprov, alo_codtlox) " &
                              "VALUES ($1, $2, $3, $4, $5, $5, $6, $7, $8) RETURNING codditt, alo_lottox, alo_codart, alo_lotto) " &
                              "INSERT INTO analottix (codditt, alo_lottox, alo_codart, alo_lotto) SELECT codditt, alo_lottox, alo_codart, alo_lotto FROM ins",
-                             strDitta, lProgr, strCodart, strLottox, NTSCDate(strDatdoc), dScad, NTSCStr(strStatoProv), nTablo) > 0
+                             strDitta, lProgr, strCodart, strLottox, NTSCDate(strDatdoc), dtScad, NTSCStr(strStatoProv), nTablo) > 0
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try

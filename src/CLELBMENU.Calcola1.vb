@@ -70,7 +70,7 @@ Partial Public Class CLELBMENU
     Dim strTiporiga As String = ""
     Dim strCodvpar As String = ""
 
-    Dim dt As DataTable = New DataTable
+    Dim dttTab As DataTable = New DataTable
 
     Try
 
@@ -158,14 +158,14 @@ Partial Public Class CLELBMENU
             ' issued document with this parameter enabled.
             If oPar.bIncassoTotalePagContanti And oPar.bDocEmesso And oPar.bNew Then
               '"N" in ValCodiceDb per escludere validazione su date ed esercizio
-              oCldComm.ValCodiceDb(NTSCInt(.Item("et_codpaga")).ToString, strDitta, "TABPAGA", "N", "", dt, "", "", "")
-              If dt.Rows.Count > 0 Then
-                If NTSCInt(dt.Rows(0).Item("tb_tippaga")) = 4 Then
+              oCldComm.ValCodiceDb(NTSCInt(.Item("et_codpaga")).ToString, strDitta, "TABPAGA", "N", "", dttTab, "", "", "")
+              If dttTab.Rows.Count > 0 Then
+                If NTSCInt(dttTab.Rows(0).Item("tb_tippaga")) = 4 Then
                   oTestata.dPagato = 0
                   oTestata.dPagatov = 0
                 End If
               End If
-              dt.Clear()
+              dttTab.Clear()
             End If
 
             'Abbuono
@@ -421,13 +421,13 @@ Partial Public Class CLELBMENU
             If oPar.bIncassoTotalePagContanti AndAlso _
             oPar.bNew Then
               '"N" in ValCodiceDb per escludere validazione su date ed esercizio
-              oCldComm.ValCodiceDb(NTSCInt(.Item("et_codpaga")).ToString, strDitta, "TABPAGA", "N", "", dt, "", "", "")
-              If dt.Rows.Count > 0 Then
-                If NTSCInt(dt.Rows(0).Item("tb_tippaga")) = 4 Then
+              oCldComm.ValCodiceDb(NTSCInt(.Item("et_codpaga")).ToString, strDitta, "TABPAGA", "N", "", dttTab, "", "", "")
+              If dttTab.Rows.Count > 0 Then
+                If NTSCInt(dttTab.Rows(0).Item("tb_tippaga")) = 4 Then
                   oTestata.dPagato = 0
                 End If
               End If
-              dt.Clear()
+              dttTab.Clear()
             End If
 
             'Abbuono
@@ -533,14 +533,14 @@ Partial Public Class CLELBMENU
             oPar.bDocEmesso And _
             oPar.bNew Then
               '"N" in ValCodiceDb per escludere validazione su date ed esercizio
-              oCldComm.ValCodiceDb(NTSCInt(.Item("et_codpaga")).ToString, strDitta, "TABPAGA", "N", "", dt, "", "", "")
-              If dt.Rows.Count > 0 Then
-                If NTSCInt(dt.Rows(0).Item("tb_tippaga")) = 4 Then
+              oCldComm.ValCodiceDb(NTSCInt(.Item("et_codpaga")).ToString, strDitta, "TABPAGA", "N", "", dttTab, "", "", "")
+              If dttTab.Rows.Count > 0 Then
+                If NTSCInt(dttTab.Rows(0).Item("tb_tippaga")) = 4 Then
                   oTestata.dPagato = 0
                   oTestata.dPagatov = 0
                 End If
               End If
-              dt.Clear()
+              dttTab.Clear()
             End If
 
             oTestata.dAbbuono = NTSCDec(.Item("et_abbuono"))
@@ -952,9 +952,9 @@ Partial Public Class CLELBMENU
                 If oPar.strNomProg = "BSPABOLL" Then
                   oCorpo(lRighVend).dValore = dImpriga
                 Else
-                  oCorpo(lRighVend).dValore = ArrDbl(dImpriga * (100 - NTSCDec(dScont1)) / 100 _
-                                                     * (100 - NTSCDec(dScont2)) / 100 _
-                                                     * (100 - NTSCDec(dScoPag)) / 100, oCldComm.TrovaNdec(0))
+                  oCorpo(lRighVend).dValore = ArrDbl(dImpriga * (100 - dScont1) / 100 _
+                                                     * (100 - dScont2) / 100 _
+                                                     * (100 - dScoPag) / 100, oCldComm.TrovaNdec(0))
                 End If
               End If
               'importo lordo
@@ -969,9 +969,9 @@ Partial Public Class CLELBMENU
                 If UCase(Left(strCodArt, 5)) = "CONAI" OrElse lAcnum > 0 Then
                   dImponibciva = dImprigaCiva
                 Else
-                  dImponibciva = ArrDbl(dImprigaCiva * (100 - NTSCDec(dScont1)) / 100 _
-                                        * (100 - NTSCDec(dScont2)) / 100 _
-                                        * (100 - NTSCDec(dScoPag)) / 100, oCldComm.TrovaNdec(0))
+                  dImponibciva = ArrDbl(dImprigaCiva * (100 - dScont1) / 100 _
+                                        * (100 - dScont2) / 100 _
+                                        * (100 - dScoPag) / 100, oCldComm.TrovaNdec(0))
                 End If
                 oTestata.dTotmerceciva = ArrDbl(oTestata.dTotmerceciva + dImponibciva, oCldComm.TrovaNdec(0))
               End If
@@ -992,21 +992,21 @@ Partial Public Class CLELBMENU
                 Case "N"
                   oTestata.dEdNonsogg = oTestata.dEdNonsogg + dImpriga
               End Select
-              oCldComm.ValCodiceDb(strCodvpar, strDitta, "TABVPAR", "S", "", dt, "", "", "")
-              If dt.Rows.Count > 0 Then
-                If NTSCStr(dt.Rows(0).Item("tb_apprit")) = "S" Then
+              oCldComm.ValCodiceDb(strCodvpar, strDitta, "TABVPAR", "S", "", dttTab, "", "", "")
+              If dttTab.Rows.Count > 0 Then
+                If NTSCStr(dttTab.Rows(0).Item("tb_apprit")) = "S" Then
                   oTestata.dBaseRit = oTestata.dBaseRit + dImpriga
                 End If
-                If NTSCStr(dt.Rows(0).Item("tb_appcascom")) = "S" Then
+                If NTSCStr(dttTab.Rows(0).Item("tb_appcascom")) = "S" Then
                   oTestata.dBaseCascom = oTestata.dBaseCascom + dImpriga
                 End If
-                If NTSCStr(dt.Rows(0).Item("tb_appspegen")) = "S" Then
+                If NTSCStr(dttTab.Rows(0).Item("tb_appspegen")) = "S" Then
                   oTestata.dBaseSpegen = oTestata.dBaseSpegen + dImpriga
                 End If
               End If
-              ' dt is shared with the payment-table lookups, so it is cleared after every use
+              ' dttTab is shared with the payment-table lookups, so it is cleared after every use
               ' before the next lookup fills it.
-              dt.Clear()
+              dttTab.Clear()
             End If
 
             ' Gift rows marked "P" go to the separate gift VAT summary. Rows marked "M" and "O"
@@ -1046,19 +1046,19 @@ Partial Public Class CLELBMENU
                   End If
                   ' The first slot that already holds this code or is still 0 is used. Because
                   ' slots fill from index 0 with no gaps, the first 0 marks the end of the
-                  ' summary, which the loop at 1030 relies on.
+                  ' summary, which the loop further down relies on.
                   If oTestata.nCodiva(i) = nCodaliq OrElse oTestata.nCodiva(i) = 0 Then
                     oTestata.nCodiva(i) = nCodaliq
                     If nValuta <> 0 Then
                       oTestata.dImponibv(i) = _
-                        ArrDbl(NTSCDec(oTestata.dImponibv(i)) + oCorpo(lRighVend).dValorev, oCldComm.TrovaNdec(nValuta))
+                        ArrDbl(oTestata.dImponibv(i) + oCorpo(lRighVend).dValorev, oCldComm.TrovaNdec(nValuta))
                     Else
                       oTestata.dImponib(i) = _
-                        ArrDbl(NTSCDec(oTestata.dImponib(i)) + oCorpo(lRighVend).dValore, oCldComm.TrovaNdec(0))
+                        ArrDbl(oTestata.dImponib(i) + oCorpo(lRighVend).dValore, oCldComm.TrovaNdec(0))
 
                       If bScorp Then
                         oTestata.dImponibciva(i) = _
-                          ArrDbl(NTSCDec(oTestata.dImponibciva(i)) + dImponibciva, oCldComm.TrovaNdec(0))
+                          ArrDbl(oTestata.dImponibciva(i) + dImponibciva, oCldComm.TrovaNdec(0))
                       End If
                     End If
                     Exit For

@@ -26,7 +26,7 @@ Partial Public Class CLELBMENU
         Dim dImpSpeNonImp As Decimal
         Dim dImpSpeNonImpv As Decimal
         Dim dImpoPc As Decimal
-        Dim nNumCodiva As Integer
+        Dim nSpeTraspRipartisciIva As Integer
         Dim nAliqSpese As Integer
         Dim i As Integer
         Dim nNumDec As Integer
@@ -39,7 +39,6 @@ Partial Public Class CLELBMENU
         Dim nAliqSpese15 As Integer
         Dim dTotImponibile As Decimal, dSu As Decimal, dSAdd As Decimal
         Dim dTotOmag As Decimal, dTotOmagv As Decimal
-        Dim dSmallBug As Decimal
         Dim nInizio As Integer, nFine As Integer
         Try
             '
@@ -51,7 +50,7 @@ Partial Public Class CLELBMENU
             ' -1 spreads transport VAT over the goods rates on every document, 1 only on issued
             ' documents, and 2 only on received ones. Any other value keeps transport on its own
             ' rate. Spreading never happens with scorporo or with a foreign currency.
-            nNumCodiva = CLN__STD.NTSCInt(oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "SpeTraspRipartisciIva", "0", " ", "0"))
+            nSpeTraspRipartisciIva = CLN__STD.NTSCInt(oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "SpeTraspRipartisciIva", "0", " ", "0"))
 
             nNumDec = oCldComm.TrovaNdec(nValuta)
 
@@ -218,7 +217,7 @@ Partial Public Class CLELBMENU
                     nAliqSpese15 = oPar.nPeacIva15
                 End If
 
-                ' nCodese overrides the rate for transport and packing, and through 226 also for
+                ' nCodese overrides the rate for transport and packing, and through nAliqInc also for
                 ' collection unless nIvaSpeseIncasso is set. It never overrides the stamp-duty
                 ' rate nAliqSpese15.
                 If nCodese <> 0 Then
@@ -292,9 +291,9 @@ Partial Public Class CLELBMENU
             ' ****************************************************
             ' *** Ripartizione IVA delle spese di trasporto dal Totale Merce  ***
             ' ****************************************************
-            If (Not oPar.bSbloccaIva) And (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nNumCodiva = -1 _
-                Or (nNumCodiva = 1 And oPar.bDocEmesso) _
-                Or (nNumCodiva = 2 And Not oPar.bDocEmesso)) Then
+            If (Not oPar.bSbloccaIva) And (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nSpeTraspRipartisciIva = -1 _
+                Or (nSpeTraspRipartisciIva = 1 And oPar.bDocEmesso) _
+                Or (nSpeTraspRipartisciIva = 2 And Not oPar.bDocEmesso)) Then
                 dTotImponibile = 0
                 ' Spreads transport over the rates in proportion to each taxable amount, scanning
                 ' from slot 8 down. Slot 0 takes whatever is left, so the spread always adds up
@@ -321,18 +320,18 @@ Partial Public Class CLELBMENU
                 Next
             End If
 
-            ' Totals the expenses before transport is zeroed at 321, so dTotSpese always includes
+            ' Totals the expenses before transport is zeroed below, so dTotSpese always includes
             ' transport.
             oTestata.dTotSpese = CLN__STD.ArrDbl(dSpeseTrasp + dSpeseInc + dImpSpeNonImp + dSpeseImb, oCldComm.TrovaNdec(0))
             oTestata.dTotSpesev = CLN__STD.ArrDbl(dspeseTraspSc + dSpeseIncSc + dImpSpeNonImpv + dSpeseImbSc, nNumDec)
 
             'Spese di trasporto gia' ripartite: non vanno aggiunte al castelletto
-            If (Not oPar.bSbloccaIva) And (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nNumCodiva = -1 _
-                Or (nNumCodiva = 1 And oPar.bDocEmesso) _
-                Or (nNumCodiva = 2 And Not oPar.bDocEmesso)) Then
-                ' Transport already spread must not be added to the transport rate again at 336.
-                ' Its amount is kept in dTotImponibile and restored at 369, so the checks at 445
-                ' and 467 still count it.
+            If (Not oPar.bSbloccaIva) And (Not bScorp) And (nValuta = 0) And dSpeseTrasp <> 0 And (nSpeTraspRipartisciIva = -1 _
+                Or (nSpeTraspRipartisciIva = 1 And oPar.bDocEmesso) _
+                Or (nSpeTraspRipartisciIva = 2 And Not oPar.bDocEmesso)) Then
+                ' Transport already spread must not be added to the transport rate again.
+                ' Its amount is kept in dTotImponibile and restored further down, so the later
+                ' checks still count it.
                 dTotImponibile = dSpeseTrasp
                 dSpeseTrasp = 0
             End If
@@ -355,8 +354,8 @@ Partial Public Class CLELBMENU
                             oTestata.nCodiva(i) = nAliqSpese
                             oTestata.dImponib(i) = CLN__STD.ArrDbl(oTestata.dImponib(i) + dSpeseTrasp + dSpeseImb, oCldComm.TrovaNdec(0)) ' Calcolo imponibile del castelletto iva
                             oTestata.dImponibv(i) = CLN__STD.ArrDbl(oTestata.dImponibv(i) + dspeseTraspSc + dSpeseImbSc, nNumDec)
-                            ' dImponibciva collects VAT-inclusive bases. Only the scorporo path at
-                            ' 408 derives the taxable amount and VAT from it.
+                            ' dImponibciva collects VAT-inclusive bases. Only the scorporo path further
+                            ' down derives the taxable amount and VAT from it.
                             oTestata.dImponibciva(i) = CLN__STD.ArrDbl(oTestata.dImponibciva(i) + dSpeAccSepScorp + dSpeImbSepScorp, oCldComm.TrovaNdec(0))
 
                             Exit For
@@ -385,9 +384,9 @@ Partial Public Class CLELBMENU
                     Next
                 End If
 
-                If Not bScorp And (nValuta = 0) And dTotImponibile <> 0 And (nNumCodiva = -1 _
-                                 Or (nNumCodiva = 1 And oPar.bDocEmesso) _
-                                 Or (nNumCodiva = 2 And Not oPar.bDocEmesso)) Then
+                If Not bScorp And (nValuta = 0) And dTotImponibile <> 0 And (nSpeTraspRipartisciIva = -1 _
+                                 Or (nSpeTraspRipartisciIva = 1 And oPar.bDocEmesso) _
+                                 Or (nSpeTraspRipartisciIva = 2 And Not oPar.bDocEmesso)) Then
                     dSpeseTrasp = dTotImponibile
                 End If
                 If oTestata.dBolli <> 0 Then
@@ -422,8 +421,8 @@ Partial Public Class CLELBMENU
 
                         If oTestata.nCodiva(i) = 0 Then Exit For
                         oTestata.dImpostav(i) = CLN__STD.ArrDbl(oCldComm.CalcolaIva(oTestata.dImponibv(i), oTestata.nCodiva(i), oCldComm.TrovaNdec(nValuta)), nNumDec)
-                        oTestata.dImponib(i) = CLN__STD.ArrDbl(oCldComm.ConvImpValuta(strDitta, False, oTestata.dImponibv(i), nValuta, dtDatDoc, CLN__STD.NTSCDec(dCambio), bErrore), oCldComm.TrovaNdec(0))
-                        oTestata.dImposta(i) = CLN__STD.ArrDbl(oCldComm.ConvImpValuta(strDitta, False, oTestata.dImpostav(i), nValuta, dtDatDoc, CLN__STD.NTSCDec(dCambio), bErrore), oCldComm.TrovaNdec(0))
+                        oTestata.dImponib(i) = CLN__STD.ArrDbl(oCldComm.ConvImpValuta(strDitta, False, oTestata.dImponibv(i), nValuta, dtDatDoc, dCambio, bErrore), oCldComm.TrovaNdec(0))
+                        oTestata.dImposta(i) = CLN__STD.ArrDbl(oCldComm.ConvImpValuta(strDitta, False, oTestata.dImpostav(i), nValuta, dtDatDoc, dCambio, bErrore), oCldComm.TrovaNdec(0))
                     Next i
 
                 Else 'caso valuta nazionale e non blocco iva
@@ -499,7 +498,7 @@ Partial Public Class CLELBMENU
             'Differenze
             oTestata.dDiffIva = CLN__STD.ArrDbl(oTestata.dTotdoc - (oTestata.dTotImpon + oTestata.dTotIva), oCldComm.TrovaNdec(0))
             ' dDiffDA compares the total with revenue lines, VAT and expenses. This is why spread
-            ' transport was restored at 369.
+            ' transport was restored above.
             oTestata.dDiffDA = CLN__STD.ArrDbl(oTestata.dTotdoc - (oTestata.dTotimpocontr + oTestata.dTotIva + dSpeseTrasp + dSpeseInc + dImpSpeNonImp + dSpeseImb), oCldComm.TrovaNdec(0))
 
             'Totomag non puo' essere maggiore del totale documento
@@ -551,8 +550,7 @@ Partial Public Class CLELBMENU
             ' mode to the amount paid; either way the remainder becomes zero. Example: threshold
             ' 0.05 and remainder 0.03 add 0.03.
             If (oPar.strNomProg = "BSVEFADI" Or oPar.strNomProg = "BSVEFDIN") And oPar.nGestScostAcconti > 0 And (oTestata.dPagato > 0 Or oTestata.dPagato2 > 0) Then
-                dSmallBug = oPar.dImpoScostAcconti
-                If System.Math.Abs(oTestata.dRimanenza) < dSmallBug Then
+                If System.Math.Abs(oTestata.dRimanenza) < oPar.dImpoScostAcconti Then
                     If oPar.nGestScostAcconti = 1 Then
                         oTestata.dAbbuono = oTestata.dAbbuono + oTestata.dRimanenza
                         oTestata.dAbbuonov = oTestata.dAbbuonov + oTestata.dRimanenzav
@@ -570,8 +568,8 @@ Partial Public Class CLELBMENU
 
             Return True
 
-        Catch excallmast As Exception
-            Throw New NTSException(CLN__STD.GestError(excallmast, Me, "", oApp.InfoError, "", False))
+        Catch ex As Exception
+            Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
 
 

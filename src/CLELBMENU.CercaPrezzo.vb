@@ -11,7 +11,7 @@ Partial Public Class CLELBMENU
     For n = 1 To Len(strIn)
       Select Case Mid(strIn, n, 1)
         ' The first matching Case wins, so the accented-vowel cases must stay above the letter
-        ' range at 26. A grave or acute vowel becomes the plain vowel plus an apostrophe, so the
+        ' range below. A grave or acute vowel becomes the plain vowel plus an apostrophe, so the
         ' output can be longer than the input: "Perché.xml" becomes "Perche'.xml".
         Case "à", "á"
           strBuf = strBuf & "a'"
@@ -197,7 +197,7 @@ Partial Public Class CLELBMENU
 
       Dim _Dummy As Object = Nothing
 
-      ' Positions 14 to 29 hold the ByRef outputs and are read back by index at 191. Adding or
+      ' Positions 14 to 29 hold the ByRef outputs and are read back by index below. Adding or
       ' reordering entries here breaks that copy-back.
       Dim MyPars As New ArrayList(New Object() {strDitta, strCodart, nCodlavo, lConto, nListino, _
                                                 strUnmisin, nFase, strTipoval, bConspromo, nCodpromoin, _

@@ -92,8 +92,7 @@ Partial Public Class CLELBMENU
     Overridable Function CalcolaDataValuta(ByVal strDitta As String, ByRef nCodbanc As Integer, ByVal lContobanca As Integer, ByVal nCodcauc As Integer, ByVal strDatreg As String, ByRef bNontrovato As Boolean) As String
         '-------------------------------------------------------------------------------------
         Dim dtmDataAdd As DateTime           ' data x aggiungere
-        Dim dtmOutDate As DateTime          ' data di output
-        Dim snaCondban As New DataTable
+        Dim dttCondban As New DataTable
         Dim nI As Integer = 0
         Dim nj As Integer = 0
         Dim nk As Integer = 0
@@ -119,26 +118,25 @@ Partial Public Class CLELBMENU
                 End If
             End If
             'b] cerco data valuta caus.banca
-            If Not oCldComm.GetCondban(strDitta, nCodbanc, nCodcauc, snaCondban) Then
+            If Not oCldComm.GetCondban(strDitta, nCodbanc, nCodcauc, dttCondban) Then
                 Return strDatreg
             End If
-            If snaCondban.Rows.Count = 0 Then
+            If dttCondban.Rows.Count = 0 Then
                 'non trovato:esco
-                snaCondban.Clear()
+                dttCondban.Clear()
                 Return strDatreg
             End If
             ' Only the first condition row is read.
-            strIndicatore = snaCondban.Rows(0)("cb_avaind").ToString
-            strValfiss = snaCondban.Rows(0)("cb_valfiss").ToString
-            nI = NTSCInt(snaCondban.Rows(0)("cb_ggvalu"))
-            snaCondban.Clear()
+            strIndicatore = dttCondban.Rows(0)("cb_avaind").ToString
+            strValfiss = dttCondban.Rows(0)("cb_valfiss").ToString
+            nI = NTSCInt(dttCondban.Rows(0)("cb_ggvalu"))
+            dttCondban.Clear()
             'c] indicatore segno
             If strIndicatore = "-" Then nI = nI * -1
             bNontrovato = Not (strValfiss = "S" Or strValfiss = "N" Or strValfiss = "D")
             If strValfiss = "S" Then
                 'gg solari
-                dtmOutDate = DateAdd("d", nI, NTSCDate(strDatreg))
-                Return dtmOutDate.ToShortDateString
+                Return DateAdd("d", nI, NTSCDate(strDatreg)).ToShortDateString
             ElseIf strValfiss = "N" Then
                 'gg lavorativi
                 nMaxValu = nI
@@ -193,7 +191,7 @@ Partial Public Class CLELBMENU
     Overridable Function ConvImpEur(ByVal bPrzun As Boolean, ByVal dImportoin As Decimal, ByVal nCodVal As Integer, ByVal dtDataValidita As DateTime, ByRef dCambiout As Decimal, Optional ByVal bCancel As Boolean = False) As Decimal
         '-------------------------------------------------------------------------------------
         Try
-            Return CType(oCldComm, CLD__BASE).ConvImpEur(bPrzun, dImportoin, nCodVal, dtDataValidita, dCambiout, bCancel)
+            Return oCldComm.ConvImpEur(bPrzun, dImportoin, nCodVal, dtDataValidita, dCambiout, bCancel)
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, , oApp.InfoError))
         End Try

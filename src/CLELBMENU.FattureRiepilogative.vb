@@ -19,16 +19,16 @@ Partial Public Class CLELBMENU
                                                          ByRef Testata As OutTestata, ByRef strError As String, ByRef bCalcolaRagg As Boolean) As Boolean
         Dim bConvFlag As Boolean
         ' Imposto le collezioni per mantenere i valori dei totali per aliquota
-        Dim nImponibili(8) As Decimal
-        Dim nImponibiliV(8) As Decimal
-        Dim nImpImponibiliCIVA(8) As Decimal
+        Dim dImponibili(8) As Decimal
+        Dim dImponibiliV(8) As Decimal
+        Dim dImponibiliCIVA(8) As Decimal
         Dim bRit As Boolean
         Dim dtrDDt As DataRow
-        Dim oDtsRighe As New DataTable
-        Dim oDtsTmpTestata As New DataTable
-        Dim bolliIniziali As Decimal = 0
+        Dim dttRighe As New DataTable
+        Dim dttPaga As New DataTable
+        Dim dBolliIniziali As Decimal = 0
         Dim bStornaDDTResoForn As Boolean = CBool(oCldComm.GetSettingBusDitt(strDitta, "BSVEFDIN", "OPZIONI", ".", "StornaDDTResoForn", "0", " ", "0"))
-        Dim nIsNegativo As Integer = 1
+        Dim nSegno As Integer = 1
         Try
             oPar = oParams
             oTestata = Testata
@@ -37,8 +37,8 @@ Partial Public Class CLELBMENU
             If bRit = True Then
                 For Each dtrDDt In dttElencoDDT.Rows
 
-                    Call oCldComm.GetDDTPerCalcoladoc(strDitta, dtrDDt("tm_tipork").ToString, NTSCInt(dtrDDt("tm_anno")), dtrDDt("tm_serie").ToString, NTSCInt(dtrDDt("tm_numdoc")), oDtsRighe)
-                    bRit = (oDtsRighe.Rows.Count = 0)
+                    Call oCldComm.GetDDTPerCalcoladoc(strDitta, dtrDDt("tm_tipork").ToString, NTSCInt(dtrDDt("tm_anno")), dtrDDt("tm_serie").ToString, NTSCInt(dtrDDt("tm_numdoc")), dttRighe)
+                    bRit = (dttRighe.Rows.Count = 0)
 
                     If bRit Then
                         strError += oApp.Tr(Me, 128722727616718750, "Attenzione! Esiste una o più bolle senza righe. Impossibile continuare.") & vbNewLine
@@ -47,21 +47,21 @@ Partial Public Class CLELBMENU
                         Throw (New NTSException(strError))
                     Else
 
-                        nIsNegativo = 1
+                        nSegno = 1
 
                         ' Se il tipo DDT di testata e' nota e anche le righe d'origine sono bolle e devo stornare allora devo mettere le righe negative
                         bRit = NTSCStr(dtrTestata("tm_tipork")) = "K" And NTSCStr(dtrDDt("tm_tipork")) = "B" And bStornaDDTResoForn
                         If bRit Then
-                            nIsNegativo = -1
+                            nSegno = -1
 
-                            For Each oRow As DataRow In oDtsRighe.Rows
+                            For Each oRow As DataRow In dttRighe.Rows
                                 oRow("mm_colli") = NTSCDec(oRow("mm_colli")) * -1
                                 oRow("mm_quant") = NTSCDec(oRow("mm_quant")) * -1
                             Next
 
                             ' The negated quantities are committed as the rows' current values, so
                             ' the table carries no pending changes into the line calculation.
-                            oDtsRighe.AcceptChanges()
+                            dttRighe.AcceptChanges()
                         End If
 
                         '*******************************************************************
@@ -153,7 +153,7 @@ Partial Public Class CLELBMENU
                             With oTestata
                                 ' Only the parcel count follows the sign of the delivery note.
                                 ' Gross and net weights are always added as positive values.
-                                .dTotcoll += NTSCDec(dtrDDt.Item("tm_totcoll")) * nIsNegativo
+                                .dTotcoll += NTSCDec(dtrDDt.Item("tm_totcoll")) * nSegno
                                 .dPeso += NTSCDec(dtrDDt.Item("tm_peso"))
                                 .dPesonetto += NTSCDec(dtrDDt.Item("tm_pesonetto"))
                             End With
@@ -173,13 +173,13 @@ Partial Public Class CLELBMENU
                         If bCalcolaRagg = False Then
                             ' ReDim with Rows.Count gives one more element than there are rows.
                             ' For example, 3 rows produce indexes 0 to 3.
-                            ReDim oCorpo(oDtsRighe.Rows.Count)
+                            ReDim oCorpo(dttRighe.Rows.Count)
 
                             For nCount As Integer = 0 To oCorpo.Length - 1
                                 oCorpo(nCount) = New OutCorpo
                             Next
 
-                            Call Calcola1(strDitta, dtrTestata, dtrTestataC.Table, oDtsRighe)
+                            Call Calcola1(strDitta, dtrTestata, dtrTestataC.Table, dttRighe)
                         End If
                     End If
                 Next
@@ -187,23 +187,23 @@ Partial Public Class CLELBMENU
                 ' In grouped mode the lines of every listed delivery note are fetched once and
                 ' calculated in a single pass after the loop.
                 If bCalcolaRagg = True Then
-                    Call oCldComm.GetDDTPerCalcoladocRagg(strDitta, dttElencoDDT, oDtsRighe)
+                    Call oCldComm.GetDDTPerCalcoladocRagg(strDitta, dttElencoDDT, dttRighe)
                     ' Same reversal of the "B" lines as in the per-note loop.
                     If NTSCStr(dtrTestata("tm_tipork")) = "K" And bStornaDDTResoForn Then
-                        For Each oRow As DataRow In oDtsRighe.Select("mm_tipork = 'B'")
+                        For Each oRow As DataRow In dttRighe.Select("mm_tipork = 'B'")
                             oRow("mm_colli") = NTSCDec(oRow("mm_colli")) * -1
                             oRow("mm_quant") = NTSCDec(oRow("mm_quant")) * -1
                         Next
-                        oDtsRighe.AcceptChanges()
+                        dttRighe.AcceptChanges()
                     End If
 
-                    ReDim oCorpo(oDtsRighe.Rows.Count)
+                    ReDim oCorpo(dttRighe.Rows.Count)
 
                     For nCount As Integer = 0 To oCorpo.Length - 1
                         oCorpo(nCount) = New OutCorpo
                     Next
 
-                    Call Calcola1(strDitta, dtrTestata, dtrTestataC.Table, oDtsRighe)
+                    Call Calcola1(strDitta, dtrTestata, dtrTestataC.Table, dttRighe)
                 End If
 
                 If NTSCStr(dtrTestata("tm_flscdb")) <> "S" Then
@@ -211,19 +211,19 @@ Partial Public Class CLELBMENU
                     bRit = (oParams.bNew = False) AndAlso NTSCInt(dtrTestata("tm_codpaga")) = NTSCInt(dtrTestata("tm_codpaga", DataRowVersion.Original))
                     If Not bRit Then
 
-                        Call oCldComm.ValCodiceDb(NTSCInt(dtrTestata("tm_codpaga")).ToString, strDitta, "TABPAGA", "N", "", oDtsTmpTestata, "", "", "")
-                        bRit = (oDtsTmpTestata.Rows.Count > 0)
+                        Call oCldComm.ValCodiceDb(NTSCInt(dtrTestata("tm_codpaga")).ToString, strDitta, "TABPAGA", "N", "", dttPaga, "", "", "")
+                        bRit = (dttPaga.Rows.Count > 0)
                         If bRit Then
                             If dtrTestata.Item("tm_flspinc").ToString = "S" Then
                                 ' Collection costs come from the payment term only when tm_flspinc
                                 ' = "S". Otherwise they are set to zero.
-                                dtrTestata.Item("tm_speinc") = NTSCDec(oDtsTmpTestata.Rows.Item(0).Item("tb_speinca"))
+                                dtrTestata.Item("tm_speinc") = NTSCDec(dttPaga.Rows.Item(0).Item("tb_speinca"))
                             Else
                                 dtrTestata.Item("tm_speinc") = 0
                             End If
                         End If
 
-                        oDtsTmpTestata.Clear()
+                        dttPaga.Clear()
 
                         ' Calcolo le sp.ef. in val.estera
                         bRit = NTSCInt(dtrTestata("tm_valuta")) <> 0
@@ -253,12 +253,12 @@ Partial Public Class CLELBMENU
                 ' The contribution tax total and the nine taxable-amount slots, indexes 0 to 8,
                 ' are saved before Calcola2. They are restored if a second Calcola2 pass is
                 ' needed.
-                Dim ldImposta As Decimal = oTestata.dTotimpocontr
+                Dim dTotimpocontrSalv As Decimal = oTestata.dTotimpocontr
 
                 For nCont As Integer = 0 To 8
-                    nImponibili(nCont) = oTestata.dImponib(nCont)
-                    nImponibiliV(nCont) = oTestata.dImponibv(nCont)
-                    nImpImponibiliCIVA(nCont) = oTestata.dImponibciva(nCont)
+                    dImponibili(nCont) = oTestata.dImponib(nCont)
+                    dImponibiliV(nCont) = oTestata.dImponibv(nCont)
+                    dImponibiliCIVA(nCont) = oTestata.dImponibciva(nCont)
                 Next
 
                 bRit = Calcola2(strDitta)
@@ -269,7 +269,7 @@ Partial Public Class CLELBMENU
                     If bRit Then
                         ' Stamp duty is recalculated if any one of these three conditions holds.
                         If oPar.bCalcolaBolli Or oPar.nCodese <> 0 Or oPar.bDeterminaBolliSuOperazEsenti Then
-                            bolliIniziali = oTestata.dBolli
+                            dBolliIniziali = oTestata.dBolli
 
                             oTestata.dBolli = Me.CalcolaBolli(strDitta, _
                                                               NTSCInt(dtrTestata("tm_codpaga")), _
@@ -287,7 +287,7 @@ Partial Public Class CLELBMENU
 
                             ' The recalculation runs only when stamp duty actually changed.
                             ' Otherwise the single Calcola2 pass stands.
-                            If oTestata.dBolli <> bolliIniziali Then
+                            If oTestata.dBolli <> dBolliIniziali Then
                                 If NTSCInt(dtrTestata("tm_valuta")) <> 0 Then
                                     ' Same round trip as for collection costs: the currency amount
                                     ' is derived first and the local amount is rebuilt from it.
@@ -309,11 +309,11 @@ Partial Public Class CLELBMENU
                                 ' Calcola2 changes these totals, so they are restored before it
                                 ' runs again. This keeps the taxable amounts from being counted
                                 ' twice.
-                                oTestata.dTotimpocontr = ldImposta
+                                oTestata.dTotimpocontr = dTotimpocontrSalv
                                 For nCont As Integer = 0 To 8
-                                    oTestata.dImponib(nCont) = nImponibili(nCont)
-                                    oTestata.dImponibv(nCont) = nImponibiliV(nCont)
-                                    oTestata.dImponibciva(nCont) = nImpImponibiliCIVA(nCont)
+                                    oTestata.dImponib(nCont) = dImponibili(nCont)
+                                    oTestata.dImponibv(nCont) = dImponibiliV(nCont)
+                                    oTestata.dImponibciva(nCont) = dImponibiliCIVA(nCont)
                                 Next
 
                                 bRit = Calcola2(strDitta)
@@ -330,8 +330,8 @@ Partial Public Class CLELBMENU
             Throw (New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False)))
         Finally
             ' Both work tables are cleared whether the calculation succeeds or fails.
-            oDtsRighe.Clear()
-            oDtsTmpTestata.Clear()
+            dttRighe.Clear()
+            dttPaga.Clear()
         End Try
     End Function
 

@@ -16,32 +16,32 @@ Partial Public Class CLELBMENU
     ''' again as NTSException.
     ''' </summary>
     Public Overridable Function CalcolaScad(ByVal strDitta As String, ByVal nCodpaga As Integer, ByVal strDatrif As String, ByVal dTotfat As Decimal, ByVal dTotfatval As Decimal, ByVal dIva As Decimal, ByVal dIvaval As Decimal, ByVal dSpese As Decimal, ByVal dSpeseval As Decimal, ByRef strDatsca() As String, ByRef dImpsca() As Decimal, ByRef dImpscaval() As Decimal, ByRef nTiporata() As Integer, ByRef strErr As String, Optional ByVal nCodvalu As Integer = 99, Optional ByVal lConto As Integer = 0) As Integer
-        Dim rowPaga As DataTable
+        Dim dttPaga As DataTable
         'Valuta di conversione
         Dim nFlValuta As Integer
         ' Numero di cifre decimali
-        Dim nDecimPaga As Integer, nDecValRec As Integer
+        Dim nDecorPaga As Integer, nDecValRec As Integer
         Dim dImpAcc1 As Decimal, dImpAcc2 As Decimal
-        Dim lMese As Boolean, lInvertiFM As Boolean
+        Dim bFineMese As Boolean, bInvertiFM As Boolean
         Dim nNumRate As Integer, nGgIniz As Integer, nGioPeri As Integer, nGioPeri2 As Integer
         Dim nGiorni(6) As Integer, nGiornoFis As Integer, nGiornoFissa As Integer, nMeseEsc1 As Integer, nMeseEsc2 As Integer
-        Dim nTipport2 As Integer
+        Dim nTipoPaga As Integer
         Dim nIndice1 As Integer, nIndice2 As Integer ' Indici di ciclo
         Dim nResto As Integer, nResto2 As Integer, nResto3 As Integer
         Dim nIntMese As Integer, nIntMese2 As Integer, nIntMese3 As Integer, nIntMeseFis As Integer
         Dim nDecValRif As Integer
-        Dim totfat As Decimal, totfatval As Decimal
+        Dim dTotfatResiduo As Decimal, dTotfatvalResiduo As Decimal
         Dim strDatsca2 As String
         Dim nRataTipp(6) As Integer
-        Dim nRataQuota(6) As Decimal
+        Dim dRataQuota(6) As Decimal
         Dim strRataBase(6) As String
-        Dim rowAnag As System.Data.DataTable
+        Dim dttAnag As System.Data.DataTable
         Dim nTipportMese As Integer
-        rowAnag = New DataTable
-        rowPaga = New DataTable
-        Dim nSommaPerc As Decimal, nSommaPercval As Decimal
-        totfat = 0
-        totfatval = 0
+        dttAnag = New DataTable
+        dttPaga = New DataTable
+        Dim dImpPrimaRata As Decimal, dImpPrimaRataval As Decimal
+        dTotfatResiduo = 0
+        dTotfatvalResiduo = 0
         '
         ''' <summary><para>Calcola la struttura del pagamento in base alle informazioni in tabella dei pagamenti riferita alla chiave nCodpaga
         '''  Ritorna il numero di scadenze generate e parametrizza un vettore con le date di scadenza(strDatsca()) e un vettore con gli importi delle scadenze(dImpsca())</para>
@@ -49,14 +49,14 @@ Partial Public Class CLELBMENU
         ''' <para>Output: struttura del pagamento risolta (strDatsca,dImpsca)</para>
         ''' </summary>'
         Dim strGioPeri As String
-        Dim lApp As Boolean
+        Dim bGioPeriFineMese As Boolean
         Dim strTipo As String
         Dim strCalVal As String
         Dim strDatscaFis As String
-        Dim TipoMese As String
+        Dim strTipoMese As String
         strTipo = ""
         strDatsca2 = ""
-        lMese = False
+        bFineMese = False
         Try
             '   Inizializzazione vettore strDatsca
             strErr = ""
@@ -76,7 +76,7 @@ Partial Public Class CLELBMENU
                     nDecValRec = 2
             End Select
             ' Rate a 0
-            Dim nMaxRate As Integer
+            Dim nPrimaRata As Integer
             dImpAcc1 = 0
             dImpAcc2 = 0
             ' Index 0 is never touched. Stale data beyond the returned count is cleared here.
@@ -88,83 +88,83 @@ Partial Public Class CLELBMENU
             Next
             '
             ' Lettura tabella pagamenti - prima lettura nello schema azienda DITTA
-            Call oCldComm.ValCodiceDb(nCodpaga.ToString, strDitta, "TABPAGA", "N", "", rowPaga, "", "", "")
+            Call oCldComm.ValCodiceDb(nCodpaga.ToString, strDitta, "TABPAGA", "N", "", dttPaga, "", "", "")
             '
             ' Caso di codice pagamento errato
-            If rowPaga.Rows.Count = 0 Then
-                rowPaga.Clear()
+            If dttPaga.Rows.Count = 0 Then
+                dttPaga.Clear()
                 CalcolaScad = 0
                 Exit Function
             End If
 
             'Mod: 10/12/1997
-            nTipport2 = NTSCInt(rowPaga.Rows(0).Item("tb_tippaga"))
-            nNumRate = NTSCInt(rowPaga.Rows(0).Item("tb_numrate"))
-            nGgIniz = NTSCInt(rowPaga.Rows(0).Item("tb_gioiniz"))
-            nGioPeri = NTSCInt(rowPaga.Rows(0).Item("tb_gioperi"))
-            nMaxRate = NTSCInt(rowPaga.Rows(0).Item("tb_prirata"))
+            nTipoPaga = NTSCInt(dttPaga.Rows(0).Item("tb_tippaga"))
+            nNumRate = NTSCInt(dttPaga.Rows(0).Item("tb_numrate"))
+            nGgIniz = NTSCInt(dttPaga.Rows(0).Item("tb_gioiniz"))
+            nGioPeri = NTSCInt(dttPaga.Rows(0).Item("tb_gioperi"))
+            nPrimaRata = NTSCInt(dttPaga.Rows(0).Item("tb_prirata"))
             '
             ' Tipo decorrenza del pagamento
-            nDecimPaga = NTSCInt(rowPaga.Rows(0).Item("tb_decpaga"))
-            nGiornoFis = NTSCInt(rowPaga.Rows(0).Item("tb_giofiss"))
+            nDecorPaga = NTSCInt(dttPaga.Rows(0).Item("tb_decpaga"))
+            nGiornoFis = NTSCInt(dttPaga.Rows(0).Item("tb_giofiss"))
             'Test: 10-01-98
-            nMeseEsc1 = NTSCInt(rowPaga.Rows(0).Item("tb_mesees1"))
-            nMeseEsc2 = NTSCInt(rowPaga.Rows(0).Item("tb_mesees2"))
+            nMeseEsc1 = NTSCInt(dttPaga.Rows(0).Item("tb_mesees1"))
+            nMeseEsc2 = NTSCInt(dttPaga.Rows(0).Item("tb_mesees2"))
             '16/01/98
-            TipoMese = "N"
+            strTipoMese = "N"
             nGioPeri2 = 0
-            TipoMese = rowPaga.Rows(0).Item("tb_shiftm").ToString
-            nGioPeri2 = NTSCInt(rowPaga.Rows(0).Item("tb_gioiniz2"))
+            strTipoMese = dttPaga.Rows(0).Item("tb_shiftm").ToString
+            nGioPeri2 = NTSCInt(dttPaga.Rows(0).Item("tb_gioiniz2"))
             ' Zero means the second instalment falls one period after the first.
             If nGioPeri2 = 0 Then nGioPeri2 = nGgIniz + nGioPeri
-            strCalVal = rowPaga.Rows(0).Item("tb_flcondp").ToString
+            strCalVal = dttPaga.Rows(0).Item("tb_flcondp").ToString
             '
             ' Pagamento diverso
             If strCalVal = "S" Then
-                nRataTipp(1) = NTSCInt(rowPaga.Rows(0).Item("tb_tipp_1"))
-                nRataTipp(2) = NTSCInt(rowPaga.Rows(0).Item("tb_tipp_2"))
-                nRataTipp(3) = NTSCInt(rowPaga.Rows(0).Item("tb_tipp_3"))
-                nRataTipp(4) = NTSCInt(rowPaga.Rows(0).Item("tb_tipp_4"))
-                nRataTipp(5) = NTSCInt(rowPaga.Rows(0).Item("tb_tipp_5"))
-                nRataTipp(6) = NTSCInt(rowPaga.Rows(0).Item("tb_tipp_6"))
+                nRataTipp(1) = NTSCInt(dttPaga.Rows(0).Item("tb_tipp_1"))
+                nRataTipp(2) = NTSCInt(dttPaga.Rows(0).Item("tb_tipp_2"))
+                nRataTipp(3) = NTSCInt(dttPaga.Rows(0).Item("tb_tipp_3"))
+                nRataTipp(4) = NTSCInt(dttPaga.Rows(0).Item("tb_tipp_4"))
+                nRataTipp(5) = NTSCInt(dttPaga.Rows(0).Item("tb_tipp_5"))
+                nRataTipp(6) = NTSCInt(dttPaga.Rows(0).Item("tb_tipp_6"))
                 '
-                nRataQuota(1) = NTSCDec(rowPaga.Rows(0).Item("tb_quota_1"))
-                nRataQuota(2) = NTSCDec(rowPaga.Rows(0).Item("tb_quota_2"))
-                nRataQuota(3) = NTSCDec(rowPaga.Rows(0).Item("tb_quota_3"))
-                nRataQuota(4) = NTSCDec(rowPaga.Rows(0).Item("tb_quota_4"))
-                nRataQuota(5) = NTSCDec(rowPaga.Rows(0).Item("tb_quota_5"))
-                nRataQuota(6) = NTSCDec(rowPaga.Rows(0).Item("tb_quota_6"))
+                dRataQuota(1) = NTSCDec(dttPaga.Rows(0).Item("tb_quota_1"))
+                dRataQuota(2) = NTSCDec(dttPaga.Rows(0).Item("tb_quota_2"))
+                dRataQuota(3) = NTSCDec(dttPaga.Rows(0).Item("tb_quota_3"))
+                dRataQuota(4) = NTSCDec(dttPaga.Rows(0).Item("tb_quota_4"))
+                dRataQuota(5) = NTSCDec(dttPaga.Rows(0).Item("tb_quota_5"))
+                dRataQuota(6) = NTSCDec(dttPaga.Rows(0).Item("tb_quota_6"))
                 '
-                nGiorni(1) = NTSCInt(rowPaga.Rows(0).Item("tb_giorni_1"))
-                nGiorni(2) = NTSCInt(rowPaga.Rows(0).Item("tb_giorni_2"))
-                nGiorni(3) = NTSCInt(rowPaga.Rows(0).Item("tb_giorni_3"))
-                nGiorni(4) = NTSCInt(rowPaga.Rows(0).Item("tb_giorni_4"))
-                nGiorni(5) = NTSCInt(rowPaga.Rows(0).Item("tb_giorni_5"))
-                nGiorni(6) = NTSCInt(rowPaga.Rows(0).Item("tb_giorni_6"))
+                nGiorni(1) = NTSCInt(dttPaga.Rows(0).Item("tb_giorni_1"))
+                nGiorni(2) = NTSCInt(dttPaga.Rows(0).Item("tb_giorni_2"))
+                nGiorni(3) = NTSCInt(dttPaga.Rows(0).Item("tb_giorni_3"))
+                nGiorni(4) = NTSCInt(dttPaga.Rows(0).Item("tb_giorni_4"))
+                nGiorni(5) = NTSCInt(dttPaga.Rows(0).Item("tb_giorni_5"))
+                nGiorni(6) = NTSCInt(dttPaga.Rows(0).Item("tb_giorni_6"))
                 '
-                strRataBase(1) = rowPaga.Rows(0).Item("tb_base_1").ToString
-                strRataBase(2) = rowPaga.Rows(0).Item("tb_base_2").ToString
-                strRataBase(3) = rowPaga.Rows(0).Item("tb_base_3").ToString
-                strRataBase(4) = rowPaga.Rows(0).Item("tb_base_4").ToString
-                strRataBase(5) = rowPaga.Rows(0).Item("tb_base_5").ToString
-                strRataBase(6) = rowPaga.Rows(0).Item("tb_base_6").ToString
+                strRataBase(1) = dttPaga.Rows(0).Item("tb_base_1").ToString
+                strRataBase(2) = dttPaga.Rows(0).Item("tb_base_2").ToString
+                strRataBase(3) = dttPaga.Rows(0).Item("tb_base_3").ToString
+                strRataBase(4) = dttPaga.Rows(0).Item("tb_base_4").ToString
+                strRataBase(5) = dttPaga.Rows(0).Item("tb_base_5").ToString
+                strRataBase(6) = dttPaga.Rows(0).Item("tb_base_6").ToString
             End If
             'lettura Fissa decorrenza in base a anagrafica del cliente/fornitore se specificato
             If lConto <> 0 Then
                 ' The customer's excluded months replace the table's as a pair, and only when
                 ' an_mesees1 is not zero. The fixed day replaces the table's only when it is not
                 ' zero.
-                Call oCldComm.ValCodiceDb(lConto.ToString, strDitta, "ANAGRA", "N", "", rowAnag, "", "", "")
-                If rowAnag.Rows.Count > 0 Then
-                    If NTSCInt(rowAnag.Rows(0).Item("an_mesees1")) <> 0 Then
-                        nMeseEsc1 = NTSCInt(rowAnag.Rows(0).Item("an_mesees1"))
-                        nMeseEsc2 = NTSCInt(rowAnag.Rows(0).Item("an_mesees2"))
+                Call oCldComm.ValCodiceDb(lConto.ToString, strDitta, "ANAGRA", "N", "", dttAnag, "", "", "")
+                If dttAnag.Rows.Count > 0 Then
+                    If NTSCInt(dttAnag.Rows(0).Item("an_mesees1")) <> 0 Then
+                        nMeseEsc1 = NTSCInt(dttAnag.Rows(0).Item("an_mesees1"))
+                        nMeseEsc2 = NTSCInt(dttAnag.Rows(0).Item("an_mesees2"))
                     End If
-                    If NTSCInt(rowAnag.Rows(0).Item("an_giofiss")) <> 0 Then
-                        nGiornoFis = NTSCInt(rowAnag.Rows(0).Item("an_giofiss"))
+                    If NTSCInt(dttAnag.Rows(0).Item("an_giofiss")) <> 0 Then
+                        nGiornoFis = NTSCInt(dttAnag.Rows(0).Item("an_giofiss"))
                     End If
                 End If
-                rowAnag.Clear()
+                dttAnag.Clear()
             End If
             '
             ' Numero di rate
@@ -173,29 +173,29 @@ Partial Public Class CLELBMENU
             ' - Data di inizio scadenze effetti
             strGioPeri = strDatrif
             ' Per il calcolo, parto sempre da Fine Mese controllando che i giorni siano 30*nTerm
-            lInvertiFM = False
+            bInvertiFM = False
             '
-            If nTipportMese = 1 And nDecimPaga = 2 And (nGgIniz Mod 30) <> 0 And strCalVal = "N" Then ' Pagam a cavallo mese
-                lInvertiFM = CBool(oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "InvertiFMmonorata", "0", " ", "0")) ' x scadenziario
-                ' Skips the month-end move of the start date. lInvertiFM can only be True from
+            If nTipportMese = 1 And nDecorPaga = 2 And (nGgIniz Mod 30) <> 0 And strCalVal = "N" Then ' Pagam a cavallo mese
+                bInvertiFM = CBool(oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "InvertiFMmonorata", "0", " ", "0")) ' x scadenziario
+                ' Skips the month-end move of the start date. bInvertiFM can only be True from
                 ' this branch.
-                If lInvertiFM Then GoTo ImpostaP
+                If bInvertiFM Then GoTo ImpostaP
             End If
-            If nDecimPaga = 2 Then ' Fine Mese
+            If nDecorPaga = 2 Then ' Fine Mese
                 strGioPeri = FineMese(strGioPeri)
             End If
 ImpostaP:
             ' Decorrenza 6 replaces the start date with tb_datafdec, overriding any month-end
             ' move. A blank date raises an error, which is rewrapped in the Catch.
-            If nDecimPaga = 6 Then
+            If nDecorPaga = 6 Then
                 'data inizio calcolo riferita a data fissa ma tipo decorrenza diverso da fissa
-                If rowPaga.Rows(0).Item("tb_datafdec").ToString = "" Then
+                If dttPaga.Rows(0).Item("tb_datafdec").ToString = "" Then
                     Throw New NTSException("Attenzione: manca data fissa decorrenza su pagamento " & nCodpaga)
                 End If
-                strGioPeri = rowPaga.Rows(0).Item("tb_datafdec").ToString
+                strGioPeri = dttPaga.Rows(0).Item("tb_datafdec").ToString
             End If
             'Mod 30/01/97 - Rel. 3.02
-            strTipo = NTSCStr(rowPaga.Rows(0).Item("tb_ggcalend")).Trim
+            strTipo = NTSCStr(dttPaga.Rows(0).Item("tb_ggcalend")).Trim
             ' The cap is 30 (A) or 60 (B) days after the month end of the start, not a month end.
             ' From any January start in a 28-day February it is 2 Mar. It is applied only after
             ' zero instalments are removed.
@@ -205,7 +205,7 @@ ImpostaP:
             If strTipo = "B" Then
                 strDatsca2 = DateAdd("d", 60.0#, FineMese(strGioPeri)).ToShortDateString
             End If
-            rowPaga.Clear()
+            dttPaga.Clear()
             ' The fixed day uses the same split: 40 gives 1 month + 10 days, 30 gives 1 month + 0
             ' days.
             nIntMeseFis = NTSCInt(Fix(nGiornoFis / 30))
@@ -221,7 +221,7 @@ ImpostaP:
                 nIntMese3 = NTSCInt(Fix(nGioPeri / 30))
                 nResto3 = nGioPeri - (nIntMese3 * 30)
                 For nIndice1 = 1 To nTipportMese
-                    nTiporata(nIndice1) = nTipport2
+                    nTiporata(nIndice1) = nTipoPaga
                     If nIndice1 = 1 Then
                         strDatsca(nIndice1) = DateAdd("m", nIntMese, strGioPeri).ToShortDateString
                         ' A month-end start keeps month-end dates, for example 31 Jan + 1 month
@@ -231,11 +231,11 @@ ImpostaP:
                         End If
                         strDatsca(nIndice1) = DateAdd("d", nResto, strDatsca(nIndice1)).ToShortDateString
                         'Storico 10/02/99
-                        If nDecimPaga = 5 Then
+                        If nDecorPaga = 5 Then
                             strGioPeri = FineMese(strGioPeri)
                         End If
                         'Storico 10/02/99
-                        If lInvertiFM Then
+                        If bInvertiFM Then
                             strDatsca(nIndice1) = FineMese(strDatsca(nIndice1))
                         End If
                     ElseIf nIndice1 = 2 Then
@@ -263,14 +263,14 @@ ImpostaP:
                         strDatsca(nIndice1) = DateAdd("m", nIntMeseFis, FineMese(strDatsca(nIndice1))).ToShortDateString
                         strDatsca(nIndice1) = DateAdd("d", nGiornoFissa, strDatsca(nIndice1)).ToShortDateString
                         'Fine mese per Shift=Si
-                        If TipoMese = "S" Then
+                        If strTipoMese = "S" Then
                             If EstFineMese(strGioPeri) Then
-                                lApp = True
+                                bGioPeriFineMese = True
                             Else
-                                lApp = False
+                                bGioPeriFineMese = False
                             End If
                             strGioPeri = DateAdd("m", 1.0#, strGioPeri).ToShortDateString
-                            If lApp Then strGioPeri = FineMese(strGioPeri)
+                            If bGioPeriFineMese Then strGioPeri = FineMese(strGioPeri)
                             If EstFineMese(strDatscaFis) Then
                                 ' A fixed day that is an exact multiple of 30 keeps a month-end
                                 ' date at month end.
@@ -294,7 +294,7 @@ ImpostaP:
                         dImpscaval(nIndice1) = dTotfatval - dImpAcc2
                     Else
                         If nIndice1 = 1 Then
-                            Select Case nMaxRate
+                            Select Case nPrimaRata
                                 Case 0
                                     ' With a total of 100.00 and 3 instalments the first is 33.33.
                                     dImpsca(nIndice1) = ArrDbl(dTotfat / nTipportMese, nDecValRif)
@@ -318,14 +318,14 @@ ImpostaP:
                             dImpAcc2 = dImpAcc2 + dImpscaval(nIndice1)
                             ' Set only once, after the first instalment, so every middle
                             ' instalment divides the same remainder.
-                            nSommaPerc = dImpAcc1
-                            nSommaPercval = dImpAcc2
+                            dImpPrimaRata = dImpAcc1
+                            dImpPrimaRataval = dImpAcc2
                         Else
                             ' Each middle instalment shares what the first left over the other
                             ' n-1. With a total of 1000, VAT 220, prirata 1 and 3 instalments:
                             ' 220, 390, then 390 by difference.
-                            dImpsca(nIndice1) = ArrDbl((dTotfat - nSommaPerc) / (nTipportMese - 1), nDecValRif)
-                            dImpscaval(nIndice1) = ArrDbl((dTotfatval - nSommaPercval) / (nTipportMese - 1), nDecValRec)
+                            dImpsca(nIndice1) = ArrDbl((dTotfat - dImpPrimaRata) / (nTipportMese - 1), nDecValRif)
+                            dImpscaval(nIndice1) = ArrDbl((dTotfatval - dImpPrimaRataval) / (nTipportMese - 1), nDecValRec)
                             dImpAcc1 = dImpAcc1 + dImpsca(nIndice1)
                             dImpAcc2 = dImpAcc2 + dImpscaval(nIndice1)
                         End If
@@ -334,8 +334,8 @@ ImpostaP:
                 Next
             Else
                 ' Ciclo per visualizzare inizialmente le rate prefissate e gestite dalla proc. inserimento scad..
-                totfat = dTotfat
-                totfatval = dTotfatval
+                dTotfatResiduo = dTotfat
+                dTotfatvalResiduo = dTotfatval
                 '
                 ' Accumulatori rate per calcolo percentuale
                 For nIndice1 = 1 To nTipportMese
@@ -344,32 +344,32 @@ ImpostaP:
                     nTiporata(nIndice1) = nRataTipp(nIndice1)
                     Select Case strRataBase(nIndice1)
                         Case "T"    ' Su Totale
-                            dImpsca(nIndice1) = ArrDbl(dTotfat * nRataQuota(nIndice1) / 100, nDecValRif)
-                            dImpscaval(nIndice1) = ArrDbl(dTotfatval * nRataQuota(nIndice1) / 100, nDecValRec)
+                            dImpsca(nIndice1) = ArrDbl(dTotfat * dRataQuota(nIndice1) / 100, nDecValRif)
+                            dImpscaval(nIndice1) = ArrDbl(dTotfatval * dRataQuota(nIndice1) / 100, nDecValRec)
                         Case "I"    ' Su Imposta
-                            dImpsca(nIndice1) = ArrDbl(dIva * nRataQuota(nIndice1) / 100, nDecValRif)
-                            dImpscaval(nIndice1) = ArrDbl(dIvaval * nRataQuota(nIndice1) / 100, nDecValRec)
+                            dImpsca(nIndice1) = ArrDbl(dIva * dRataQuota(nIndice1) / 100, nDecValRif)
+                            dImpscaval(nIndice1) = ArrDbl(dIvaval * dRataQuota(nIndice1) / 100, nDecValRec)
                         Case "S"    ' Su Imposta+Spese
-                            dImpsca(nIndice1) = ArrDbl((dIva + dSpese) * nRataQuota(nIndice1) / 100, nDecValRif)
-                            dImpscaval(nIndice1) = ArrDbl((dIvaval + dSpeseval) * nRataQuota(nIndice1) / 100, nDecValRec)
+                            dImpsca(nIndice1) = ArrDbl((dIva + dSpese) * dRataQuota(nIndice1) / 100, nDecValRif)
+                            dImpscaval(nIndice1) = ArrDbl((dIvaval + dSpeseval) * dRataQuota(nIndice1) / 100, nDecValRec)
                         Case "M"    ' Su Merce
-                            dImpsca(nIndice1) = ArrDbl((dTotfat - dIva - dSpese) * nRataQuota(nIndice1) / 100, nDecValRif)
-                            dImpscaval(nIndice1) = ArrDbl((dTotfatval - dIvaval - dSpeseval) * nRataQuota(nIndice1) / 100, nDecValRec)
+                            dImpsca(nIndice1) = ArrDbl((dTotfat - dIva - dSpese) * dRataQuota(nIndice1) / 100, nDecValRif)
+                            dImpscaval(nIndice1) = ArrDbl((dTotfatval - dIvaval - dSpeseval) * dRataQuota(nIndice1) / 100, nDecValRec)
                         Case "N"    ' Su Netto
-                            dImpsca(nIndice1) = ArrDbl((dTotfat - dIva) * nRataQuota(nIndice1) / 100, nDecValRif)
-                            dImpscaval(nIndice1) = ArrDbl((dTotfatval - dIvaval) * nRataQuota(nIndice1) / 100, nDecValRec)
+                            dImpsca(nIndice1) = ArrDbl((dTotfat - dIva) * dRataQuota(nIndice1) / 100, nDecValRif)
+                            dImpscaval(nIndice1) = ArrDbl((dTotfatval - dIvaval) * dRataQuota(nIndice1) / 100, nDecValRec)
                         ' R takes a percentage of what the earlier non-R instalments left. With a
                         ' total of 1000, T 30% = 300, then R 50% = 350. R instalments do not
                         ' reduce the remainder.
                         Case "R"    ' In percentuale sul restante
-                            dImpsca(nIndice1) = ArrDbl(totfat * nRataQuota(nIndice1) / 100, nDecValRif)
-                            dImpscaval(nIndice1) = ArrDbl(totfatval * nRataQuota(nIndice1) / 100, nDecValRec)
+                            dImpsca(nIndice1) = ArrDbl(dTotfatResiduo * dRataQuota(nIndice1) / 100, nDecValRif)
+                            dImpscaval(nIndice1) = ArrDbl(dTotfatvalResiduo * dRataQuota(nIndice1) / 100, nDecValRec)
                     End Select
                     dImpAcc1 = dImpAcc1 + dImpsca(nIndice1)
                     dImpAcc2 = dImpAcc2 + dImpscaval(nIndice1)
                     If strRataBase(nIndice1) <> "R" Then
-                        totfat = totfat - dImpsca(nIndice1)
-                        totfatval = totfatval - dImpscaval(nIndice1)
+                        dTotfatResiduo = dTotfatResiduo - dImpsca(nIndice1)
+                        dTotfatvalResiduo = dTotfatvalResiduo - dImpscaval(nIndice1)
                     End If
                 Next
                 'Test: ora la percentuale la mette nell'ultima riga
@@ -385,8 +385,6 @@ ImpostaP:
                     dImpscaval(nTipportMese) = dImpscaval(nTipportMese) + (dTotfatval - dImpAcc2)
                 End If
 
-                Dim strDataScadBanca As String
-                strDataScadBanca = strGioPeri
                 ' Each custom instalment counts its own nGiorni from the start date. The days do
                 ' not add up across instalments.
                 For nIndice1 = 1 To nTipportMese
@@ -403,15 +401,15 @@ ImpostaP:
                         strDatscaFis = strDatsca(nIndice1)
                         strDatsca(nIndice1) = DateAdd("m", nIntMeseFis, FineMese(strDatsca(nIndice1))).ToShortDateString
                         strDatsca(nIndice1) = DateAdd("d", nGiornoFissa, strDatsca(nIndice1)).ToShortDateString
-                        If TipoMese = "S" Then
+                        If strTipoMese = "S" Then
                             If EstFineMese(strGioPeri) Then
-                                lApp = True
+                                bGioPeriFineMese = True
                             Else
-                                lApp = False
+                                bGioPeriFineMese = False
                             End If
                             strGioPeri = DateAdd("m", 1.0#, strGioPeri).ToShortDateString
 
-                            If lApp Then strGioPeri = FineMese(strGioPeri)
+                            If bGioPeriFineMese Then strGioPeri = FineMese(strGioPeri)
 
                             If EstFineMese(strDatscaFis) Then
                                 If nGiornoFissa = 0 And nIntMeseFis > 0 Then
@@ -427,7 +425,7 @@ ImpostaP:
                     '
                     If nIndice1 = 1 Then
                         'Fine mese per data decorrenza
-                        If nDecimPaga = 5 Then
+                        If nDecorPaga = 5 Then
                             ' Applied after the first date, so only later instalments count from
                             ' month end.
                             strGioPeri = FineMese(strGioPeri)
@@ -475,17 +473,17 @@ ContinuaPagam:
             ' when mesees1 is July. Stops at the first empty slot.
             For nIndice1 = 1 To 60
                 If strDatsca(nIndice1).Trim = "" Then Exit For
-                lMese = False
-                If strDatsca(nIndice1) = FineMese(strDatsca(nIndice1)) Then lMese = True
+                bFineMese = False
+                If strDatsca(nIndice1) = FineMese(strDatsca(nIndice1)) Then bFineMese = True
                 If nMeseEsc1 <> 0 And NTSCDate(strDatsca(nIndice1)).Month = nMeseEsc1 Then
                     strDatsca(nIndice1) = NTSCStr(DateAdd(DateInterval.Month, 1, NTSCDate(strDatsca(nIndice1))))
-                    If lMese Then
+                    If bFineMese Then
                         strDatsca(nIndice1) = FineMese(strDatsca(nIndice1))
                     End If
                 End If
                 If nMeseEsc2 <> 0 And NTSCDate(strDatsca(nIndice1)).Month = nMeseEsc2 Then
                     strDatsca(nIndice1) = NTSCStr(DateAdd(DateInterval.Month, 1, NTSCDate(strDatsca(nIndice1))))
-                    If lMese Then
+                    If bFineMese Then
                         strDatsca(nIndice1) = FineMese(strDatsca(nIndice1))
                     End If
                 End If
@@ -495,7 +493,7 @@ ContinuaPagam:
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Finally
             ' Also runs when the function returns 0, so the table is always emptied.
-            rowPaga.Clear()
+            dttPaga.Clear()
         End Try
     End Function
 End Class

@@ -82,7 +82,7 @@ Partial Public Class CLELBMENU
     ''' </summary>
     Public Overridable Function Calcola0() As Boolean
 
-        Dim b As Integer
+        Dim i As Integer
 
         Try
 
@@ -160,32 +160,32 @@ Partial Public Class CLELBMENU
                 ' Nine VAT slots, 0 to 8, for both the normal and the OMAGP arrays. Every array
                 ' here needs at least 9 elements, or an IndexOutOfRangeException is wrapped and
                 ' thrown.
-                For b = 0 To 8
+                For i = 0 To 8
 
-                    .nCodiva(b) = 0
-                    .dImponib(b) = 0
-                    .dImposta(b) = 0
-                    .dImponibv(b) = 0
-                    .dImpostav(b) = 0
-                    .dImponibciva(b) = 0
-                    .dImponibcivav(b) = 0
+                    .nCodiva(i) = 0
+                    .dImponib(i) = 0
+                    .dImposta(i) = 0
+                    .dImponibv(i) = 0
+                    .dImpostav(i) = 0
+                    .dImponibciva(i) = 0
+                    .dImponibcivav(i) = 0
 
-                    .nCodivaOMAGP(b) = 0
-                    .dImponibOMAGP(b) = 0
-                    .dImpostaOMAGP(b) = 0
-                    .dImponibvOMAGP(b) = 0
-                    .dImpostavOMAGP(b) = 0
-                    .dImponibcivaOMAGP(b) = 0
-                    .dImponibcivavOMAGP(b) = 0
+                    .nCodivaOMAGP(i) = 0
+                    .dImponibOMAGP(i) = 0
+                    .dImpostaOMAGP(i) = 0
+                    .dImponibvOMAGP(i) = 0
+                    .dImpostavOMAGP(i) = 0
+                    .dImponibcivaOMAGP(i) = 0
+                    .dImponibcivavOMAGP(i) = 0
 
                 Next
 
 
                 ' Twenty-one slots, 0 to 20, so these arrays need at least 21 elements.
-                For b = 0 To 20
-                    .nCcontr(b) = 0
-                    .dImpocont(b) = 0
-                    .dImpcontv(b) = 0
+                For i = 0 To 20
+                    .nCcontr(i) = 0
+                    .dImpocont(i) = 0
+                    .dImpcontv(i) = 0
                 Next
 
             End With
