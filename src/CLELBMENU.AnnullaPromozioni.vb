@@ -110,9 +110,9 @@ Partial Public Class CLELBMENU
     ''' </summary>
     Public Overridable Function AnnullaPromozioni(ByVal oPromozioni As NTSPromozioni) As Boolean
 
-        Dim intRow As Integer, intCol As Integer
+        Dim intRow As Integer, nRiga As Integer
         Dim strFiltro As String
-        Dim j As Integer, i As Integer
+        Dim j As Integer
         Dim bEcTotFieldPresent As Boolean
 
         Try
@@ -131,9 +131,7 @@ Partial Public Class CLELBMENU
             ' empty or start with an operator such as AND.
             Dim dtrRighePromo As DataRow() = oPromozioni.dttEc.Select("(ec_tiporiga = 'S' " & NTSCStr(IIf(oPromozioni.Parametri.bDaGPV, "", " OR ec_tiporiga = 'O'")) & ")" & strFiltroAnnullaEcDaOfferte)
             For j = 0 To dtrRighePromo.Length - 1
-                Dim drd As DataRow = dtrRighePromo(j)
-
-                With drd
+                With dtrRighePromo(j)
 
                     ' The bNoSalvaRiga events bracket each delete; keep them paired so the
                     ' listener sees -1 before and 0 after.
@@ -185,9 +183,9 @@ Partial Public Class CLELBMENU
 
                             ' The event carries a row index, so the row's position is found by
                             ' reference.
-                            For intCol = 0 To oPromozioni.dttEc.Rows.Count - 1
-                                If oPromozioni.dttEc.Rows(intCol) Is dtr Then
-                                    Me.ThrowRemoteEvent(New NTSEventArgs("SettaProvvigioni", intCol.ToString))
+                            For nRiga = 0 To oPromozioni.dttEc.Rows.Count - 1
+                                If oPromozioni.dttEc.Rows(nRiga) Is dtr Then
+                                    Me.ThrowRemoteEvent(New NTSEventArgs("SettaProvvigioni", nRiga.ToString))
                                     Exit For
                                 End If
                             Next
@@ -226,9 +224,9 @@ Partial Public Class CLELBMENU
                         ' ec_tiporiga is reset.
                         If NTSCStr(.Item("ec_tiporiga")) = "M" Then
                             If NTSCStr(.Item("ec_stasino")) = "S" Then
-                                For intCol = 0 To oPromozioni.dttEc.Rows.Count - 1
-                                    If oPromozioni.dttEc.Rows(intCol) Is dtr Then
-                                        Me.ThrowRemoteEvent(New NTSEventArgs("SettaPrezzoSconti", intCol.ToString))
+                                For nRiga = 0 To oPromozioni.dttEc.Rows.Count - 1
+                                    If oPromozioni.dttEc.Rows(nRiga) Is dtr Then
+                                        Me.ThrowRemoteEvent(New NTSEventArgs("SettaPrezzoSconti", nRiga.ToString))
                                         Exit For
                                     End If
                                 Next
@@ -250,9 +248,9 @@ Partial Public Class CLELBMENU
                          OrElse CalcolaPromozioni_PromozioneImmediataPerAgente(oPromozioni.Parametri.strDitta, NTSCInt(.Item("ec_codrepr5out"))) _
                          OrElse CalcolaPromozioni_PromozioneImmediataPerAgente(oPromozioni.Parametri.strDitta, NTSCInt(.Item("ec_codrepr6out"))) Then
 
-                            For intCol = 0 To oPromozioni.dttEc.Rows.Count - 1
-                                If oPromozioni.dttEc.Rows(intCol) Is dtr Then
-                                    Me.ThrowRemoteEvent(New NTSEventArgs("SettaProvvigioni", intCol.ToString))
+                            For nRiga = 0 To oPromozioni.dttEc.Rows.Count - 1
+                                If oPromozioni.dttEc.Rows(nRiga) Is dtr Then
+                                    Me.ThrowRemoteEvent(New NTSEventArgs("SettaProvvigioni", nRiga.ToString))
                                     Exit For
                                 End If
                             Next

@@ -314,7 +314,7 @@ Partial Public Class CLELBMENU
             ' Serve per tener traccia di una promo utilizzata piu di una volta con date diverse
             strDatiTipoTessera = ""
             Dim dtmDataInizioValidita, dtmDataFineValidita As Date
-            Dim dblOraInizioValidita, dblOraFineValidita As Decimal
+            Dim dOraInizioValidita, dOraFineValidita As Decimal
 
             Dim dtrPromoPresTipoTessera() As DataRow
 
@@ -390,20 +390,20 @@ Partial Public Class CLELBMENU
 
                         ' Trovo l'orario maggiore di inizio validità
                         If NTSCDec(dtrPromoPresTipoTessera(lCont)("tb_orini")) > NTSCDec(dtrTabellaReprCorrente("tb_orini")) Then
-                            dblOraInizioValidita = NTSCDec(dtrPromoPresTipoTessera(lCont)("tb_orini"))
+                            dOraInizioValidita = NTSCDec(dtrPromoPresTipoTessera(lCont)("tb_orini"))
                         Else
-                            dblOraInizioValidita = NTSCDec(dtrTabellaReprCorrente("tb_orini"))
+                            dOraInizioValidita = NTSCDec(dtrTabellaReprCorrente("tb_orini"))
                         End If
 
                         ' Trovo l'orario minore di fine validità
                         If NTSCDec(dtrPromoPresTipoTessera(lCont)("tb_orfin")) < NTSCDec(dtrTabellaReprCorrente("tb_orfin")) Then
-                            dblOraFineValidita = NTSCDec(dtrPromoPresTipoTessera(lCont)("tb_orfin"))
+                            dOraFineValidita = NTSCDec(dtrPromoPresTipoTessera(lCont)("tb_orfin"))
                         Else
-                            dblOraFineValidita = NTSCDec(dtrTabellaReprCorrente("tb_orfin"))
+                            dOraFineValidita = NTSCDec(dtrTabellaReprCorrente("tb_orfin"))
                         End If
 
                         ' Controllo se l'intervallo di orario di validità comba con il periodo delle 2 promo
-                        If dblOraInizioValidita > dblOraFineValidita Then
+                        If dOraInizioValidita > dOraFineValidita Then
                             GoTo UscitaProssimoTipoPromo
                         End If
 
@@ -502,20 +502,20 @@ UscitaProssimoTipoPromo:
             If strDatiTipoTessera = "" Then
                 Return True
             Else
-                Dim dttTabellaClienti As DataTable = Nothing
-                Dim strCodiceTipoTessera As String = ""
+                Dim dttTabRett As DataTable = Nothing
+                Dim strDescrTipoTessera As String = ""
 
                 ' The return value is ignored. If the lookup fails, the message shows an empty
-                ' card type code.
-                Call oCldComm.ValCodiceDb(lTipoTessera.ToString, strDitta, "TABRETT", "N", strCodiceTipoTessera, dttTabellaClienti)
+                ' card type description.
+                Call oCldComm.ValCodiceDb(lTipoTessera.ToString, strDitta, "TABRETT", "N", strDescrTipoTessera, dttTabRett)
 
                 If NTSCStr(dtrTabellaReprCorrente("tb_tipopr")) = "V" Or NTSCStr(dtrTabellaReprCorrente("tb_tipopr")) = "Q" Then
 
-                    Me.ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 129394881890397285, "La promozione '|" & NTSCStr(dtrTabellaReprCorrente("tb_desrepr")) & "|', applicata al tipo tessera '|" & strCodiceTipoTessera & "| potrebbe non essere compatibile con le promozioni:") & vbCrLf & strDatiTipoTessera))
+                    Me.ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 129394881890397285, "La promozione '|" & NTSCStr(dtrTabellaReprCorrente("tb_desrepr")) & "|', applicata al tipo tessera '|" & strDescrTipoTessera & "| potrebbe non essere compatibile con le promozioni:") & vbCrLf & strDatiTipoTessera))
 
                 Else
 
-                    Me.ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 129394764530648597, "La promozione '|" & NTSCStr(dtrTabellaReprCorrente("tb_desrepr")) & "|', applicata al tipo tessera '|" & strCodiceTipoTessera & "|' non è compatibile con le promozioni:") & vbCrLf & strDatiTipoTessera))
+                    Me.ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 129394764530648597, "La promozione '|" & NTSCStr(dtrTabellaReprCorrente("tb_desrepr")) & "|', applicata al tipo tessera '|" & strDescrTipoTessera & "|' non è compatibile con le promozioni:") & vbCrLf & strDatiTipoTessera))
 
                 End If
 

@@ -18,7 +18,7 @@ Partial Public Class CLELBMENU
 
         ' Seven slots, 0 to 6. The same array is passed to every "P" promotion in the loop, so
         ' values set by one are still there for the next.
-        Dim nVincoliSconto(6) As Decimal
+        Dim dScontoTotalePromo(6) As Decimal
         Try
             'Con l'oggetto enumeratore li scorro tutti senza l'uso dell'indice
             'non tengo conto del tipo della tabella e delle date di validita
@@ -102,7 +102,7 @@ Partial Public Class CLELBMENU
                             Call CalcolaPromozioni_MxNmisto(dtrRow, dtrPromoRow, oPromozioni)
 
                         Case "P" 'Sconto % di Riga
-                            Call CalcolaPromozioni_ScontoRigaPerc(dtrRow, dtrPromoRow, nVincoliSconto, oPromozioni)
+                            Call CalcolaPromozioni_ScontoRigaPerc(dtrRow, dtrPromoRow, dScontoTotalePromo, oPromozioni)
 
                         Case "L" 'Prezzi Promozionali
                             Call CalcolaPromozioni_ApplicaListino(dtrRow, dtrPromoRow, oPromozioni)
@@ -238,21 +238,21 @@ Partial Public Class CLELBMENU
                                                                     dtbArticoli) Then
                             Return False
                         End If
-                        Dim strCodart As New System.Text.StringBuilder
+                        Dim sbCodart As New System.Text.StringBuilder
                         For Each drwArticolo As DataRow In dtbArticoli.Rows
-                            strCodart.Append(CStrSQL(drwArticolo.Item("lsa_codart")) & ", ")
+                            sbCodart.Append(CStrSQL(drwArticolo.Item("lsa_codart")) & ", ")
                         Next
 
                         ' This drops the trailing ", ". An empty list becomes ' ', so IN () stays
                         ' valid and matches only a blank article code.
-                        If strCodart.Length > 0 Then
-                            strCodart = strCodart.Remove(strCodart.Length - 2, 2)
+                        If sbCodart.Length > 0 Then
+                            sbCodart = sbCodart.Remove(sbCodart.Length - 2, 2)
                         Else
-                            strCodart.Append("' '")
+                            sbCodart.Append("' '")
                         End If
 
 
-                        strSelect = " ec_codart IN (" & strCodart.ToString & ")"
+                        strSelect = " ec_codart IN (" & sbCodart.ToString & ")"
                     Else
                         If NTSCInt(.Item("tb_gruppo")) <> 0 Then _
                         strSelect &= " AND xxo_gruppo = " & NTSCInt(.Item("tb_gruppo"))

@@ -94,7 +94,7 @@ Partial Public Class CLELBMENU
             Dim drTmp() As DataRow
             Dim nNumRip As Integer
             Dim strFilter As String = ""
-            Dim nNumArtAval As Decimal
+            Dim dNumArtAval As Decimal
             Dim dttAppoggio As DataTable
             Dim dtrAppoggio As DataRow
 
@@ -116,7 +116,7 @@ Partial Public Class CLELBMENU
                 If drTmp.Length = 0 Then : Continue For : End If
 
                 ' The amount is reset for each promotion so totals do not carry over.
-                nNumArtAval = 0.0
+                dNumArtAval = 0.0
 
                 Select Case NTSCStr(dtrPromo("tb_tipopr"))
                     Case "F"
@@ -125,26 +125,26 @@ Partial Public Class CLELBMENU
                         ' PROMOZIONE DI TIPO FIDELITY CARD  
                         ' ...........................................................
 
-                        nNumArtAval = 0
+                        dNumArtAval = 0
 
                         For nNumRip = 0 To drTmp.Length - 1
                             ' Documents from GPV use the stored VAT-inclusive value when it is
                             ' positive. Otherwise VAT is added to the net value.
                             If oPromozioni.Parametri.bDaGPV AndAlso NTSCDec(drTmp(nNumRip)("xxo_valoreiva")) > 0 Then
-                                nNumArtAval += NTSCDec(drTmp(nNumRip)("xxo_valoreiva"))
+                                dNumArtAval += NTSCDec(drTmp(nNumRip)("xxo_valoreiva"))
                             Else
-                                nNumArtAval += AggiungiIva(NTSCDec(drTmp(nNumRip)("ec_valore")), NTSCInt(drTmp(nNumRip)("ec_codiva")))
+                                dNumArtAval += AggiungiIva(NTSCDec(drTmp(nNumRip)("ec_valore")), NTSCInt(drTmp(nNumRip)("ec_codiva")))
                             End If
                         Next
 
                         ' Only gross amounts count toward tb_valmin. Worked example: 130 earned
                         ' against a tb_valmin of 50 gives Math.Floor(2.6) = 2 gifts. A tb_valmin
                         ' of 0 grants exactly 1 gift.
-                        If nNumArtAval >= NTSCDec(dtrPromo("tb_valmin")) Then
+                        If dNumArtAval >= NTSCDec(dtrPromo("tb_valmin")) Then
 
                             ' Calcolo il numero di cadeaux erogabili dall'utente
                             If NTSCDec(dtrPromo("tb_valmin")) = 0 Then : nNumRip = 1
-                            Else : nNumRip = NTSCInt(Math.Floor(nNumArtAval / NTSCDec(dtrPromo("tb_valmin"))))
+                            Else : nNumRip = NTSCInt(Math.Floor(dNumArtAval / NTSCDec(dtrPromo("tb_valmin"))))
                             End If
                             ' tb_nprdoc caps gifts per document, and 0 means no cap. Worked
                             ' example: 5 earned with tb_nprdoc 3 gives 3.
@@ -171,10 +171,10 @@ Partial Public Class CLELBMENU
                             If NTSCInt(dtrPromo("tb_codlsar")) = 0 Then
 
                                 For nNumRip = 0 To drTmp.Length - 1
-                                    nNumArtAval = nNumArtAval + NTSCDec(drTmp(nNumRip)("ec_quant"))
+                                    dNumArtAval = dNumArtAval + NTSCDec(drTmp(nNumRip)("ec_quant"))
                                 Next
 
-                                nNumRip = NTSCInt(Math.Floor(nNumArtAval))
+                                nNumRip = NTSCInt(Math.Floor(dNumArtAval))
                                 If nNumRip > NTSCInt(dtrPromo("tb_nprdoc")) And NTSCInt(dtrPromo("tb_nprdoc")) <> 0 Then
                                     nNumRip = NTSCInt(dtrPromo("tb_nprdoc"))
                                 End If
@@ -198,22 +198,22 @@ Partial Public Class CLELBMENU
                                 For Each dtrAppoggio In dttAppoggio.Rows
                                     ' Escludo gli articoli senza giacenza
                                     If NTSCDec(dtrAppoggio("lsa_esist")) = 0 Then : Continue For : End If
-                                    nNumArtAval = 0
+                                    dNumArtAval = 0
                                     ' drTmp is reused here. It counts every normal line of this
                                     ' article, not only the lines that matched the promotion
                                     ' filter.
                                     drTmp = oPromozioni.dttEc.Select("ec_codart = " & _
                                                                                     CStrSQL(dtrAppoggio("lsa_codart")) & " AND ec_tiporiga = 'N'")
                                     For n As Integer = 0 To drTmp.Length - 1
-                                        nNumArtAval = nNumArtAval + NTSCDec(drTmp(n)("ec_quant"))
+                                        dNumArtAval = dNumArtAval + NTSCDec(drTmp(n)("ec_quant"))
                                     Next
                                     ' lsa_esist acts as the number of units needed per gift, so
                                     ' the smallest ratio across the list is the number of complete
                                     ' sets. Worked example: A needs 2 and B needs 3; with 5 A and
                                     ' 6 B the result is min(2, 2) = 2. A listed article absent
                                     ' from the document forces 0.
-                                    If nNumRip > NTSCInt(Math.Floor(nNumArtAval / NTSCDec(dtrAppoggio("lsa_esist")))) Then
-                                        nNumRip = NTSCInt(Math.Floor(nNumArtAval / NTSCDec(dtrAppoggio("lsa_esist"))))
+                                    If nNumRip > NTSCInt(Math.Floor(dNumArtAval / NTSCDec(dtrAppoggio("lsa_esist")))) Then
+                                        nNumRip = NTSCInt(Math.Floor(dNumArtAval / NTSCDec(dtrAppoggio("lsa_esist"))))
                                     End If
                                 Next
 
@@ -278,7 +278,7 @@ Partial Public Class CLELBMENU
             Dim dtrCurr As DataRow
             Dim dtrOutCurr As DataRow
             Dim N As Integer
-            Dim nNumArtAvalPromoOutCorrente As Decimal = 0.0
+            Dim dNumArtAvalPromoOutCorrente As Decimal = 0.0
             Dim dtrAppoggio As DataRow
 
             dtrAppoggio = dtrPromo
@@ -300,14 +300,14 @@ Partial Public Class CLELBMENU
                                                         "AND ec_tiporiga = 'O' " & _
                                                         "AND ec_codrepr1out = " & NTSCInt(dtrAppoggio("tb_codrepr")))
 
-                For Each dtrRigaOmg As DataRow In drOmaggi : nNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
+                For Each dtrRigaOmg As DataRow In drOmaggi : dNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
 
                 If oPromozioni.dttOmaggi.Rows.Count = 0 Then
 
                     ' Entitled total minus what the document already gives. Worked example:
                     ' tb_artqta 2 and 3 releases give 6; with 4 already given, xx_quant is 2. With
                     ' 7 given it would be -1, and the loop below deletes that row.
-                    If NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci <> nNumArtAvalPromoOutCorrente Then
+                    If NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci <> dNumArtAvalPromoOutCorrente Then
 
                         ' Duplico la struttura della datatable con gli omaggi
                         CalcolaOmaggiDaPromozioni_DuplicaDatatable(dttOmaggi, oPromozioni.dttOmaggi)
@@ -315,7 +315,7 @@ Partial Public Class CLELBMENU
                         ' Rows(0) requires the duplicate call to leave at least one row in
                         ' oPromozioni.dttOmaggi.
                         dtrNew = oPromozioni.dttOmaggi.Rows(0)
-                        dtrNew("xx_quant") = (NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci) - nNumArtAvalPromoOutCorrente
+                        dtrNew("xx_quant") = (NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci) - dNumArtAvalPromoOutCorrente
                         dtrNew("xx_maxquant") = dtrNew("xx_quant")
                         dtrNew("xx_codrepr") = NTSCInt(dtrAppoggio("tb_codrepr"))
                         dtrNew("xx_desrepr") = NTSCStr(dtrAppoggio("tb_desrepr"))
@@ -326,7 +326,7 @@ Partial Public Class CLELBMENU
 
                 Else
 
-                    If NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci <> nNumArtAvalPromoOutCorrente Then
+                    If NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci <> dNumArtAvalPromoOutCorrente Then
 
                         oPromozioni.dttOmaggi.Rows.Add()
                         dtrOmaggio = oPromozioni.dttOmaggi.Rows(oPromozioni.dttOmaggi.Rows.Count - 1)
@@ -334,7 +334,7 @@ Partial Public Class CLELBMENU
                         ' column order.
                         dtrOmaggio.ItemArray = dttOmaggi.Rows(0).ItemArray
 
-                        dtrOmaggio("xx_quant") = (NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci) - nNumArtAvalPromoOutCorrente
+                        dtrOmaggio("xx_quant") = (NTSCDec(dtrAppoggio("tb_artqta")) * lNumMaxRilasci) - dNumArtAvalPromoOutCorrente
                         dtrOmaggio("xx_maxquant") = dtrOmaggio("xx_quant")
 
                         dtrOmaggio("xx_codrepr") = NTSCInt(dtrAppoggio("tb_codrepr"))
@@ -371,16 +371,16 @@ Partial Public Class CLELBMENU
 
                             ' The already-given quantity is summed over all list articles and then
                             ' compared with each article's own quantity.
-                            For Each dtrRigaOmg As DataRow In drOmaggi : nNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
+                            For Each dtrRigaOmg As DataRow In drOmaggi : dNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
 
                         Next
 
                         For Each dtrNew In oPromozioni.dttOmaggi.Rows
 
-                            If NTSCDec(dtrNew("xx_quant")) * lNumMaxRilasci <> nNumArtAvalPromoOutCorrente Then
+                            If NTSCDec(dtrNew("xx_quant")) * lNumMaxRilasci <> dNumArtAvalPromoOutCorrente Then
                                 ' xx_quant holds the per-release quantity loaded from the list; it
                                 ' is turned into the remaining total in place.
-                                dtrNew("xx_quant") = (NTSCDec(dtrNew("xx_quant")) * lNumMaxRilasci) - nNumArtAvalPromoOutCorrente
+                                dtrNew("xx_quant") = (NTSCDec(dtrNew("xx_quant")) * lNumMaxRilasci) - dNumArtAvalPromoOutCorrente
                                 dtrNew("xx_maxquant") = dtrNew("xx_quant")
                                 dtrNew("xx_codrepr") = NTSCInt(dtrAppoggio("tb_codrepr"))
                                 dtrNew("xx_desrepr") = NTSCStr(dtrAppoggio("tb_desrepr"))
@@ -401,21 +401,21 @@ Partial Public Class CLELBMENU
                                     "AND ec_tiporiga = 'O' " & _
                                     "AND ec_codrepr1out = " & NTSCInt(dtrAppoggio("tb_codrepr")))
 
-                            For Each dtrRigaOmg As DataRow In drOmaggi : nNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
+                            For Each dtrRigaOmg As DataRow In drOmaggi : dNumArtAvalPromoOutCorrente += NTSCDec(dtrRigaOmg("ec_quant")) : Next
 
                         Next
 
                         For Each dtrCurr In dttOmaggi.Rows
 
-                            ' nNumArtAvalPromoOutCorrente starts at 0 on each call, since this
+                            ' dNumArtAvalPromoOutCorrente starts at 0 on each call, since this
                             ' branch never runs after the fixed-article branch.
-                            If NTSCDec(dtrCurr("xx_quant")) * lNumMaxRilasci <> nNumArtAvalPromoOutCorrente Then
+                            If NTSCDec(dtrCurr("xx_quant")) * lNumMaxRilasci <> dNumArtAvalPromoOutCorrente Then
 
                                 oPromozioni.dttOmaggi.Rows.Add()
                                 dtrOutCurr = oPromozioni.dttOmaggi.Rows(oPromozioni.dttOmaggi.Rows.Count - 1)
                                 dtrOutCurr.ItemArray = dtrCurr.ItemArray
 
-                                dtrOutCurr("xx_quant") = (NTSCDec(dtrOutCurr("xx_quant")) * lNumMaxRilasci) - nNumArtAvalPromoOutCorrente
+                                dtrOutCurr("xx_quant") = (NTSCDec(dtrOutCurr("xx_quant")) * lNumMaxRilasci) - dNumArtAvalPromoOutCorrente
                                 dtrOutCurr("xx_maxquant") = dtrOutCurr("xx_quant")
 
                                 dtrOutCurr("xx_codrepr") = NTSCInt(dtrAppoggio("tb_codrepr"))

@@ -434,7 +434,7 @@ Partial Public Class CLELBMENU
 		Dim dAliquota As Decimal
 		' The decimals come from TrovaNdec(0), while AggiungiIva rounds with NDecImporti. A round
 		' trip through both can therefore differ.
-		Dim dDec As Integer = oCldComm.TrovaNdec(0)
+		Dim nDec As Integer = oCldComm.TrovaNdec(0)
 		Dim dValNoIva As Decimal
 
 		Try
@@ -446,10 +446,10 @@ Partial Public Class CLELBMENU
 				dValNoIva = dPrezzo
 				dIva = 0
 			Else
-				dPrezzo = CLN__STD.ArrDbl(dPrezzo, dDec)
+				dPrezzo = CLN__STD.ArrDbl(dPrezzo, nDec)
 				' The VAT is taken as the difference, so net plus VAT always equals the rounded
 				' price. For 12.20 at 22%, 1220 / 122 gives 10.00 and VAT 2.20.
-				dValNoIva = CLN__STD.ArrDbl((dPrezzo * 100) / (100 + dAliquota), dDec)
+				dValNoIva = CLN__STD.ArrDbl((dPrezzo * 100) / (100 + dAliquota), nDec)
 				dIva = dPrezzo - dValNoIva
 			End If
 

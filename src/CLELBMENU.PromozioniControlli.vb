@@ -13,8 +13,6 @@ Partial Public Class CLELBMENU
     ''' </summary>
     Public Overridable Function CalcolaPromozioni_FiltroEvasione_ConsideraDaOfferte(ByVal oPromozioni As NTSPromozioni) As String
         Dim strSQLWhere As String
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         strSQLWhere = ""
         Try
@@ -60,8 +58,6 @@ Partial Public Class CLELBMENU
     Public Overridable Function CalcolaPromozioni_AggiornaPromozioneDiRiga(ByVal lCodrepr As Integer, ByRef dtrRow As System.Data.DataRow) As Boolean
         Dim nC As Integer
         Dim strFieldName As String
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
             For nC = 1 To 6
@@ -87,8 +83,6 @@ Partial Public Class CLELBMENU
     Public Overridable Function CalcolaPromozioni_AggiornaPromozioneDiRigaOut(ByVal lCodrepr As Integer, ByRef dtrRow As System.Data.DataRow) As Boolean
         Dim nC As Integer
         Dim strFieldName As String
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
             For nC = 1 To 6
@@ -118,17 +112,13 @@ Partial Public Class CLELBMENU
         Dim nPerDocu As Integer
         Dim nPerSettim As Integer
         Dim nPerClie As Integer
-        Dim nNumVolteDaOmaggiAncora As Integer
         Dim bRowGiaCopiata As Boolean = False
         Dim dQtaDaOmaggiare As Decimal
         Dim dQtaPerRigaSpez As Decimal
-        Dim nLenDtrRow As Integer
         Dim dtrNew As System.Data.DataRow
         Dim drs As System.Data.DataRow()
-        Dim strOma As String
+        Dim strTipoPromo As String
 
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
             dQtaPerRigaSpez = 1
@@ -192,10 +182,10 @@ Partial Public Class CLELBMENU
                         dtrNew.Item("ec_opnome") = oApp.User.Nome
                     End If
 
-                    strOma = NTSCStr(dtrPromo.Item("tb_tipopr"))
+                    strTipoPromo = NTSCStr(dtrPromo.Item("tb_tipopr"))
                     ' Quantity-type free goods follow the configured print setting. Every other
                     ' type always prints the line.
-                    If strOma = "M" OrElse strOma = "N" Then   'omaggio di quantità
+                    If strTipoPromo = "M" OrElse strTipoPromo = "N" Then   'omaggio di quantità
                         dtrNew.Item("ec_stasino") = oPromozioni.Parametri.strStampaRigaOmaggi
                     Else
                         dtrNew.Item("ec_stasino") = "S"
@@ -247,8 +237,6 @@ Partial Public Class CLELBMENU
         Dim nPerClie As Integer
 
 
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
 
@@ -284,8 +272,6 @@ Partial Public Class CLELBMENU
 
 
     Public Overridable Function CalcolaPromozioni_AnnullaScontiRiga(ByVal dtrPromo As System.Data.DataRow, ByRef dtrEc As System.Data.DataRow) As Boolean
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
 
@@ -324,8 +310,6 @@ Partial Public Class CLELBMENU
     ''' Each detail table is handled only when the promotion object carries it.
     ''' </summary>
     Public Overridable Function CalcolaPromozioni_MxNSpezza_AggiornaTcoMatricole(ByVal oPromozioni As NTSPromozioni, ByVal dtrOld As System.Data.DataRow, ByVal dtrNew As System.Data.DataRow) As Boolean
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
             If Not oPromozioni.dttEcTc Is Nothing Then
@@ -354,14 +338,12 @@ Partial Public Class CLELBMENU
         Dim nProg As Integer
         Dim dtrEcTc As System.Data.DataRow
         Dim dtrEcTcOrig As System.Data.DataRow
-        Dim nQuantOld As Decimal = 0
+        Dim dQuantOld As Decimal = 0
         Dim strFld As String
         Dim drs As System.Data.DataRow()
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
-            nQuantOld = NTSCDec(dtrOld("ec_quant"))
+            dQuantOld = NTSCDec(dtrOld("ec_quant"))
 
 
             drs = oPromozioni.dttEcTc.Select("ec_riga = " & NTSCInt((dtrOld("ec_riga"))))
@@ -382,13 +364,13 @@ Partial Public Class CLELBMENU
                 ' Sizes are filled in order until the old line's quantity is used up. For example,
                 ' with an old quantity of 5 and sizes 3 and 4, the old line keeps 3 and 2 and the
                 ' new line gets 0 and 2.
-                If nQuantOld >= NTSCDec(dtrEcTcOrig(strFld)) Then
-                    nQuantOld = nQuantOld - NTSCDec(dtrEcTcOrig.Item(strFld))
+                If dQuantOld >= NTSCDec(dtrEcTcOrig(strFld)) Then
+                    dQuantOld = dQuantOld - NTSCDec(dtrEcTcOrig.Item(strFld))
                     dtrEcTc.Item(strFld) = 0
-                ElseIf nQuantOld > 0 Then
-                    dtrEcTc.Item(strFld) = NTSCDec(dtrEcTcOrig(strFld)) - nQuantOld
+                ElseIf dQuantOld > 0 Then
+                    dtrEcTc.Item(strFld) = NTSCDec(dtrEcTcOrig(strFld)) - dQuantOld
                     dtrEcTcOrig.Item(strFld) = NTSCDec(dtrEcTcOrig(strFld)) - NTSCDec(dtrEcTc.Item(strFld))
-                    nQuantOld = 0
+                    dQuantOld = 0
                 Else
                     dtrEcTc.Item(strFld) = dtrEcTcOrig.Item(strFld)
                     dtrEcTcOrig.Item(strFld) = 0
@@ -414,37 +396,32 @@ Partial Public Class CLELBMENU
     Public Overridable Function CalcolaPromozioni_MxNSpezza_AggiornaDettaglioMatricole(ByVal oPromozioni As NTSPromozioni, ByVal dtrOld As System.Data.DataRow, ByVal dtrNew As System.Data.DataRow) As Boolean
         Dim drs() As System.Data.DataRow = Nothing
         Dim dtrMatr As System.Data.DataRow
-        Dim dtrMatrNew As System.Data.DataRow
-        Dim nQuantOld As Decimal = 0
-        Dim nQuantOldApp As Decimal
+        Dim dQuantOld As Decimal = 0
+        Dim dQuantOldApp As Decimal
         Dim nProg As Integer
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
 
-            nQuantOld = NTSCDec(dtrOld("ec_quant"))
+            dQuantOld = NTSCDec(dtrOld("ec_quant"))
 
             drs = oPromozioni.dttMovMatr.Select("mma_riga = " & NTSCInt((dtrOld("ec_riga"))))
 
             For nProg = 0 To drs.Length - 1
                 dtrMatr = drs(nProg)
 
-                If nQuantOld >= NTSCDec(dtrMatr("mma_quant")) Then
-                    nQuantOld = nQuantOld - NTSCDec(dtrMatr("mma_quant"))
-                ElseIf nQuantOld > 0 Then
-                    nQuantOldApp = NTSCDec(dtrMatr("mma_quant"))
+                If dQuantOld >= NTSCDec(dtrMatr("mma_quant")) Then
+                    dQuantOld = dQuantOld - NTSCDec(dtrMatr("mma_quant"))
+                ElseIf dQuantOld > 0 Then
+                    dQuantOldApp = NTSCDec(dtrMatr("mma_quant"))
                     ' The copy added next carries this reduced quantity and stays on the old line.
                     ' The original record then moves to the new line with the remainder.
-                    dtrMatr("mma_quant") = nQuantOld
+                    dtrMatr("mma_quant") = dQuantOld
 
                     oPromozioni.dttMovMatr.Rows.Add(dtrMatr.ItemArray)
-                    dtrMatrNew = oPromozioni.dttMovMatr.Rows(oPromozioni.dttMovMatr.Rows.Count - 1)
                     dtrMatr("mma_riga") = dtrNew("ec_riga")
                     dtrMatr("mma_rigaa") = 1
-                    dtrMatr("mma_quant") = nQuantOldApp - nQuantOld
-                    dtrMatrNew = Nothing
-                    nQuantOld = 0
+                    dtrMatr("mma_quant") = dQuantOldApp - dQuantOld
+                    dQuantOld = 0
                 Else
                     dtrMatr("mma_riga") = dtrNew("ec_riga")
                     ' Each whole record moved later gets the next free sub-line number on the new
@@ -469,17 +446,15 @@ Partial Public Class CLELBMENU
     ''' True only for promotion types W, X, Y and Z. A zero code or a code not found in TABREPR
     ''' returns False.
     ''' </summary>
-    Public Overridable Function CalcolaPromozioni_PromozionePerAgente(ByVal strDittta As String, ByVal lPromo As Integer) As Boolean
+    Public Overridable Function CalcolaPromozioni_PromozionePerAgente(ByVal strDitta As String, ByVal lPromo As Integer) As Boolean
         Dim dttTmp As System.Data.DataTable
         Dim strTipo As String
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
             If lPromo = 0 Then Return False
 
             dttTmp = New System.Data.DataTable()
-            oCldComm.ValCodiceDb(lPromo.ToString, strDittta, "TABREPR", "N", "", dttTmp, "", "", "")
+            oCldComm.ValCodiceDb(lPromo.ToString, strDitta, "TABREPR", "N", "", dttTmp, "", "", "")
             If dttTmp.Rows.Count = 0 Then Return False
 
             strTipo = NTSCStr(dttTmp.Rows(0)("tb_tipopr"))
@@ -504,8 +479,6 @@ Partial Public Class CLELBMENU
     Public Overridable Function CalcolaPromozioni_PromozioneImmediataPerAgente(ByVal strDitta As String, ByVal lPromo As Integer) As Boolean
         Dim dttTmp As System.Data.DataTable
         Dim strTipo As String
-        Dim ErrRet As Object
-        Dim eAppEv As NTSEventArgs
 
         Try
             If lPromo = 0 Then Return False

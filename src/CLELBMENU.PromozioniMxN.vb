@@ -19,7 +19,7 @@ Partial Public Class CLELBMENU
 		Dim dtrRigaOmaggi As DataRow
 		Dim dtrRigaOmaggiSpezzare() As DataRow
 		Dim i As Integer
-		Dim dQuantRigaMaggiore As Decimal
+		Dim dQuantRigaOmaggio As Decimal
 		Dim dtrRigaOmaggioSpezzare As DataRow
 		Dim dtrRigaOmaggioSpezzareMaggiore() As DataRow
 		Try
@@ -134,9 +134,9 @@ Partial Public Class CLELBMENU
 				dtrRigaOmaggioSpezzare = oPromozioni.dttEc.Rows(oPromozioni.dttEc.Rows.Count - 1)
 				dtrRigaOmaggioSpezzare.ItemArray = dtrRigaOmaggio.ItemArray
 
-				dQuantRigaMaggiore = NTSCDec(dtrRigaOmaggio("ec_quant"))
+				dQuantRigaOmaggio = NTSCDec(dtrRigaOmaggio("ec_quant"))
 				If Not oPromozioni.Parametri.bDaGPV Then dtrRigaOmaggio("ec_colli") = ArrDbl(NTSCDec(dtrRigaOmaggio("ec_colli")) / NTSCDec(dtrRigaOmaggio("ec_quant")) * (NTSCDec(dtrRigaOmaggio("ec_quant")) - dDaOmaggiare), oApp.NDecQta)
-				dtrRigaOmaggio("ec_quant") = dQuantRigaMaggiore - dDaOmaggiare
+				dtrRigaOmaggio("ec_quant") = dQuantRigaOmaggio - dDaOmaggiare
 
 				dtrRigaOmaggioSpezzareMaggiore = oPromozioni.dttEc.Select("MAX(ec_riga) = ec_riga")
 				dtrRigaOmaggioSpezzare("ec_riga") = NTSCInt(dtrRigaOmaggioSpezzareMaggiore(0)("ec_riga")) + oPromozioni.Parametri.nIncremContatoreRiga
@@ -298,8 +298,8 @@ Partial Public Class CLELBMENU
 		Try
 			If oPromozioni.Parametri.bMovimQtaLotti Then
 				dttArticoTabella = New DataTable
-				Dim strSql As String = ""
-				Me.oCldComm.ValCodiceDb(strCodart, oPromozioni.Parametri.strDitta, "ARTICO", "S", strSql, dttArticoTabella)
+				Dim strDescrArt As String = ""
+				Me.oCldComm.ValCodiceDb(strCodart, oPromozioni.Parametri.strDitta, "ARTICO", "S", strDescrArt, dttArticoTabella)
 				If dttArticoTabella.Rows.Count > 0 Then
 					If NTSCStr(dttArticoTabella.Rows(0)("ar_polriord")) = "F" OrElse NTSCDec(dttArticoTabella.Rows(0)("ar_minord")) > 0 Then
 						CalcolaPromozioni_MxNBloccoMovQtaLotto = True

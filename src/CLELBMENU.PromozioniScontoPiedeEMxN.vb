@@ -17,8 +17,8 @@ Partial Public Class CLELBMENU
     Public Overridable Function CalcolaPromozioni_ScontoPiedePerc(ByVal dtrPromo As DataRow, ByRef dtrRow() As DataRow, ByVal oPromozioni As NTSPromozioni) As Boolean
 
         Dim i As Integer
-        Dim bRet As Boolean = False
-        Dim nTotPerc As Decimal = 0
+        Dim bSlotPromoPieni As Boolean = False
+        Dim dTotSconto As Decimal = 0
         Dim dtrRiga As DataRow
 
         Try
@@ -47,18 +47,18 @@ Partial Public Class CLELBMENU
                            (NTSCDec(dtrRow(i)("ec_codrepr3")) <> 0) AndAlso _
                            (NTSCDec(dtrRow(i)("ec_codrepr2")) <> 0) AndAlso _
                            (NTSCDec(dtrRow(i)("ec_codrepr1")) <> 0) Then
-                            bRet = 1
+                            bSlotPromoPieni = True
                             Exit For
                         End If
                     Next
 
-                    If bRet = False Then
+                    If bSlotPromoPieni = False Then
 
                         'declare the total discount
-                        nTotPerc = CalcolaPromozioni_PromoTotaleDoc(oPromozioni) * (NTSCDec(.Item("tb_sconto")) / 100)
+                        dTotSconto = CalcolaPromozioni_PromoTotaleDoc(oPromozioni) * (NTSCDec(.Item("tb_sconto")) / 100)
 
                         ' A zero discount, for example tb_sconto 0, adds no line.
-                        If nTotPerc = 0 Then
+                        If dTotSconto = 0 Then
                             Return True
                         End If
 
@@ -99,12 +99,12 @@ Partial Public Class CLELBMENU
 
                             ' Divides by what remains after et_scont1, et_scont2 and et_scopag, so
                             ' that once the header discounts are applied the line still takes off
-                            ' nTotPerc. Example: nTotPerc 10, et_scont1 10, others 0 gives divisor
+                            ' dTotSconto. Example: dTotSconto 10, et_scont1 10, others 0 gives divisor
                             ' 0.9 and price -11.11, and 11.11 less 10% is 10. A header discount of
                             ' 100 makes the divisor zero, and the Catch handles the exception.
-                            dtrRiga("ec_prezzo") = (-ScorporaIva(nTotPerc, NTSCInt(dtrRiga("ec_codiva")), 0)) / ((100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont1"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont2"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scopag"))) / 100)
+                            dtrRiga("ec_prezzo") = (-ScorporaIva(dTotSconto, NTSCInt(dtrRiga("ec_codiva")), 0)) / ((100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont1"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont2"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scopag"))) / 100)
                         Else
-                            dtrRiga("ec_preziva") = (-nTotPerc) / ((100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont1"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont2"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scopag"))) / 100)
+                            dtrRiga("ec_preziva") = (-dTotSconto) / ((100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont1"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scont2"))) / 100 * (100 - NTSCDec(oPromozioni.dttEt.Rows(0)("et_scopag"))) / 100)
                         End If
 
                         ' With all six line discounts at 0, only the price sets the amount of this
@@ -157,7 +157,7 @@ Partial Public Class CLELBMENU
     Public Overridable Function CalcolaPromozioni_ScontoPiedeValore(ByVal dtrPromo As DataRow, ByRef dtrRow() As DataRow, ByVal oPromozioni As NTSPromozioni) As Boolean
 
         Dim i As Integer
-        Dim bRet As Boolean = False
+        Dim bSlotPromoPieni As Boolean = False
         Dim dtrRiga As DataRow
 
         Try
@@ -180,12 +180,12 @@ Partial Public Class CLELBMENU
                            (NTSCDec(dtrRow(i)("ec_codrepr3")) <> 0) AndAlso _
                            (NTSCDec(dtrRow(i)("ec_codrepr2")) <> 0) AndAlso _
                            (NTSCDec(dtrRow(i)("ec_codrepr1")) <> 0) Then
-                            bRet = 1
+                            bSlotPromoPieni = True
                             Exit For
                         End If
                     Next
 
-                    If bRet = False Then
+                    If bSlotPromoPieni = False Then
 
                         'for all the rows of the doc
                         For i = 0 To dtrRow.Length - 1
@@ -274,16 +274,16 @@ Partial Public Class CLELBMENU
 
         Dim strCodArt As String = ""
         Dim arlArtTestati As New ArrayList
-        Dim nMaxMultiplo As Decimal
-        Dim nQuantAcquisto As Decimal
-        Dim nQuantGratis As Decimal
+        Dim dMaxMultiplo As Decimal
+        Dim dQuantAcquisto As Decimal
+        Dim dQuantGratis As Decimal
 
         Try
 
             With dtrPromo
 
                 'initialize max quantity
-                nMaxMultiplo = NTSCDec(.Item("tb_quantm")) - NTSCDec(.Item("tb_quantn"))
+                dMaxMultiplo = NTSCDec(.Item("tb_quantm")) - NTSCDec(.Item("tb_quantn"))
 
                 'for all rows
                 For Each dtrRow As DataRow In dtrRows
@@ -303,7 +303,7 @@ Partial Public Class CLELBMENU
                     arlArtTestati.Add(NTSCStr(dtrRow("ec_codart")))
 
                     'set purchase quantity to 0
-                    nQuantAcquisto = 0
+                    dQuantAcquisto = 0
 
                     'for all rows
                     For Each Row As DataRow In dtrRows
@@ -314,21 +314,21 @@ Partial Public Class CLELBMENU
                         End If
 
                         'increase the purchase quantity
-                        nQuantAcquisto = nQuantAcquisto + NTSCDec(Row("ec_quant"))
+                        dQuantAcquisto = dQuantAcquisto + NTSCDec(Row("ec_quant"))
 
                     Next
 
                     'calculate free (over purchase)
-                    nQuantGratis = Math.Floor((nQuantAcquisto * nMaxMultiplo / NTSCDec(.Item("tb_quantm"))) / nMaxMultiplo) * nMaxMultiplo
+                    dQuantGratis = Math.Floor((dQuantAcquisto * dMaxMultiplo / NTSCDec(.Item("tb_quantm"))) / dMaxMultiplo) * dMaxMultiplo
 
                     ' The free quantity above reduces to Floor(quantity / tb_quantm) * (tb_quantm
                     ' - tb_quantn). Example: tb_quantm 3, tb_quantn 2 and 7 bought give Floor(7/3)
-                    ' = 2, times 1, so 2 are free. If tb_quantm equals tb_quantn, nMaxMultiplo is
+                    ' = 2, times 1, so 2 are free. If tb_quantm equals tb_quantn, dMaxMultiplo is
                     ' zero, the division throws and the Catch handles it.
-                    CalcolaPromozioni_CheckMaxPerDocuMxN(nQuantGratis, dtrPromo, oPromozioni)
+                    CalcolaPromozioni_CheckMaxPerDocuMxN(dQuantGratis, dtrPromo, oPromozioni)
 
                     'if there is free
-                    If nQuantGratis >= 1 Then
+                    If dQuantGratis >= 1 Then
 
                         ' Only rows of this article are reset and marked, before the free rows are
                         ' added.
@@ -349,7 +349,7 @@ Partial Public Class CLELBMENU
                         Next
 
                         'aggiungo le righe omaggio
-                        CalcolaPromozioni_MxNstessoArticoloApplica(nQuantGratis, dtrRows, strCodArt, dtrPromo, oPromozioni)
+                        CalcolaPromozioni_MxNstessoArticoloApplica(dQuantGratis, dtrRows, strCodArt, dtrPromo, oPromozioni)
 
                     End If
 

@@ -18,10 +18,9 @@ Partial Public Class CLELBMENU
         Dim dSconto As Decimal
         Dim nCont As Integer
         Dim nCont2 As Integer
-        Dim dImporto As Decimal
-        Dim dScontoD As Decimal
+        Dim dScontoPromo As Decimal
+        Dim dScontoRiga As Decimal
         Dim i As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ScontoRigaPerc"
         Dim dQtaMaxDaApplicare As Decimal = 0
 
         Try
@@ -55,21 +54,21 @@ Partial Public Class CLELBMENU
                 ' discount. For example, a row with 10 and 5 gives 100→90→85.5, so 14.5. A
                 ' promotion with 10 and 10 gives 100→90→81, so 19, and is applied.
                 If NTSCStr(dtrProm("tb_flscontsup")) = "S" Then
-                    dScontoD = 100
-                    dScontoD = dScontoD - NTSCDec(dtrRow(nCont)("ec_scont1"))
-                    dScontoD = dScontoD * ((100 - NTSCDec(dtrRow(nCont)("ec_scont2"))) / 100)
-                    dScontoD = dScontoD * ((100 - NTSCDec(dtrRow(nCont)("ec_scont3"))) / 100)
-                    dScontoD = dScontoD * ((100 - NTSCDec(dtrRow(nCont)("ec_scont4"))) / 100)
-                    dScontoD = dScontoD * ((100 - NTSCDec(dtrRow(nCont)("ec_scont5"))) / 100)
-                    dScontoD = dScontoD * ((100 - NTSCDec(dtrRow(nCont)("ec_scont6"))) / 100)
-                    dScontoD = 100 - dScontoD
-                    dImporto = 100
-                    dImporto = dImporto - dScontoTotalePromo(0)
+                    dScontoRiga = 100
+                    dScontoRiga = dScontoRiga - NTSCDec(dtrRow(nCont)("ec_scont1"))
+                    dScontoRiga = dScontoRiga * ((100 - NTSCDec(dtrRow(nCont)("ec_scont2"))) / 100)
+                    dScontoRiga = dScontoRiga * ((100 - NTSCDec(dtrRow(nCont)("ec_scont3"))) / 100)
+                    dScontoRiga = dScontoRiga * ((100 - NTSCDec(dtrRow(nCont)("ec_scont4"))) / 100)
+                    dScontoRiga = dScontoRiga * ((100 - NTSCDec(dtrRow(nCont)("ec_scont5"))) / 100)
+                    dScontoRiga = dScontoRiga * ((100 - NTSCDec(dtrRow(nCont)("ec_scont6"))) / 100)
+                    dScontoRiga = 100 - dScontoRiga
+                    dScontoPromo = 100
+                    dScontoPromo = dScontoPromo - dScontoTotalePromo(0)
                     For i = 1 To dScontoTotalePromo.Length - 1
-                        dImporto = dImporto * ((100 - dScontoTotalePromo(i)) / 100)
+                        dScontoPromo = dScontoPromo * ((100 - dScontoTotalePromo(i)) / 100)
                     Next
-                    dImporto = 100 - dImporto
-                    If dImporto <= dScontoD Then
+                    dScontoPromo = 100 - dScontoPromo
+                    If dScontoPromo <= dScontoRiga Then
                         ' A skipped row jumps past the per-document limit check, so it does not
                         ' count toward the limit.
                         GoTo EsciDoNext
@@ -144,7 +143,6 @@ EsciDoNext:
         Dim dtrRows() As DataRow
         Dim nCodrepr As Integer
         Dim nIndice As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ScontoRigaPerc_VerificaAltraPromoApplicata"
 
         Try
 
@@ -187,7 +185,6 @@ EsciDoNext:
         Dim i As Integer
         Dim nCont As Integer
         Dim dQtaMaxDaApplicare As Decimal = 0
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ApplicaListino"
 
         Try
 
@@ -240,7 +237,6 @@ EsciDoNext:
     Public Overridable Function CalcolaPromozioni_ApplicaPromozione_Pers(ByVal dtrPromo As DataRow, _
                                                            ByRef dtrRow() As DataRow, _
                                                            ByVal oPromozioni As NTSPromozioni) As Boolean
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ApplicaPromozione_Pers"
 
         Try
 
@@ -261,7 +257,6 @@ EsciDoNext:
         Dim dtrRiga As DataRow
         Dim dtrProm As DataRow
         Dim i As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ScontoPercDiff"
 
         Try
 
@@ -297,7 +292,6 @@ EsciDoNext:
         Dim dtrRiga As DataRow
         Dim dtrProm As DataRow
         Dim i As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ScontoValoreDiff"
 
         Try
 
@@ -329,7 +323,6 @@ EsciDoNext:
         Dim dtrRiga As DataRow
         Dim dtrProm As DataRow
         Dim i As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_OmaggioDiff"
 
         Try
 
@@ -361,7 +354,6 @@ EsciDoNext:
         Dim dtrRiga As DataRow
         Dim dtrProm As DataRow
         Dim i As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ProvvigPercDiff"
 
         Try
 
@@ -397,7 +389,6 @@ EsciDoNext:
         Dim dtrRiga As DataRow
         Dim dtrProm As DataRow
         Dim i As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ProvvigValoreDiff"
 
         Try
 
@@ -429,7 +420,6 @@ EsciDoNext:
         Dim dtrRiga As DataRow
         Dim dtrProm As DataRow
         Dim i As Integer
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_PremioDiff"
 
 
         Try
@@ -460,10 +450,9 @@ EsciDoNext:
                                                            ByRef dtrRow() As DataRow, _
                                                            ByVal oPromozioni As NTSPromozioni) As Boolean
         Dim dtrProm As DataRow
-        Dim cProvvSuff As String = ""
+        Dim strProvvSuff As String = ""
         Dim i As Integer
         Dim dQtaMaxDaApplicare As Decimal = 0
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_ProvvigioneAgentePerc"
 
         Try
 
@@ -471,7 +460,7 @@ EsciDoNext:
             ' Agent 2 uses the "2"-suffixed columns. Any other value uses ec_provv, with the flag
             ' column numbered 1.
             If NTSCInt(dtrProm("xx_nagente")) = 2 Then
-                cProvvSuff = "2"
+                strProvvSuff = "2"
             End If
 
             For i = 0 To dtrRow.Length - 1
@@ -480,7 +469,7 @@ EsciDoNext:
                     ' Commission counterpart of the discount check. With tb_flscontsup "S", rows
                     ' whose current rate is not above the promotion rate are skipped. This happens
                     ' before the limit check, so skipped rows do not consume the limit.
-                    If NTSCDec(dtrRow(i)("ec_provv" & cProvvSuff)) <= NTSCDec(dtrPromo("tb_sconto")) Then Continue For
+                    If NTSCDec(dtrRow(i)("ec_provv" & strProvvSuff)) <= NTSCDec(dtrPromo("tb_sconto")) Then Continue For
                 End If
 
                 If Not CalcolaPromozioni_CheckMaxPerDocu(dQtaMaxDaApplicare, _
@@ -497,8 +486,8 @@ EsciDoNext:
                 ' A zero rate leaves the commission untouched, even though the row has already
                 ' been marked with the promotion.
                 If NTSCDec(dtrPromo("tb_sconto")) <> 0 Then
-                    dtrRow(i)("ec_provv" & cProvvSuff) = NTSCDec(dtrPromo("tb_sconto"))
-                    dtrRow(i)("ec_flprov" & NTSCStr(IIf(cProvvSuff.Length = 0, "1", cProvvSuff)) & "mod") = "N"
+                    dtrRow(i)("ec_provv" & strProvvSuff) = NTSCDec(dtrPromo("tb_sconto"))
+                    dtrRow(i)("ec_flprov" & NTSCStr(IIf(strProvvSuff.Length = 0, "1", strProvvSuff)) & "mod") = "N"
                 End If
 
             Next
@@ -522,26 +511,25 @@ EsciDoNext:
     ''' bDaGPV is set or none of the columns exist.
     ''' </summary>
     Public Overridable Function CalcolaPromozioni_FiltroEvasione(ByVal oPromozioni As NTSPromozioni) As String
-        Dim cRet As String = ""
-        Const NOMEFUNZIONE As String = "CalcolaPromozioni_FiltroEvasione"
+        Dim strRet As String = ""
 
         Try
 
             If oPromozioni.Parametri.bDaGPV = False Then
 
-                If oPromozioni.dttEc.Columns.Contains("ec_oaanno") Then cRet &= " AND ec_oaanno = 0 "
+                If oPromozioni.dttEc.Columns.Contains("ec_oaanno") Then strRet &= " AND ec_oaanno = 0 "
 
-                If oPromozioni.dttEc.Columns.Contains("ec_oranno") Then cRet &= " AND ec_oranno = 0 "
+                If oPromozioni.dttEc.Columns.Contains("ec_oranno") Then strRet &= " AND ec_oranno = 0 "
 
-                If oPromozioni.dttEc.Columns.Contains("ec_npanno") Then cRet &= " AND ec_npanno = 0 "
+                If oPromozioni.dttEc.Columns.Contains("ec_npanno") Then strRet &= " AND ec_npanno = 0 "
 
-                If oPromozioni.dttEc.Columns.Contains("ec_flevas") Then cRet &= " AND ec_flevas = 'C' "
+                If oPromozioni.dttEc.Columns.Contains("ec_flevas") Then strRet &= " AND ec_flevas = 'C' "
 
-                If oPromozioni.dttEc.Columns.Contains("ec_nprquaeva") Then cRet &= " AND ec_nprquaeva = 0 "
+                If oPromozioni.dttEc.Columns.Contains("ec_nprquaeva") Then strRet &= " AND ec_nprquaeva = 0 "
 
-                If oPromozioni.dttEc.Columns.Contains("ec_quaeva") Then cRet &= " AND ec_quaeva = 0 "
+                If oPromozioni.dttEc.Columns.Contains("ec_quaeva") Then strRet &= " AND ec_quaeva = 0 "
 
-                If oPromozioni.dttEc.Columns.Contains("ec_oqanno") Then cRet &= " AND ec_oqanno = 0 "
+                If oPromozioni.dttEc.Columns.Contains("ec_oqanno") Then strRet &= " AND ec_oqanno = 0 "
 
             End If
 
@@ -554,7 +542,7 @@ EsciDoNext:
 
         ' This assignment is outside the Try, so after a reported error the conditions built so
         ' far are still returned.
-        CalcolaPromozioni_FiltroEvasione = cRet
+        CalcolaPromozioni_FiltroEvasione = strRet
 
     End Function
 
