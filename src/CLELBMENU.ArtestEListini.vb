@@ -17,7 +17,7 @@ Partial Public Class CLELBMENU
     ''' </summary>
     Public Overridable Function DateAddEx(ByVal strDitta As String, ByVal Interval As String, ByVal Number As Decimal, ByVal Data As Date, Optional ByVal nCodCentro As Integer = -1, Optional ByVal nWeekDay As Integer = 0) As Date
         Try
-            Dim dRet As Date
+            Dim dtRet As Date
             Dim nNumGG As Integer
 
             If Not IsDate(Data) Then
@@ -43,52 +43,52 @@ Partial Public Class CLELBMENU
             If Interval = "d" AndAlso nCodCentro <> -1 Then
                 ' The work-centre calendar is used only when a centre is given and CaricaCalCentro
                 ' returns True. Otherwise the weekend-skipping loop below computes the date.
-                If oCldComm.CaricaCalCentro(strDitta, nCodCentro, nNumGG, Data, dRet) Then
-                    Return dRet
+                If oCldComm.CaricaCalCentro(strDitta, nCodCentro, nNumGG, Data, dtRet) Then
+                    Return dtRet
                 End If
             End If
 
-            Dim dDataToCalc As Date
+            Dim dtDataToCalc As Date
             Dim nIndex As Integer
 
-            dDataToCalc = Data
+            dtDataToCalc = Data
             ' In this fallback only Saturday and Sunday are skipped; holidays are not. For any
             ' non-zero count the result is always a weekday, whatever day Data is.
             If nNumGG < 0 Then
                 'SOTTRAGGO
                 For nIndex = 1 To Math.Abs(nNumGG)
-                    Select Case dDataToCalc.DayOfWeek
+                    Select Case dtDataToCalc.DayOfWeek
                         Case System.DayOfWeek.Monday
                             ' Monday minus one working day lands on the previous Friday, and
                             ' Sunday is two days back. Saturday falls to Case Else and reaches
                             ' Friday too. Every step lands on a weekday.
-                            dDataToCalc = dDataToCalc.AddDays(-3)
+                            dtDataToCalc = dtDataToCalc.AddDays(-3)
 
                         Case System.DayOfWeek.Sunday
-                            dDataToCalc = dDataToCalc.AddDays(-2)
+                            dtDataToCalc = dtDataToCalc.AddDays(-2)
 
                         Case Else
-                            dDataToCalc = dDataToCalc.AddDays(-1)
+                            dtDataToCalc = dtDataToCalc.AddDays(-1)
 
                     End Select
                 Next
             Else
                 'SOMMO
                 For nIndex = 1 To Math.Abs(nNumGG)
-                    Select Case dDataToCalc.DayOfWeek
+                    Select Case dtDataToCalc.DayOfWeek
                         Case System.DayOfWeek.Friday
                             ' Friday plus one working day is Monday, and Saturday +2 and Sunday +1
                             ' reach Monday too. A weekend start counts Monday as the first day.
                             ' Example: Thursday plus 2 gives Friday, then Monday.
-                            dDataToCalc = dDataToCalc.AddDays(3)
+                            dtDataToCalc = dtDataToCalc.AddDays(3)
                         Case System.DayOfWeek.Saturday
-                            dDataToCalc = dDataToCalc.AddDays(2)
+                            dtDataToCalc = dtDataToCalc.AddDays(2)
                         Case Else
-                            dDataToCalc = dDataToCalc.AddDays(1)
+                            dtDataToCalc = dtDataToCalc.AddDays(1)
                     End Select
                 Next
             End If
-            Return dDataToCalc
+            Return dtDataToCalc
         Catch ex As Exception
             ' Every failure reaches the caller as an NTSException built by GestError.
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))

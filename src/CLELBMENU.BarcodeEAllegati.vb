@@ -19,17 +19,17 @@ Partial Public Class CLELBMENU
     Public Overridable Function TrovaCodartDaBarcode(ByVal strChild As String, ByVal strBarcode As String, ByVal strDitta As String, ByRef strUnmis As String, ByRef dQuant As Decimal, ByRef dColli As Decimal, ByRef nFaseBC As Integer, ByRef strError As String, ByRef dsBarcode As DataSet) As String
         Try
             Dim args As New ArrayList(New Object() {strChild, strBarcode, strDitta, strUnmis, dQuant, dColli, nFaseBC, strError, dsBarcode})
-            Dim la_return As Object = Nothing
+            Dim oRitorno As Object = Nothing
             ' When a custom function handles the call, the ByRef outputs are read back from args
             ' by position 3 to 8. The args order must therefore match the parameter list.
-            If SytaVan.CLN__STD.CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodInfo.GetCurrentMethod, args, la_return) Then
+            If SytaVan.CLN__STD.CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodInfo.GetCurrentMethod, args, oRitorno) Then
                 strUnmis = SytaVan.CLN__STD.NTSCStr(args(3))
                 dQuant = SytaVan.CLN__STD.NTSCDec(args(4))
                 dColli = SytaVan.CLN__STD.NTSCDec(args(5))
                 nFaseBC = SytaVan.CLN__STD.NTSCInt(args(6))
                 strError = SytaVan.CLN__STD.NTSCStr(args(7))
                 dsBarcode = CType(args(8), DataSet)
-                Return CStr(la_return)
+                Return CStr(oRitorno)
             End If
             TrovaCodartDaBarcode = ""
             TrovaCodartDaBarcode = oCldComm.TrovaCodartDaBarcode(strChild, strBarcode, strDitta, strUnmis, dQuant, dColli, nFaseBC, strError, dsBarcode)

@@ -95,13 +95,13 @@ Partial Public Class CLELBMENU
     ''' </summary>
     Public Overridable Sub VerificaUsoCercaCondCommerciali()
         Dim Methods() As System.Reflection.MethodInfo = Nothing
-        Dim Methods62() As System.Reflection.MethodInfo = Nothing
+        Dim MethodsCld() As System.Reflection.MethodInfo = Nothing
         Try
-            Dim objRes As String
-            objRes = oCldComm.GetSettingBus("OPZIONI", ".", ".", "UsaVecchiaCercaPrezzo", "0", ".", "0")
-            If objRes = "-1" Then
+            Dim strRes As String
+            strRes = oCldComm.GetSettingBus("OPZIONI", ".", ".", "UsaVecchiaCercaPrezzo", "0", ".", "0")
+            If strRes = "-1" Then
                 bUsaVecchiaCercaPrezzo = True
-            ElseIf objRes = "1" Then
+            ElseIf strRes = "1" Then
                 bUsaVecchiaCercaPrezzo = False
             Else
                 ' Types whose full name starts with this prefix are the standard classes and are
@@ -122,8 +122,8 @@ Partial Public Class CLELBMENU
                 End If
                 If oCldComm.GetType().ToString.StartsWith("SytaVan.CLD") = False Then
                     Dim MethodToInspect As System.Reflection.MethodInfo
-                    Methods62 = oCldComm.GetType.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.Instance)
-                    For Each MethodToInspect In Methods62
+                    MethodsCld = oCldComm.GetType.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.Instance)
+                    For Each MethodToInspect In MethodsCld
                         Select Case MethodToInspect.Name.ToLower
                             ' Overriding any of these price helpers in the data layer counts as
                             ' customising the price lookup.
@@ -137,10 +137,10 @@ Partial Public Class CLELBMENU
 
 CercaConScontiPrezzo:
 
-            objRes = oCldComm.GetSettingBus("OPZIONI", ".", ".", "UsaVecchiaCercaSconti", "0", ".", "0")
-            If objRes = "-1" Then
+            strRes = oCldComm.GetSettingBus("OPZIONI", ".", ".", "UsaVecchiaCercaSconti", "0", ".", "0")
+            If strRes = "-1" Then
                 bUsaVecchiaCercaSconti = True
-            ElseIf objRes = "1" Then
+            ElseIf strRes = "1" Then
                 bUsaVecchiaCercaSconti = False
             Else
                 If Me.GetType().ToString.StartsWith("SytaVan.CLE") = False Then
@@ -160,10 +160,10 @@ CercaConScontiPrezzo:
                 If oCldComm.GetType().ToString.StartsWith("SytaVan.CLD") = False Then
                     Dim MethodToInspect As System.Reflection.MethodInfo
                     ' This follows the same reuse rule as above for the data-layer method list.
-                    If Methods62 Is Nothing Then
-                        Methods62 = oCldComm.GetType.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.Instance)
+                    If MethodsCld Is Nothing Then
+                        MethodsCld = oCldComm.GetType.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.Instance)
                     End If
-                    For Each MethodToInspect In Methods62
+                    For Each MethodToInspect In MethodsCld
                         If MethodToInspect.Name.ToLower = "cercasconti" Then
                             bUsaVecchiaCercaSconti = True
                             GoTo VerificaProv
@@ -174,10 +174,10 @@ CercaConScontiPrezzo:
 
 VerificaProv:
 
-            objRes = oCldComm.GetSettingBus("OPZIONI", ".", ".", "UsaVecchiaCercaProvvigioni", "0", ".", "0")
-            If objRes = "-1" Then
+            strRes = oCldComm.GetSettingBus("OPZIONI", ".", ".", "UsaVecchiaCercaProvvigioni", "0", ".", "0")
+            If strRes = "-1" Then
                 bUsaVecchiaCercaProvvigioni = True
-            ElseIf objRes = "1" Then
+            ElseIf strRes = "1" Then
                 bUsaVecchiaCercaProvvigioni = False
             Else
                 If Me.GetType().ToString.StartsWith("SytaVan.CLE") = False Then
@@ -194,10 +194,10 @@ VerificaProv:
                 End If
                 If oCldComm.GetType().ToString.StartsWith("SytaVan.CLD") = False Then
                     Dim MethodToInspect As System.Reflection.MethodInfo
-                    If Methods62 Is Nothing Then
-                        Methods62 = oCldComm.GetType.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.Instance)
+                    If MethodsCld Is Nothing Then
+                        MethodsCld = oCldComm.GetType.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.Instance)
                     End If
-                    For Each MethodToInspect In Methods62
+                    For Each MethodToInspect In MethodsCld
                         If MethodToInspect.Name.ToLower = "cercaprovv" Then
                             bUsaVecchiaCercaProvvigioni = True
                             GoTo AfterCheck

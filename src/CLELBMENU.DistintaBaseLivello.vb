@@ -26,20 +26,20 @@ Partial Public Class CLELBMENU
 		Dim bPrimoCiclo As Boolean
 		Dim rowFigli As DataRow
 		Dim dQuantTot As Decimal, dColliPadre As Decimal, dColliFiglio As Decimal
-		Dim dRifFissoRoot As Decimal
+		Dim dFcorrltPadre As Decimal
 		Dim dPerqta As Decimal
-		Dim dDatConsFase as Date
+		Dim dtDatConsFase as Date
 		Dim dttFigli As New DataTable
 		Dim dttFigliFasi As New DataTable
 		Dim lColliPadre As Integer
-		Dim nFaseFissoRoot As Integer
-		Dim nRipFase As Integer = 0
+		Dim nRRFencePadre As Integer
+		Dim nRRFenceFase As Integer = 0
 		Dim dFcorrltFase As Decimal = 0
-		Dim lFaseFigli As Integer = 0
-		Dim dFaseFigli As Decimal = 0
+		Dim nRRFenceFiglio As Integer = 0
+		Dim dFcorrltFiglio As Decimal = 0
 
 		Dim strDescrTagliaFiglio As String
-		Dim nRifFasePadreFiglio As Integer
+		Dim nIndiceTagliaFiglio As Integer
 		Dim strColoreFiglio As String
 		Dim strVarianteTagliaFiglio As String = ""
 
@@ -97,14 +97,14 @@ Partial Public Class CLELBMENU
 			' Defaults when the article is missing: no variants, fence 0, perqta 1. A stored
 			' perqta of 0 is also treated as 1.
 			strGesVarRoot = "N"
-			nFaseFissoRoot = 0
+			nRRFencePadre = 0
 			dPerqta = 1
 
 			oCldComm.ValCodiceDb(strCodart, strDitta, "ARTICO", "S", "", dttScratch, "", "", "")
 			If dttScratch.Rows.Count > 0 Then
 				strGesVarRoot = NTSCStr(dttScratch.Rows(0).Item("ar_gesvar"))
-				nFaseFissoRoot = NTSCInt(dttScratch.Rows(0).Item("ar_rrfence"))
-				dRifFissoRoot = NTSCDec(dttScratch.Rows(0).Item("ar_fcorrlt"))
+				nRRFencePadre = NTSCInt(dttScratch.Rows(0).Item("ar_rrfence"))
+				dFcorrltPadre = NTSCDec(dttScratch.Rows(0).Item("ar_fcorrlt"))
 				dPerqta = NTSCDec(dttScratch.Rows(0).Item("ar_perqta"))
 			End If
 			dttScratch.Clear()
@@ -116,10 +116,10 @@ Partial Public Class CLELBMENU
 				bEseguiCalcoloFigli = False
 				oCldComm.ValCodiceDb(nFase.ToString(), strDitta, "ARTFASI", "N", "", dttScratch, strCodart, "", "")
 				If dttScratch.Rows.Count > 0 Then
-					nRipFase = NTSCInt(dttScratch.Rows(0).Item("af_rrfence"))
-					nFaseFissoRoot = nRipFase
+					nRRFenceFase = NTSCInt(dttScratch.Rows(0).Item("af_rrfence"))
+					nRRFencePadre = nRRFenceFase
 					dFcorrltFase = NTSCDec(dttScratch.Rows(0).Item("af_fcorrlt"))
-					dRifFissoRoot = dFcorrltFase
+					dFcorrltPadre = dFcorrltFase
 					bEseguiCalcoloFigli = True
 				End If
 				dttScratch.Clear()
@@ -242,18 +242,18 @@ Partial Public Class CLELBMENU
 							If nFase > 0 Then			' ivano added for Logistica G.A.F.
 								' When the phase record was found, every child takes the phase's
 								' fence and correction instead of its own RRFence and Fcorrlt.
-								lFaseFigli = NTSCInt(IIf(bEseguiCalcoloFigli, nRipFase, NTSCDec(.Item("RRFence"))))
+								nRRFenceFiglio = NTSCInt(IIf(bEseguiCalcoloFigli, nRRFenceFase, NTSCDec(.Item("RRFence"))))
 
-								dFaseFigli = NTSCDec(IIf(bEseguiCalcoloFigli, dFcorrltFase, NTSCDec(.Item("Fcorrlt"))))
+								dFcorrltFiglio = NTSCDec(IIf(bEseguiCalcoloFigli, dFcorrltFase, NTSCDec(.Item("Fcorrlt"))))
 
 								' Backward scheduling: the need date is dtDatcons minus (fixed
 								' lead + Int(variable lead × parent quantity)) plus md_ritardo.
 								' Example: fence 2, fcorrlt 0.5, dQuant 5 gives 2 + Int(2.5) = 4
 								' days back. A ritardo of 1 then makes it 3 days before dtDatcons.
 								' The parent quantity dQuant is used here, not dQuantTot.
-								dDatConsFase = DateAddEx(strDitta, "d", ((lFaseFigli + Int(dFaseFigli * dQuant)) * -1) + NTSCDec(.Item("md_ritardo")), dtDatcons, 0, 0)
+								dtDatConsFase = DateAddEx(strDitta, "d", ((nRRFenceFiglio + Int(dFcorrltFiglio * dQuant)) * -1) + NTSCDec(.Item("md_ritardo")), dtDatcons, 0, 0)
 							Else
-								dDatConsFase = DateAddEx(strDitta, "d", ((NTSCDec(.Item("RRFence")) + Int(NTSCDec(.Item("Fcorrlt")) * dQuant)) * -1) + NTSCDec(.Item("md_ritardo")), dtDatcons, 0, 0)
+								dtDatConsFase = DateAddEx(strDitta, "d", ((NTSCDec(.Item("RRFence")) + Int(NTSCDec(.Item("Fcorrlt")) * dQuant)) * -1) + NTSCDec(.Item("md_ritardo")), dtDatcons, 0, 0)
 							End If
 							' A blank sub-order is stored as a single space, and always as a space
 							' when there is no order. The normalised value is also passed down the
@@ -275,7 +275,7 @@ Partial Public Class CLELBMENU
 							' Variant values are inherited from the parent unless the root has a
 							' size description, meaning neither "" nor " ".
 							strDescrTagliaFiglio = strDescrTagliaPadr
-							nRifFasePadreFiglio = nIndiceTagliaPadr
+							nIndiceTagliaFiglio = nIndiceTagliaPadr
 							strColoreFiglio = strColorePadr
 							strVarianteTagliaFiglio = strVarianteTagliaPadr
 
@@ -296,14 +296,14 @@ Partial Public Class CLELBMENU
 												strVarianteTagliaFiglio = oCldComm.TrattaDb_GetVarianteTagliafiglio(strDitta, _
 												NTSCStr(.Item("md_coddb")), _
 												NTSCStr(.Item("md_riga")), _
-												nRifFasePadreFiglio)
+												nIndiceTagliaFiglio)
 												If strVarianteTagliaFiglio = "" Then strColoreFiglio = ""
 											Case Else
 												strVarianteTagliaFiglio = ""
 										End Select
 
 										strDescrTagliaFiglio = ""
-										nRifFasePadreFiglio = 0
+										nIndiceTagliaFiglio = 0
 
 										If .Item("TipoOpzFiglio").ToString <> "G" Then
 											strColoreFiglio = ""
@@ -314,16 +314,16 @@ Partial Public Class CLELBMENU
 										strVarianteTagliaFiglio = ""
 										Select Case NTSCStr(.Item("md_tctipo"))
 											Case "C", "G"
-												' Composite child: nRifFasePadreFiglio is both input
+												' Composite child: nIndiceTagliaFiglio is both input
 												' and output. A resulting index of 0 clears the
 												' colour.
 												oCldComm.TrattaDb_GetTagliafiglio(strDitta, _
 																					NTSCStr(.Item("md_coddb")), _
 																					NTSCStr(.Item("md_riga")), _
-																					nRifFasePadreFiglio, _
+																					nIndiceTagliaFiglio, _
 																					strDescrTagliaFiglio, _
-																					nRifFasePadreFiglio)
-												If nRifFasePadreFiglio = 0 Then strColoreFiglio = ""
+																					nIndiceTagliaFiglio)
+												If nIndiceTagliaFiglio = 0 Then strColoreFiglio = ""
 											Case Else
 
 										End Select
@@ -347,9 +347,9 @@ Partial Public Class CLELBMENU
 								' need date, empty unit strings, bFantasma True and nLiv + 1.
 								' lRigaPadre is passed unchanged, so the phantom's components link
 								' to the same parent row.
-								If Not TrattaDbDoc_TrovaFiglieLav(dttFigliOut, dttLavOut, strTipoArtConf, bUsaFiltroCommessa, bRiportaFasiFantasmi, bUsaFiltroPadre, strDitta, strError, NTSCStr(.Item("md_codfigli")), 0, lRigaPadre, dtDatval, lCommeca, strSubc, lCodClie, dDatConsFase, dQuantTot, dColliFiglio, _
+								If Not TrattaDbDoc_TrovaFiglieLav(dttFigliOut, dttLavOut, strTipoArtConf, bUsaFiltroCommessa, bRiportaFasiFantasmi, bUsaFiltroPadre, strDitta, strError, NTSCStr(.Item("md_codfigli")), 0, lRigaPadre, dtDatval, lCommeca, strSubc, lCodClie, dtDatConsFase, dQuantTot, dColliFiglio, _
 									lCodCena, strFamProd, nMagClav, lRigaFigli, dCostoLav, "", "", "", nLiv + 1, lCount, lRow, lRowFase, lFaseSucc, True, _
-									strDescrTagliaRoot, strDescrTagliaFiglio, nIndiceTagliaRoot, nRifFasePadreFiglio, strColoreRoot, strColoreFiglio, strVarianteTagliaFiglio) Then Return False
+									strDescrTagliaRoot, strDescrTagliaFiglio, nIndiceTagliaRoot, nIndiceTagliaFiglio, strColoreRoot, strColoreFiglio, strVarianteTagliaFiglio) Then Return False
 							Else
 
 								If strDescrTagliaRoot <> "" And strDescrTagliaRoot <> " " Then
@@ -363,14 +363,14 @@ Partial Public Class CLELBMENU
 												strVarianteTagliaFiglio = oCldComm.TrattaDb_GetVarianteTagliafiglio(strDitta, _
 												NTSCStr(.Item("md_coddb")), _
 												NTSCStr(.Item("md_riga")), _
-												nRifFasePadreFiglio)
+												nIndiceTagliaFiglio)
 												If strVarianteTagliaFiglio = "" Then strColoreFiglio = ""
 											Case Else
 												strVarianteTagliaFiglio = ""
 										End Select
 
 										strDescrTagliaFiglio = ""
-										nRifFasePadreFiglio = 0
+										nIndiceTagliaFiglio = 0
 
 										If .Item("TipoOpzFiglio").ToString <> "G" Then
 											strColoreFiglio = ""
@@ -384,10 +384,10 @@ Partial Public Class CLELBMENU
 												oCldComm.TrattaDb_GetTagliafiglio(strDitta, _
 																					NTSCStr(.Item("md_coddb")), _
 																					NTSCStr(.Item("md_riga")), _
-																					nRifFasePadreFiglio, _
+																					nIndiceTagliaFiglio, _
 																					strDescrTagliaFiglio, _
-																					nRifFasePadreFiglio)
-												If nRifFasePadreFiglio = 0 Then strColoreFiglio = ""
+																					nIndiceTagliaFiglio)
+												If nIndiceTagliaFiglio = 0 Then strColoreFiglio = ""
 											Case Else
 
 										End Select
@@ -429,7 +429,7 @@ Partial Public Class CLELBMENU
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_quant") = dQuantTot
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_colli") = dColliFiglio
 
-												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_datcons") = dDatConsFase
+												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_datcons") = dtDatConsFase
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_rigah") = lRigaPadre        'serve a memorizzare il codice del padre per il link con callo fasi
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_codclie") = lCodClie
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_commeca") = lCommeca
@@ -444,7 +444,7 @@ Partial Public Class CLELBMENU
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_descrtagliaroot") = strDescrTagliaRoot
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliaroot") = nIndiceTagliaRoot
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_descrtagliapadr") = strDescrTagliaFiglio
-												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliapadr") = nRifFasePadreFiglio
+												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliapadr") = nIndiceTagliaFiglio
 
 												dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_interr") = .Item("md_interr")
 												dttFigliOut.AcceptChanges()
@@ -477,7 +477,7 @@ Partial Public Class CLELBMENU
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_quant") = dQuantTot
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_colli") = dColliFiglio
 
-										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_datcons") = dDatConsFase
+										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_datcons") = dtDatConsFase
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_rigah") = lRigaPadre        'serve a memorizzare il codice del padre per il link con callo fasi
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_codclie") = lCodClie
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_commeca") = lCommeca
@@ -492,7 +492,7 @@ Partial Public Class CLELBMENU
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_descrtagliaroot") = strDescrTagliaRoot
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliaroot") = nIndiceTagliaRoot
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_descrtagliapadr") = strDescrTagliaFiglio
-										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliapadr") = nRifFasePadreFiglio
+										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliapadr") = nIndiceTagliaFiglio
 
 										dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_interr") = .Item("md_interr")
 										dttFigliOut.AcceptChanges()
@@ -514,7 +514,7 @@ Partial Public Class CLELBMENU
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_quant") = dQuantTot
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_colli") = dColliFiglio
 
-									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_datcons") = dDatConsFase
+									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_datcons") = dtDatConsFase
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_rigah") = lRigaPadre        'serve a memorizzare il codice del padre per il link con callo fasi
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_codclie") = lCodClie
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_commeca") = lCommeca
@@ -529,7 +529,7 @@ Partial Public Class CLELBMENU
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_descrtagliaroot") = strDescrTagliaRoot
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliaroot") = nIndiceTagliaRoot
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_descrtagliapadr") = strDescrTagliaFiglio
-									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliapadr") = nRifFasePadreFiglio
+									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_indicetagliapadr") = nIndiceTagliaFiglio
 
 									dttFigliOut.Rows(dttFigliOut.Rows.Count - 1).Item("md_interr") = .Item("md_interr")
 									dttFigliOut.AcceptChanges()
@@ -587,8 +587,8 @@ Partial Public Class CLELBMENU
 					' dd_numlav numbers phases across the whole expansion, because lRowFase is
 					' shared.
 					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_codartpadre") = IIf(bFantasma, strCodartRoot, strCodart).ToString
-					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_rrfencepadre") = nFaseFissoRoot
-					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_fcorrltpadre") = dRifFissoRoot
+					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_rrfencepadre") = nRRFencePadre
+					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_fcorrltpadre") = dFcorrltPadre
 					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_perqtapadre") = NTSCDec(IIf(bFantasma, dPerqtaRoot, dPerqta))
 					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_quant") = NTSCDec(IIf(bFantasma, dQuantRoot, dQuant))
 					dttLavOut.Rows(dttLavOut.Rows.Count - 1).Item("dd_datcons") = dtDatcons

@@ -130,10 +130,10 @@ Partial Public Class CLELBMENU
 		Dim strApp5 As String
 		Dim strApp6 As String
 		Dim lProgr As Integer
-		Dim orCodart As New DataTable
+		Dim dttTmp As New DataTable
 		Dim strGenDoc As String
-		Dim strtGenProgr As String
-		Dim strtGenProgr2 As String
+		Dim strTipoGenNumCommeca As String
+		Dim strTipoGenNumCommeca2 As String
 		
 		Dim strControllo As String
 		Dim lCodice_fin As Integer
@@ -147,7 +147,7 @@ Partial Public Class CLELBMENU
 		
 		Dim ds As DataSet
 		
-		strtGenProgr2 = ""
+		strTipoGenNumCommeca2 = ""
 		strControllo = ""
 		ds = New DataSet
 		
@@ -185,23 +185,23 @@ Partial Public Class CLELBMENU
 			'SettingBusDitt
 			Select Case strTipoDocOrd
 				Case "L"
-					strtGenProgr = "2"
+					strTipoGenNumCommeca = "2"
 				Case "C", "C3"
-					strtGenProgr = "4"
+					strTipoGenNumCommeca = "4"
 				Case Else
-					strtGenProgr = oCldComm.GetSettingBusDitt(strDitta, strGenDoc, "OPZIONI", ".", "TipoGenNumCommeca", "1", " ", "1")
+					strTipoGenNumCommeca = oCldComm.GetSettingBusDitt(strDitta, strGenDoc, "OPZIONI", ".", "TipoGenNumCommeca", "1", " ", "1")
 			End Select
 			
 			strGeneraBudget = oCldComm.GetSettingBusDitt(strDitta, strGenDoc, "OPZIONI", ".", "GenBudgetGenNumCommeca", "-1", " ", "-1")
 			
-			If strtGenProgr = "2" Then
-				strtGenProgr2 = oCldComm.GetSettingBusDitt(strDitta, strGenDoc, "OPZIONI", ".", "TipoGenNumCommeca2New", "0", " ", "0")
+			If strTipoGenNumCommeca = "2" Then
+				strTipoGenNumCommeca2 = oCldComm.GetSettingBusDitt(strDitta, strGenDoc, "OPZIONI", ".", "TipoGenNumCommeca2New", "0", " ", "0")
 			End If
 			
 			' Controlli di congruenza dati numerici
 			
-			If lRiga > 99 And strtGenProgr > "1" And strtGenProgr < "4" Then
-				If Not (strtGenProgr = "2" And strtGenProgr2 = "1") Then
+			If lRiga > 99 And strTipoGenNumCommeca > "1" And strTipoGenNumCommeca < "4" Then
+				If Not (strTipoGenNumCommeca = "2" And strTipoGenNumCommeca2 = "1") Then
 					strError = oApp.Tr(Me, 128552353215440000, "Non consentita numero riga superiore a 99 con questo tipo di gen. commessa!")
 					GeneraNumCommeca = 0
 					Exit Function
@@ -216,7 +216,7 @@ Partial Public Class CLELBMENU
 			
 			' Keeps the last two digits of the row (three for scheme 2 with sub-option 1). For
 			' example, row 123 with a modulus of 1000 gives 123.
-			If strtGenProgr <> "2" Or (strtGenProgr = "2" And strtGenProgr2 <> "1") Then
+			If strTipoGenNumCommeca <> "2" Or (strTipoGenNumCommeca = "2" And strTipoGenNumCommeca2 <> "1") Then
 				lProgr_fin = NTSCInt(Int((lRiga / 100)))
 				lProgr_fin = lRiga - lProgr_fin * 100
 			Else
@@ -230,14 +230,14 @@ Partial Public Class CLELBMENU
 			
 			' The series becomes one digit: blank gives 0, a digit gives its value, and a letter
 			' gives its alphabet position (A=1, B=2).
-			If strtGenProgr <> "2" Or (strtGenProgr = "2" And strtGenProgr2 = "0") Then
+			If strTipoGenNumCommeca <> "2" Or (strTipoGenNumCommeca = "2" And strTipoGenNumCommeca2 = "0") Then
 				If strSerie = " " Then
 					lSerie_fin = 0
 				Else
 					lSerie_fin = NTSCInt(IIf(IsNumeric(strSerie), Asc(strSerie) - 48, Asc(strSerie) - 64))
 				End If
 			Else
-				If strtGenProgr2 = "-1" Then
+				If strTipoGenNumCommeca2 = "-1" Then
 					If strSerie = " " Then
 						lSerie_fin = 0
 					ElseIf Asc(strSerie) < 74 Then
@@ -252,19 +252,19 @@ Partial Public Class CLELBMENU
 			End If
 			
 			If strTipoDocOrd <> "L" Then
-				If lNumord > 999 And strtGenProgr = "2" And strtGenProgr2 = "0" Then
+				If lNumord > 999 And strTipoGenNumCommeca = "2" And strTipoGenNumCommeca2 = "0" Then
 					strError = oApp.Tr(Me, 128552352154016000, "Non consentito numero ordine superiore a 999 con questo tipo di gen. commessa !!!")
 					GeneraNumCommeca = 0
 					Exit Function
 				End If
 				
-				If lNumord > 9999 And strtGenProgr = "2" And strtGenProgr2 <> "0" Then
+				If lNumord > 9999 And strTipoGenNumCommeca = "2" And strTipoGenNumCommeca2 <> "0" Then
 					strError = oApp.Tr(Me, 128552352456968000, "Non consentito numero ordine superiore a 9999 con questo tipo di gen. commessa !!!")
 					GeneraNumCommeca = 0
 					Exit Function
 				End If
 				
-				If lNumord > 99999 And (strtGenProgr = "1" Or strtGenProgr = "3") Then
+				If lNumord > 99999 And (strTipoGenNumCommeca = "1" Or strTipoGenNumCommeca = "3") Then
 					strError = oApp.Tr(Me, 128552352602828000, "Non consentito numero ordine superiore a 99999 con questo tipo di gen. commessa !!!")
 					GeneraNumCommeca = 0
 					Exit Function
@@ -272,7 +272,7 @@ Partial Public Class CLELBMENU
 				
 			End If
 			
-			Select Case strtGenProgr
+			Select Case strTipoGenNumCommeca
 				
 				
 				Case "1" '(Anno(2)+Serie(1)+NumOrdine(5))----------------------------------------------
@@ -289,9 +289,9 @@ Partial Public Class CLELBMENU
 					' 243,999,999. 0: order up to 999 times 100 stays below the series step of
 					' 100,000. 1: there is no series, and order 9999 times 1000 plus row 999 gives
 					' 249,999,999.
-					If strtGenProgr2 = "-1" Then lProgr = lAnno_fin * 10000000 + lSerie_fin * 1000000 + lNumord * 100 + lProgr_fin
-					If strtGenProgr2 = "0" Then lProgr = lAnno_fin * 10000000 + lSerie_fin * 100000 + lNumord * 100 + lProgr_fin
-					If strtGenProgr2 = "1" Then lProgr = lAnno_fin * 10000000 + lNumord * 1000 + lProgr_fin
+					If strTipoGenNumCommeca2 = "-1" Then lProgr = lAnno_fin * 10000000 + lSerie_fin * 1000000 + lNumord * 100 + lProgr_fin
+					If strTipoGenNumCommeca2 = "0" Then lProgr = lAnno_fin * 10000000 + lSerie_fin * 100000 + lNumord * 100 + lProgr_fin
+					If strTipoGenNumCommeca2 = "1" Then lProgr = lAnno_fin * 10000000 + lNumord * 1000 + lProgr_fin
 					
 					strApp1 = strDescr
 					If strTipoDocOrd <> "L" Then
@@ -326,15 +326,15 @@ Partial Public Class CLELBMENU
 				Case "5"
 					
 					strValRet = ""
-					oCldComm.ValCodiceDb(strCodart, strDitta, "ARTICO", "S", strValRet, orCodart, "", "", "")
-					If orCodart.Rows.Count = 0 Then
+					oCldComm.ValCodiceDb(strCodart, strDitta, "ARTICO", "S", strValRet, dttTmp, "", "", "")
+					If dttTmp.Rows.Count = 0 Then
 						strError = oApp.Tr(Me, 128552411932234500, "GeneraNumCommeca: articolo |" & strCodart & "| inesistente")
 						GeneraNumCommeca = 0
 						Exit Function
 					Else
-						strGruppo = orCodart.Rows(0).Item("ar_gruppo").ToString.PadLeft(2, "0"c).Substring(0, 2)
+						strGruppo = dttTmp.Rows(0).Item("ar_gruppo").ToString.PadLeft(2, "0"c).Substring(0, 2)
 					End If
-					orCodart.Clear()
+					dttTmp.Clear()
 					
 					lCodice_fin = oCldComm.LegNuma(strDitta, "CO", "", 0, True)
 					lCodice_fin = oCldComm.AggNuma(strDitta, "CO", "", 0, lCodice_fin, True, False, strControllo, Nothing)
@@ -381,10 +381,10 @@ Partial Public Class CLELBMENU
 			' An existing job does not stop the flow. The sub-job, budget and return of lProgr
 			' still follow. Schemes 1 and 3 share one job across all rows of an order, so for them
 			' a match is not reported as an error.
-			oCldComm.ValCodiceDb(lProgr.ToString, strDitta, "COMMESS", "N", strValRet, orCodart, "", "", "")
-			If orCodart.Rows.Count > 0 Then
-				orCodart.Clear()
-				If strtGenProgr <> "3" And strtGenProgr <> "1" Then
+			oCldComm.ValCodiceDb(lProgr.ToString, strDitta, "COMMESS", "N", strValRet, dttTmp, "", "", "")
+			If dttTmp.Rows.Count > 0 Then
+				dttTmp.Clear()
+				If strTipoGenNumCommeca <> "3" And strTipoGenNumCommeca <> "1" Then
 					strError = oApp.Tr(Me, 128552414998292500, "La commessa n°|" & lProgr.ToString & "| è già presente in archivio.")
 				End If
 				
@@ -393,13 +393,13 @@ Partial Public Class CLELBMENU
 			Else
 				' Defaults are loaded by table name, so the table must be in the DataSet and named
 				' COMMESS first.
-				ds.Tables.Add(orCodart)
-				orCodart.TableName = "COMMESS"
+				ds.Tables.Add(dttTmp)
+				dttTmp.TableName = "COMMESS"
 				oCldComm.SetTableDefaultValueFromDB("COMMESS", ds)
 				
 				' The lookup returned no rows, so the new row is always at index 0.
-				orCodart.Rows.Add(orCodart.NewRow)
-				With orCodart.Rows(0)
+				dttTmp.Rows.Add(dttTmp.NewRow)
+				With dttTmp.Rows(0)
 					.Item("codditt") = strDitta
 					.Item("co_comme") = lProgr
 					.Item("co_conto") = lConto
@@ -407,8 +407,8 @@ Partial Public Class CLELBMENU
 					.Item("co_descr2") = strApp4
 					.Item("co_dtaper") = NTSCDate(strDatord)
 					.Item("co_dtagg") = NTSCDate(Date.Now.ToShortDateString)
-					.Item("co_dtchiu") = NTSCDate(IntSetDate("31/12/2099"))
-					.Item("co_dtscad") = NTSCDate(IntSetDate("31/12/2099"))
+					.Item("co_dtchiu") = IntSetDate("31/12/2099")
+					.Item("co_dtscad") = IntSetDate("31/12/2099")
 					.Item("co_note") = strApp6
 					If strTipork = "R" Or strTipork = "V" Then
 						.Item("co_tipork") = strTipork
@@ -416,24 +416,24 @@ Partial Public Class CLELBMENU
 						.Item("co_serie") = strSerie
 						.Item("co_numord") = lNumord
 						' Schemes 1 and 3 make one job per order, so the row is stored as 0.
-						.Item("co_riga") = NTSCInt(IIf((strtGenProgr = "3" Or strtGenProgr = "1"), 0, lRiga))
+						.Item("co_riga") = NTSCInt(IIf((strTipoGenNumCommeca = "3" Or strTipoGenNumCommeca = "1"), 0, lRiga))
 					End If
 					.Item("co_listmat") = 1
 				End With
 				
-				If Not oCldComm.ScriviTabellaSemplice(strDitta, "COMMESS", orCodart, "", "", "") Then
+				If Not oCldComm.ScriviTabellaSemplice(strDitta, "COMMESS", dttTmp, "", "", "") Then
 					GeneraNumCommeca = 0
 					Exit Function
 				End If
 			End If
 			
-			If strtGenProgr = "3" And lRiga > 0 Then
+			If strTipoGenNumCommeca = "3" And lRiga > 0 Then
 				
 				strValRet = ""
 				' Sub-job codes are looked up within job lProgr.
-				oCldComm.ValCodiceDb(strApp5, strDitta, "SUBCOMM", "S", strValRet, orCodart, lProgr.ToString, "", "")
-				If orCodart.Rows.Count > 0 Then
-					orCodart.Clear()
+				oCldComm.ValCodiceDb(strApp5, strDitta, "SUBCOMM", "S", strValRet, dttTmp, lProgr.ToString, "", "")
+				If dttTmp.Rows.Count > 0 Then
+					dttTmp.Clear()
 					strError = oApp.Tr(Me, 128552414998292501, "La sottocommessa '|" & strApp5 & "|' è già presente in archivio.")
 					
 					strDescrOut = strApp3
@@ -445,12 +445,12 @@ Partial Public Class CLELBMENU
 				' A table already held by this DataSet cannot be added again, so the set is
 				' emptied before the table is reused as SUBCOMM.
 				ds.Tables.Clear()
-				ds.Tables.Add(orCodart)
-				orCodart.TableName = "SUBCOMM"
+				ds.Tables.Add(dttTmp)
+				dttTmp.TableName = "SUBCOMM"
 				oCldComm.SetTableDefaultValueFromDB("SUBCOMM", ds)
 				
-				orCodart.Rows.Add(orCodart.NewRow)
-				With orCodart.Rows(0)
+				dttTmp.Rows.Add(dttTmp.NewRow)
+				With dttTmp.Rows(0)
 					.Item("codditt") = strDitta
 					.Item("sco_commeca") = lProgr
 					.Item("sco_subcommeca") = strApp5
@@ -466,7 +466,7 @@ Partial Public Class CLELBMENU
 					End If
 				End With
 				
-				If Not oCldComm.ScriviTabellaSemplice(strDitta, "SUBCOMM", orCodart, "", "", "") Then
+				If Not oCldComm.ScriviTabellaSemplice(strDitta, "SUBCOMM", dttTmp, "", "", "") Then
 					GeneraNumCommeca = 0
 					Exit Function
 				End If
