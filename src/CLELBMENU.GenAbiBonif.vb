@@ -20,29 +20,29 @@ Partial Public Class CLELBMENU
     ByRef dttAnaz As DataTable, ByRef dttTabbanc As DataTable, ByRef dttScaden As DataTable, _
     ByVal strPathFileAbi As String, ByVal bDataScadInDataValBenef As Boolean, ByRef strErr As String) As Boolean
 
-    Dim AccodaCIGCUPinDescr As Boolean = False
-    Dim bValDatBonSplitW8 As Boolean
-    Dim dImpAtt As Decimal = 0, sngTotCrPre As Decimal = 0
-    Dim drwsRit As DataRow() = Nothing
+    Dim bAccodaCIGCUPPinDescr As Boolean = False
+    Dim bFileCBInumdoc9Char As Boolean
+    Dim dImpAtt As Decimal = 0, dTotDista As Decimal = 0
+    Dim drwScaden As DataRow() = Nothing
     Dim dttClien As DataTable = New DataTable, dttDestDiv As DataTable = New DataTable, dttCausa As DataTable = New DataTable
     Dim evnt As SOLNONEXEventArgs = Nothing
-    Dim lRecDistent As Integer = 0, nRet As Integer, nCab As Integer, lCons As Integer = 0, lConta As Integer = 0
+    Dim lRecDistent As Integer = 0, nAbi As Integer, nCab As Integer, lCons As Integer = 0, lConta As Integer = 0
     Dim nCausa As Integer = 0
-    Dim nLenLittle As Integer
+    Dim nLenNumDoc As Integer
     Dim strDataStart As String = "", strDataPunt As String = ""
-    Dim strCap As String = "", strCsbf As String, strConto As String, strCin As String
+    Dim strCap As String = "", strCsbf As String, strNumCC As String, strCin As String
     Dim strLoc As String = "", strRags1 As String = "", strRags2 As String = "", strExt As String = ".asc"
-    Dim strCinBenef As String, strAreacta As String, strCodValuta As String = "", strIndir As String = ""
-    Dim strFileName As String = "", strStrmeso As String = "", strPariva As String = "", strAzpariva As String = ""
-    Dim strAbi17 As String = "", strProv As String = "", strInterm As String, strRifdist As String, strValu As String = ""
+    Dim strIbanBenef As String, strIbanOrd As String, strCodValuta As String = "", strIndir As String = ""
+    Dim strFileName As String = "", strRifDistinta As String = "", strPariva As String = "", strAzpariva As String = ""
+    Dim strPrefisso As String = "", strProv As String = "", strRifRiba As String, strPrefCausDoc As String, strStato As String = ""
     Dim strDescrEstesaBenef As String = ""
     Dim objStreamWr As StreamWriter = Nothing
 
-    bValDatBonSplitW8 = CBool(oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", "FileCBInumdoc9Char", "0", " ", "0"))
+    bFileCBInumdoc9Char = CBool(oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", "FileCBInumdoc9Char", "0", " ", "0"))
 
-    nLenLittle = 5
+    nLenNumDoc = 5
 
-    strRifdist = "RIF. VS. FATT. N. "
+    strPrefCausDoc = "RIF. VS. FATT. N. "
 
     Try
       evnt = New SOLNONEXEventArgs("MSG_YESNO", oApp.Tr(Me, 130220835937588402, "Generazione BONIFICO secondo il tracciato SEPA (SI) o con il vecchio tracciato (NO)?"))
@@ -54,13 +54,13 @@ Partial Public Class CLELBMENU
 
       ' Both prefixes keep the reference at 23 characters: 18 + 5 ("RIF. VS. FATT. N. " plus a
       ' 5-char number) or 14 + 9 ("RIF.VS.FAT.N. " plus a 9-char number).
-      If bValDatBonSplitW8 Then
-        nLenLittle = 9
-        strRifdist = "RIF.VS.FAT.N. "
+      If bFileCBInumdoc9Char Then
+        nLenNumDoc = 9
+        strPrefCausDoc = "RIF.VS.FAT.N. "
       End If
 
       ' Accoda alla causale del bonifico il CUP o CIG presente nelle fatture?
-      AccodaCIGCUPinDescr = CBool(ocldBase.GetSettingBus("BSCGDIST", "OPZIONI", ".", "AccodaCIGCUPPinDescr", "0", " ", "0"))
+      bAccodaCIGCUPPinDescr = CBool(ocldBase.GetSettingBus("BSCGDIST", "OPZIONI", ".", "AccodaCIGCUPPinDescr", "0", " ", "0"))
 
       strExt = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBIEstensioneFile", ".asc", " ", ".asc")
       If bPrefissaFileAbiConDitta Then
@@ -93,9 +93,9 @@ Partial Public Class CLELBMENU
 
       ' Only the first row of dttTabbanc and dttAnaz is used. An empty table throws, and the outer
       ' Catch rethrows it as SOLNONEXException.
-      nRet = NTSCInt(dttTabbanc.Rows(0).Item("tb_abi"))
+      nAbi = NTSCInt(dttTabbanc.Rows(0).Item("tb_abi"))
       nCab = NTSCInt(dttTabbanc.Rows(0).Item("tb_cab"))
-      strInterm = Trim(NTSCStr(dttTabbanc.Rows(0).Item("tb_rifriba")))
+      strRifRiba = Trim(NTSCStr(dttTabbanc.Rows(0).Item("tb_rifriba")))
       strCsbf = Trim(NTSCStr(dttTabbanc.Rows(0).Item("tb_csbf")))
 
       ' Verifica che siano valorizzati i dati del conto bancario della ns. banca
@@ -117,7 +117,7 @@ Partial Public Class CLELBMENU
         strErr &= vbCrLf & oApp.Tr(Me, 128939608329596179, "Non è indicato il 'CIN' nel cod. ns. banca |" & dttTabbanc.Rows(0).Item("tb_codbanc").ToString & "|")
         Return False
       End If
-      If nRet = 0 Then
+      If nAbi = 0 Then
         strErr &= vbCrLf & oApp.Tr(Me, 128939608841956324, "Non è indicato il cod. 'ABI banca' nel cod. ns. banca |" & dttTabbanc.Rows(0).Item("tb_codbanc").ToString & "|")
         Return False
       End If
@@ -130,9 +130,9 @@ Partial Public Class CLELBMENU
         Return False
       End If
       ' Prefisso IBAN, CIN, ABI, CAB, N. C/C
-      strAreacta = NTSCStr(dttTabbanc.Rows(0).Item("tb_prefiban")) & _
+      strIbanOrd = NTSCStr(dttTabbanc.Rows(0).Item("tb_prefiban")) & _
                    NTSCStr(dttTabbanc.Rows(0).Item("tb_cin")) & _
-                   Microsoft.VisualBasic.Right("00000" & CStr(nRet), 5) & _
+                   Microsoft.VisualBasic.Right("00000" & CStr(nAbi), 5) & _
                    Microsoft.VisualBasic.Right("00000" & CStr(nCab), 5) & _
                    Microsoft.VisualBasic.Right("000000000000" & strCsbf, 12)
 
@@ -146,13 +146,13 @@ Partial Public Class CLELBMENU
       objStreamWr = New StreamWriter(strNomeFile, False)
 
       If bOldPrefixBonif Then
-        strAbi17 = " HR"
+        strPrefisso = " HR"
       Else
-        strAbi17 = " PC"
+        strPrefisso = " PC"
       End If
       ' "Dist. " plus 9 digits, "-" and a 4-digit year is exactly 20 characters.
-      strStrmeso = Left("Dist. " & Format(lDistNum, "000000000") & "-" & nDistAnno.ToString, 20)
-      objStreamWr.WriteLine(strAbi17 & Left(strInterm & "     ", 5) & Microsoft.VisualBasic.Right("00000" & NTSCStr(nRet), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strStrmeso & Space(20), 20) _
+      strRifDistinta = Left("Dist. " & Format(lDistNum, "000000000") & "-" & nDistAnno.ToString, 20)
+      objStreamWr.WriteLine(strPrefisso & Left(strRifRiba & "     ", 5) & Microsoft.VisualBasic.Right("00000" & NTSCStr(nAbi), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strRifDistinta & Space(20), 20) _
                             & "".PadLeft(74) & strCodValuta & "".PadLeft(6))
 
       ' lConta counts records: 1 for the header plus 8 per due item (10, 16, 17, 20, 30, 40, 50,
@@ -161,14 +161,14 @@ Partial Public Class CLELBMENU
       lConta = 1
       lCons = 1
 
-      sngTotCrPre = 0
+      dTotDista = 0
 
-      drwsRit = dttScaden.Select
+      drwScaden = dttScaden.Select
 
       ' Ciclo sulle scadenze
-      For lRecDistent = 0 To drwsRit.Length - 1
+      For lRecDistent = 0 To drwScaden.Length - 1
 
-        With drwsRit(lRecDistent)
+        With drwScaden(lRecDistent)
           ' From here to record 10, errors are only collected in strErr. The loop never skips a
           ' row, so a disposition is written even with missing ABI/CAB, account or CIN.
           If NTSCInt(.Item("sc_abi")) = 0 Or NTSCInt(.Item("sc_cab")) = 0 Then
@@ -179,50 +179,50 @@ Partial Public Class CLELBMENU
           End If
 
           strCin = Trim(NTSCStr(.Item("sc_cin")))
-          strConto = UCase(NTSCStr(.Item("sc_numcc"))).Trim
+          strNumCC = UCase(NTSCStr(.Item("sc_numcc"))).Trim
 
           ' Convention "account#CIN": the character after "#" becomes the CIN only when sc_cin is
           ' not a single letter A-Z. For example, "1234AB#K" gives account "1234AB" and CIN "K". A
           ' "#" in first position leaves the account empty, which is reported below.
-          If InStr(strConto, "#") > 0 Then
-            If InStr(strConto, "#") < Len(strConto) Then
-              If Not strCin Like "[A-Z]" Or strConto = "" Then
-                strCin = Mid(strConto, InStr(strConto, "#") + 1, 1)
+          If InStr(strNumCC, "#") > 0 Then
+            If InStr(strNumCC, "#") < Len(strNumCC) Then
+              If Not strCin Like "[A-Z]" Or strNumCC = "" Then
+                strCin = Mid(strNumCC, InStr(strNumCC, "#") + 1, 1)
               End If
             End If
-            If InStr(strConto, "#") > 1 Then
-              strConto = Left(strConto, InStr(strConto, "#") - 1)
+            If InStr(strNumCC, "#") > 1 Then
+              strNumCC = Left(strNumCC, InStr(strNumCC, "#") - 1)
             Else
-              strConto = "" ' Errore: niente prima del carattere #
+              strNumCC = "" ' Errore: niente prima del carattere #
             End If
           End If
 
           ' The account is later padded with Right(...,12), so anything longer would lose its
           ' leftmost characters.
-          If strConto = "" Or Len(strConto) > 12 Then
+          If strNumCC = "" Or Len(strNumCC) > 12 Then
             strErr &= vbCrLf & oApp.Tr(Me, 128383214084408000, "Attenzione! numero conto corrente non corretto |'" & NTSCStr(.Item("sc_numcc")) & "'| per la scadenza al |" & NTSCStr(.Item("sc_datsca")) & "| di conto/controp. |" & .Item("sc_conto").ToString & "/" & .Item("sc_controp").ToString & "|." & vbCrLf & vbCrLf & "Non rispetta la convenzione adottata: max 12 caratteri per il num. conto corrente.")
           End If
 
           If Not strCin Like "[A-Z]" Then
             strErr &= vbCrLf & oApp.Tr(Me, 128383215354092000, "Attenzione! il carattere di controllo CIN deve essere un carattere alfabetico A-Z per la scadenza al |" & NTSCStr(.Item("sc_datsca")) & "| di conto/controp. |" & .Item("sc_conto").ToString & "/" & .Item("sc_controp").ToString & "|.")
           End If
-          ' strCinBenef holds the beneficiary IBAN prefix until it is extended to the 27-char
+          ' strIbanBenef holds the beneficiary IBAN prefix until it is extended to the 27-char
           ' coordinates below.
-          strCinBenef = Trim(NTSCStr(.Item("sc_prefiban"))).ToUpper
-          If strCinBenef = "" Then
+          strIbanBenef = Trim(NTSCStr(.Item("sc_prefiban"))).ToUpper
+          If strIbanBenef = "" Then
             strErr &= vbCrLf & oApp.Tr(Me, 128383216118180000, "Attenzione! Non è indicato il 'prefisso IBAN' per la scadenza al |" & NTSCStr(.Item("sc_datsca")) & "| di conto/controp. |" & .Item("sc_conto").ToString & "/" & .Item("sc_controp").ToString & "|.")
           End If
-          If Len(strCinBenef) <> 4 Then
+          If Len(strIbanBenef) <> 4 Then
             strErr &= vbCrLf & oApp.Tr(Me, 128383216324724000, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" & NTSCStr(.Item("sc_datsca")) & "| di conto/controp. |" & .Item("sc_conto").ToString & "/" & .Item("sc_controp").ToString & "| deve essere di 4 caratteri")
           End If
-          If (Left(strCinBenef, 2) <> "IT") And (Left(strCinBenef, 2) <> "SM") Then
+          If (Left(strIbanBenef, 2) <> "IT") And (Left(strIbanBenef, 2) <> "SM") Then
             strErr &= vbCrLf & oApp.Tr(Me, 128383216438136000, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" & NTSCStr(.Item("sc_datsca")) & "| di conto/controp. |" & .Item("sc_conto").ToString & "/" & .Item("sc_controp").ToString & "|, deve iniziare con i caratteri IT o SM.")
           End If
 
-          strCinBenef = strCinBenef & strCin & _
+          strIbanBenef = strIbanBenef & strCin & _
                         Microsoft.VisualBasic.Right("00000" & CStr(NTSCInt(.Item("sc_abi"))), 5) & _
                         Microsoft.VisualBasic.Right("00000" & CStr(NTSCInt(.Item("sc_cab"))), 5) & _
-                        Microsoft.VisualBasic.Right("000000000000" & strConto, 12)
+                        Microsoft.VisualBasic.Right("000000000000" & strNumCC, 12)
 
           Select Case nValuta
             Case 0
@@ -250,7 +250,7 @@ Partial Public Class CLELBMENU
             strCap = NTSCStr(dttClien.Rows(0).Item("an_cap"))
             strLoc = ConvStrFileAbi(NTSCStr(dttClien.Rows(0).Item("an_citta")))
             strProv = NTSCStr(dttClien.Rows(0).Item("an_prov"))
-            strValu = NTSCStr(dttClien.Rows(0).Item("an_stato"))
+            strStato = NTSCStr(dttClien.Rows(0).Item("an_stato"))
             If NTSCStr(dttClien.Rows(0).Item("an_pariva")) <> "" Then strPariva = NTSCStr(dttClien.Rows(0).Item("an_pariva")) Else strPariva = NTSCStr(dttClien.Rows(0).Item("an_codfis"))
             If NTSCInt(.Item("sc_coddest")) > 0 Then
               ' Destinatario Diverso
@@ -269,7 +269,7 @@ Partial Public Class CLELBMENU
                 strCap = NTSCStr(dttDestDiv.Rows(0).Item("dd_capdest"))
                 strLoc = ConvStrFileAbi(NTSCStr(dttDestDiv.Rows(0).Item("dd_locdest")))
                 strProv = NTSCStr(dttDestDiv.Rows(0).Item("dd_prodest"))
-                strValu = " "
+                strStato = " "
               End If
             End If
           Else
@@ -279,7 +279,7 @@ Partial Public Class CLELBMENU
             strCap = ""
             strLoc = ""
             strProv = ""
-            strValu = ""
+            strStato = ""
             strPariva = ""
           End If
 
@@ -294,27 +294,27 @@ Partial Public Class CLELBMENU
           End If
 
           objStreamWr.WriteLine(" 10" & Format(lCons, "0000000") & "      " & strDataStart & strDataPunt & "48000" & Format(dImpAtt, "0000000000000") & "+" & _
-                                Microsoft.VisualBasic.Right("00000" & NTSCStr(nRet), 5) & _
+                                Microsoft.VisualBasic.Right("00000" & NTSCStr(nAbi), 5) & _
                                 Microsoft.VisualBasic.Right("00000" & NTSCStr(nCab), 5) & _
                                 Microsoft.VisualBasic.Right("".PadLeft(12, "0"c) & strCsbf, 12) & _
                                 Microsoft.VisualBasic.Right(Format(.Item("sc_abi"), "00000"), 5) & _
                                 Microsoft.VisualBasic.Right(Format(.Item("sc_cab"), "00000"), 5) & _
-                                Microsoft.VisualBasic.Right("".PadLeft(12, "0"c) & strConto, 12) & _
-                                Left(strInterm & "     ", 5) & _
+                                Microsoft.VisualBasic.Right("".PadLeft(12, "0"c) & strNumCC, 12) & _
+                                Left(strRifRiba & "     ", 5) & _
                                 "5" & _
                                 Format(.Item("sc_conto"), "0000000000000000") & _
                                 "      " & strCodValuta)
 
           objStreamWr.WriteLine(" 16" & Format(lCons, "0000000") & _
-          Left(strAreacta & "".PadLeft(27), 27) & _
+          Left(strIbanOrd & "".PadLeft(27), 27) & _
           "".PadLeft(7) & _
           "".PadLeft(76))
 
-          objStreamWr.WriteLine(" 17" & Format(lCons, "0000000") & Left(strCinBenef & "".PadLeft(27), 27) & "".PadLeft(7) & "".PadLeft(76))
+          objStreamWr.WriteLine(" 17" & Format(lCons, "0000000") & Left(strIbanBenef & "".PadLeft(27), 27) & "".PadLeft(7) & "".PadLeft(76))
 
           objStreamWr.WriteLine(" 20" & Format(lCons, "0000000") & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azrags1").ToString) & " " & ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azrags2").ToString) & Space(30), 30) & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azindir").ToString) & Space(30), 30) & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azcitta").ToString) & Space(30), 30) & Left(strAzpariva & Space(16), 16) & Space(4))
 
-          objStreamWr.WriteLine(" 30" & Format(lCons, "0000000") & Left(NTSCStr(strRags1) & Space(30), 30) & Left(NTSCStr(strRags2) & Space(30), 30) & Space(30) & Left(NTSCStr(strPariva) & Space(16), 16) & Space(4))
+          objStreamWr.WriteLine(" 30" & Format(lCons, "0000000") & Left(strRags1 & Space(30), 30) & Left(strRags2 & Space(30), 30) & Space(30) & Left(strPariva & Space(16), 16) & Space(4))
 
           ' A non-numeric CAP is written as zeros with a warning. A numeric one is fitted to 5
           ' characters: "123" becomes "00123" and "1234567" becomes "12345".
@@ -325,7 +325,7 @@ Partial Public Class CLELBMENU
             strCap = strCap.PadLeft(5, "0"c).Substring(0, 5)
           End If
 
-          objStreamWr.WriteLine(" 40" & Format(lCons, "0000000") & Left(NTSCStr(strIndir) & "".PadLeft(30), 30) & Format(Val(NTSCStr(strCap)), "00000") & Left(NTSCStr(strLoc) & "".PadLeft(23), 23) & Left(NTSCStr(strProv) & "".PadLeft(2), 2) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc1"))) & "".PadLeft(20), 20) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc2"))) & "".PadLeft(20), 20) & "".PadLeft(10))
+          objStreamWr.WriteLine(" 40" & Format(lCons, "0000000") & Left(strIndir & "".PadLeft(30), 30) & Format(Val(strCap), "00000") & Left(strLoc & "".PadLeft(23), 23) & Left(strProv & "".PadLeft(2), 2) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc1"))) & "".PadLeft(20), 20) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc2"))) & "".PadLeft(20), 20) & "".PadLeft(10))
 
           ' Causale in tabcauc: se ha un numero di registrazione 2 si usano i riferimenti della partita
           nCausa = NTSCInt(.Item("sc_causale"))
@@ -343,9 +343,9 @@ Partial Public Class CLELBMENU
             ' blanks of the single case, keeping the line width.
             If NTSCInt(.Item("nrec")) > 1 Then
               ' " e altre"
-              objStreamWr.WriteLine(" 50" & Format(lCons, "0000000") & strRifdist & CStr(Microsoft.VisualBasic.Right("".PadLeft(nLenLittle) & CStr(IIf(nCausa = 0, .Item("sc_numdoc"), .Item("sc_numpar"))), nLenLittle)) & IIf(Trim(NTSCStr(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")))) = "", "  ", "/" & Left(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")).ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & " e altre" & "".PadLeft(39) & "".PadLeft(25))
+              objStreamWr.WriteLine(" 50" & Format(lCons, "0000000") & strPrefCausDoc & Microsoft.VisualBasic.Right("".PadLeft(nLenNumDoc) & CStr(IIf(nCausa = 0, .Item("sc_numdoc"), .Item("sc_numpar"))), nLenNumDoc) & IIf(Trim(NTSCStr(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")))) = "", "  ", "/" & Left(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")).ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & " e altre" & "".PadLeft(39) & "".PadLeft(25))
             Else
-              objStreamWr.WriteLine(" 50" & Format(lCons, "0000000") & strRifdist & CStr(Microsoft.VisualBasic.Right("".PadLeft(nLenLittle) & CStr(IIf(nCausa = 0, .Item("sc_numdoc"), .Item("sc_numpar"))), nLenLittle)) & IIf(Trim(NTSCStr(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")))) = "", "  ", "/" & Left(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")).ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & "".PadLeft(47) & "".PadLeft(25))
+              objStreamWr.WriteLine(" 50" & Format(lCons, "0000000") & strPrefCausDoc & Microsoft.VisualBasic.Right("".PadLeft(nLenNumDoc) & CStr(IIf(nCausa = 0, .Item("sc_numdoc"), .Item("sc_numpar"))), nLenNumDoc) & IIf(Trim(NTSCStr(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")))) = "", "  ", "/" & Left(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")).ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & "".PadLeft(47) & "".PadLeft(25))
             End If
           Else
             ' The default tail is 72 blanks. CUP/CIG text is cut to 42 + 5 + 25 = 72. The
@@ -357,21 +357,21 @@ Partial Public Class CLELBMENU
                                oApp.Tr(Me, 130474020835394863, "CIG:") & NTSCStr(.Item("sc_cig")).Trim
               strDescrEstesaBenef = strDescrEstesaBenef.PadRight(42).Substring(0, 42) & "".PadLeft(5) & "".PadLeft(25)
             End If
-            If AccodaCIGCUPinDescr And NTSCStr(.Item("sc_cig")).Trim = "" And _
+            If bAccodaCIGCUPPinDescr And NTSCStr(.Item("sc_cig")).Trim = "" And _
                                        NTSCStr(.Item("sc_cup")).Trim = "" Then
               strDescrEstesaBenef = " " & NTSCStr(.Item("sc_descr")).PadRight(41, " "c).Substring(0, 41) & "".PadLeft(5) & "".PadLeft(25)
             End If
 
             ' Only the first character of the alphanumeric suffix is written as "/X". Two spaces
             ' keep the same width when there is none.
-            objStreamWr.WriteLine(" 50" & Format(lCons, "0000000") & strRifdist & CStr(Microsoft.VisualBasic.Right("".PadLeft(nLenLittle) & CStr(IIf(nCausa = 0, .Item("sc_numdoc"), .Item("sc_numpar"))), nLenLittle)) & IIf(Trim(NTSCStr(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")))) = "", "  ", "/" & Left(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")).ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strDescrEstesaBenef)
+            objStreamWr.WriteLine(" 50" & Format(lCons, "0000000") & strPrefCausDoc & Microsoft.VisualBasic.Right("".PadLeft(nLenNumDoc) & CStr(IIf(nCausa = 0, .Item("sc_numdoc"), .Item("sc_numpar"))), nLenNumDoc) & IIf(Trim(NTSCStr(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")))) = "", "  ", "/" & Left(IIf(nCausa = 0, .Item("sc_alfdoc"), .Item("sc_alfpar")).ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strDescrEstesaBenef)
           End If
 
           ' Record 70 repeats the beneficiary CIN resolved above, including one taken from the "#"
           ' convention.
           objStreamWr.WriteLine(" 70" & Format(lCons, "0000000") & "".PadLeft(100) & strCin & "".PadLeft(9))
 
-          sngTotCrPre = sngTotCrPre + dImpAtt
+          dTotDista = dTotDista + dImpAtt
 
           lConta = lConta + 8
           lCons = lCons + 1
@@ -382,7 +382,7 @@ Partial Public Class CLELBMENU
       If bRaggruppaBonificiForn Then dttScaden.Clear()
 
       ' Record di coda
-      objStreamWr.WriteLine(" EF" & Left(strInterm & "     ", 5) & Microsoft.VisualBasic.Right("00000" & NTSCStr(nRet), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strStrmeso & Space(20), 20) & "".PadLeft(6) & Format(lCons - 1, "0000000") & "".PadLeft(15, "0"c) & Format(sngTotCrPre, "000000000000000") & Format(lConta + 1, "0000000") & "".PadLeft(24) & strCodValuta & "".PadLeft(6))
+      objStreamWr.WriteLine(" EF" & Left(strRifRiba & "     ", 5) & Microsoft.VisualBasic.Right("00000" & NTSCStr(nAbi), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strRifDistinta & Space(20), 20) & "".PadLeft(6) & Format(lCons - 1, "0000000") & "".PadLeft(15, "0"c) & Format(dTotDista, "000000000000000") & Format(lConta + 1, "0000000") & "".PadLeft(24) & strCodValuta & "".PadLeft(6))
 
       objStreamWr.Flush()
       objStreamWr.Close()

@@ -28,22 +28,19 @@ Partial Public Class CLELBMENU
                                                 ByVal strPathFileAbi As String, _
                                                 ByRef strErr As String) As Boolean
 
-        Dim dtDitta As New DataTable
-        Dim dtBanca As New DataTable
-        Dim dtScadenze As New DataTable
+        Dim dttDitta As New DataTable
+        Dim dttBanca As New DataTable
+        Dim dttScadenze As New DataTable
         Dim bOk As Boolean = False
         Try
-            Dim bIsNotDate As Boolean
-
             ' The date is checked before any data is read, so a missing date costs no query.
-            bIsNotDate = Not IsDate(strDtdist)
-            If bIsNotDate Then
+            If Not IsDate(strDtdist) Then
                 strErr += vbCrLf + oApp.Tr(Me, 128238680140819626, "Data distinta obbligatoria per la generazione dei file ABI")
                 Return False
             End If
 
             ' Leggo i dati della Ditta
-            oCldComm.ValCodiceDb(strDitta, strDitta, "TABANAZ", "S", "", dtDitta, "", "", "")
+            oCldComm.ValCodiceDb(strDitta, strDitta, "TABANAZ", "S", "", dttDitta, "", "", "")
 
             ' Leggo le Scadenze
             If strTippaga = "2" And strTipoScadenze = "A" Then
@@ -53,16 +50,16 @@ Partial Public Class CLELBMENU
             End If
             If bRaggruppaBonificiForn Then
                 ' A False here is returned as is, with nothing added to strErr at this level.
-                If Not oCldComm.GetDataScadenDistinta(strDitta, strTippaga, nDistAnno, lDistNum, strPnint, True, dtScadenze) Then
+                If Not oCldComm.GetDataScadenDistinta(strDitta, strTippaga, nDistAnno, lDistNum, strPnint, True, dttScadenze) Then
                     Return False
                 End If
             Else
-                If Not oCldComm.GetDataScadenDistinta(strDitta, strTippaga, nDistAnno, lDistNum, strPnint, False, dtScadenze) Then
+                If Not oCldComm.GetDataScadenDistinta(strDitta, strTippaga, nDistAnno, lDistNum, strPnint, False, dttScadenze) Then
                     Return False
                 End If
             End If
             ' This check must stay before the bank lookup, which reads Rows(0).
-            If dtScadenze.Rows.Count = 0 Then
+            If dttScadenze.Rows.Count = 0 Then
                 strErr += vbCrLf + oApp.Tr(Me, 128939606128900759, "Nessuna scadenza autorizzata")
                 Return False
             End If
@@ -72,7 +69,7 @@ Partial Public Class CLELBMENU
             ' La lista della stampa cerca tutti i banchi anche in piu' aziende, serve che devo trovare la descrizione
             ' della banca sul file dell'abi MA QUALE AZIENDA ???!!!, quindi ANCHE PER VELOCIZZARE 
             ' LO FACCIO ATTRAVERSO LO STRDITTA_IN SCADENZE
-            oCldComm.ValCodiceDb(dtScadenze.Rows(0).Item("sc_codbanc").ToString, strDitta, "TABBANC", "N", "", dtBanca, "", "", "")
+            oCldComm.ValCodiceDb(dttScadenze.Rows(0).Item("sc_codbanc").ToString, strDitta, "TABBANC", "N", "", dttBanca, "", "", "")
 
 
             ' Only two combinations are generated: type 2 with receivables, or type 3/5 with
@@ -81,13 +78,13 @@ Partial Public Class CLELBMENU
                 ' Scadenze attive
                 ' RdR: Riba (tipo pagamento 2 Rimessa Diretta)
                 bOk = GenAbiRiba(strDitta, strOperat, strDtdist, strFile, strTipoScadenze, strTippaga, nDistAnno, lDistNum, _
-                                  strPnint, bPrefissaFileAbiConDitta, bOldPrefixRiba, bRaggruppaBonificiForn, dtDitta, dtBanca, dtScadenze, bStampaRiferimentiFatture, strPathFileAbi, strErr)
+                                  strPnint, bPrefissaFileAbiConDitta, bOldPrefixRiba, bRaggruppaBonificiForn, dttDitta, dttBanca, dttScadenze, bStampaRiferimentiFatture, strPathFileAbi, strErr)
             ElseIf (strTippaga = "3" Or strTippaga = "5") And strTipoScadenze = "P" Then
                 ' Scadenze passive
                 ' AcE: Bonifici esteri (tipo pagamento 3 Accr.Bancario o 5 SDD)
                 bOk = GenAbiBonif(strDitta, strOperat, strDtdist, strDtvalbon, strFile, strTipoScadenze, strTippaga, _
                                   nDistAnno, lDistNum, strPnint, bPrefissaFileAbiConDitta, bOldPrefixBonif, bRaggruppaBonificiForn, _
-                                  dtDitta, dtBanca, dtScadenze, strPathFileAbi, bDataScadInDataValBenef, strErr)
+                                  dttDitta, dttBanca, dttScadenze, strPathFileAbi, bDataScadInDataValBenef, strErr)
             Else
                 strErr += vbCrLf + oApp.Tr(Me, 128238681550372169, "Generazione file ABI non prevista per scadenze diverse da (PASSIVE con tipo pagamento 'Rim.Diretta' o 'Accr.Bancario')")
                 Return False
@@ -100,9 +97,9 @@ Partial Public Class CLELBMENU
 			Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
 		Finally
             ' This runs on every exit, including the early Return False paths.
-            dtScadenze.Clear()
-            dtDitta.Clear()
-            dtBanca.Clear()
+            dttScadenze.Clear()
+            dttDitta.Clear()
+            dttBanca.Clear()
         End Try
 	End Function
 

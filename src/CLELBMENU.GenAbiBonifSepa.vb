@@ -17,40 +17,40 @@ Partial Public Class CLELBMENU
                                     ByRef dttAnaz As DataTable, ByRef dttTabbanc As DataTable, ByRef dttScaden As DataTable, ByVal strPathFileAbi As String, ByVal bBonifEst As Boolean, ByRef strErr As String) As Boolean
 
 
-        Dim strPathFileXml As String = ""
+        Dim strNomeFileXml As String = ""
 
         'variabili nuova gestione xml 30/09/2022
-        Dim dttblrighe() As DataRow = Nothing
-        Dim bAccodaCigCup1 As Boolean = False
+        Dim dtrRighe() As DataRow = Nothing
+        Dim bAccodaCIGCUPPinDescr As Boolean = False
         Dim nProgrRec As Integer = 0
         Dim strCausale As String = ""
         Dim sbXml As New System.Text.StringBuilder
         Dim strContenutoFile As String = ""
         Dim swrWriterFileAbi As System.IO.StreamWriter = Nothing
         Dim strNomeFileBigliett As String = ""
-        Dim strPathBig As String = ""
+        Dim strNomeFileCompleto As String = ""
         Dim strPIVAAzie As String = ""
-        Dim strNumConto As String = ""
+        Dim strIbanOrd As String = ""
         Dim strNumContoBenef As String = ""
-        Dim strAziNomeFisc1 As String = ""
-        Dim strAziNomeFisc2 As String = ""
-        Dim strAziIndirFisc As String = ""
-        Dim strAziCapFisc As String = ""
-        Dim strAziCittaFisc As String = ""
-        Dim strAziProvFisc As String = ""
-        Dim strAziStatoFisc As String = ""
+        Dim strBenefRagsoc1 As String = ""
+        Dim strBenefRagsoc2 As String = ""
+        Dim strBenefIndir As String = ""
+        Dim strBenefCap As String = ""
+        Dim strBenefCitta As String = ""
+        Dim strBenefProv As String = ""
+        Dim strBenefStato As String = ""
         Dim strIBAN As String = ""
-        Dim strCodiceAbiCabCCPb As String = ""
+        Dim strCinBenef As String = ""
         Dim nCont As Integer = 0
 
         Dim nContDisp As Integer = 0
         Dim decTotDisp As Decimal = 0
         Dim strNumeroApplic As String = ""
 
-        Dim dttDestDiv As New DataTable
+        Dim dttAnagra As New DataTable
         Dim dttData_SCA = New DataTable
         Dim clsGroupByDTTDataBon = New CLEGROUPBY
-        Dim dttEstero As New DataTable
+        Dim dttDestDiv As New DataTable
         Dim dttPaese As New DataTable
 
         'carica parametri utente
@@ -111,7 +111,7 @@ Partial Public Class CLELBMENU
                 ' installment in the batch is written under that bank.
                 oCldComm.ValCodiceDb(dttScaden.Rows(0).Item("sc_codbanc").ToString, strDitta, "TABBANC", "N", , dttTabbanc)
             Else
-                bAccodaCigCup1 = ocldBase.GetSettingBus("BSCGDIST", "OPZIONI", ".", "AccodaCIGCUPPinDescr", "0", " ", "0")
+                bAccodaCIGCUPPinDescr = ocldBase.GetSettingBus("BSCGDIST", "OPZIONI", ".", "AccodaCIGCUPPinDescr", "0", " ", "0")
             End If
 
 
@@ -179,7 +179,7 @@ Partial Public Class CLELBMENU
             ' ABI 3002, CAB 1600 and account "123456" give "IT60X0300201600000000123456". Right
             ' keeps the last 12 characters, so a longer account number loses its leading
             ' characters.
-            strNumConto = CLN__STD.NTSCStr(dttTabbanc.Rows(0).Item("tb_prefiban")) + CLN__STD.NTSCStr(dttTabbanc.Rows(0).Item("tb_cin")) + Right("00000" & CLN__STD.NTSCInt(dttTabbanc.Rows(0).Item("tb_abi")), 5) + Right("00000" & CLN__STD.NTSCInt(dttTabbanc.Rows(0).Item("tb_cab")), 5) + Right("000000000000" + Trim(CLN__STD.NTSCStr(dttTabbanc.Rows(0).Item("tb_csbf"))), 12)
+            strIbanOrd = CLN__STD.NTSCStr(dttTabbanc.Rows(0).Item("tb_prefiban")) + CLN__STD.NTSCStr(dttTabbanc.Rows(0).Item("tb_cin")) + Right("00000" & CLN__STD.NTSCInt(dttTabbanc.Rows(0).Item("tb_abi")), 5) + Right("00000" & CLN__STD.NTSCInt(dttTabbanc.Rows(0).Item("tb_cab")), 5) + Right("000000000000" + Trim(CLN__STD.NTSCStr(dttTabbanc.Rows(0).Item("tb_csbf"))), 12)
             strPIVAAzie = ""
             If CLN__STD.NTSCStr(dttAnaz.Rows(0).Item("tb_azpiva")) <> "" Then
                 strPIVAAzie = CLN__STD.NTSCStr(dttAnaz.Rows(0).Item("tb_azpiva"))
@@ -201,9 +201,9 @@ Partial Public Class CLELBMENU
                 ' With a fixed value date every installment goes into the one file whatever its
                 ' sc_datsca. Otherwise only the installments due on the current date are selected.
                 If strDtvalbon <> "" Then
-                    dttblrighe = dttScaden.Select("")
+                    dtrRighe = dttScaden.Select("")
                 Else
-                    dttblrighe = dttScaden.Select("sc_datsca = " & CLN__STD.CDataSQL(CLN__STD.NTSCDate(drRowDtBon.Item("sc_datsca"))))
+                    dtrRighe = dttScaden.Select("sc_datsca = " & CLN__STD.CDataSQL(CLN__STD.NTSCDate(drRowDtBon.Item("sc_datsca"))))
                 End If
 
 
@@ -289,7 +289,7 @@ Partial Public Class CLELBMENU
                 sbXml.Append(" </PMRQ:Dbtr>" + vbCrLf)
                 sbXml.Append(" <PMRQ:DbtrAcct>" + vbCrLf)
                 sbXml.Append("  <PMRQ:Id>" + vbCrLf)
-                sbXml.Append("   <PMRQ:IBAN>" + strNumConto.Trim + "</PMRQ:IBAN>" + vbCrLf)
+                sbXml.Append("   <PMRQ:IBAN>" + strIbanOrd.Trim + "</PMRQ:IBAN>" + vbCrLf)
                 sbXml.Append("  </PMRQ:Id>" + vbCrLf)
                 sbXml.Append(" </PMRQ:DbtrAcct>" + vbCrLf)
                 sbXml.Append(" <PMRQ:DbtrAgt>" + vbCrLf)
@@ -302,28 +302,28 @@ Partial Public Class CLELBMENU
                 sbXml.Append(" </PMRQ:DbtrAgt>" + vbCrLf)
                 sbXml.Append(" <PMRQ:ChrgBr>SLEV</PMRQ:ChrgBr>" + vbCrLf)
 
-                For nCont = 0 To dttblrighe.Length - 1
+                For nCont = 0 To dtrRighe.Length - 1
 
                     If bBonifEst = True Then
-                        strIBAN = CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_iban"))
+                        strIBAN = CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_iban"))
                         If Trim(strIBAN) = "" Then
-                            strErr = strErr & vbCrLf & oApp.Tr(Me, 130408994300646531, "Attenzione: codice IBAN beneficiario (ossia il campo 'IBAN estero') non indicato per la scadenza: |" + dttblrighe(nCont).Item("sc_conto").ToString + "| - |" + dttblrighe(nCont).Item("sc_annpar").ToString + "| - |" + dttblrighe(nCont).Item("sc_alfpar").ToString + "| - |" + dttblrighe(nCont).Item("sc_numpar").ToString + "| - |" + dttblrighe(nCont).Item("sc_numrata").ToString + "|.Si procedere comunque.")
+                            strErr = strErr & vbCrLf & oApp.Tr(Me, 130408994300646531, "Attenzione: codice IBAN beneficiario (ossia il campo 'IBAN estero') non indicato per la scadenza: |" + dtrRighe(nCont).Item("sc_conto").ToString + "| - |" + dtrRighe(nCont).Item("sc_annpar").ToString + "| - |" + dtrRighe(nCont).Item("sc_alfpar").ToString + "| - |" + dtrRighe(nCont).Item("sc_numpar").ToString + "| - |" + dtrRighe(nCont).Item("sc_numrata").ToString + "|.Si procedere comunque.")
                         End If
                     Else
 
-                        If CLN__STD.NTSCInt(dttblrighe(nCont)("sc_abi")) = 0 Or CLN__STD.NTSCInt(dttblrighe(nCont)("sc_cab")) = 0 Then
-                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994318085807, "Attenzione! Codice ABI e/o CAB mancante per la scadenza al |" + CLN__STD.NTSCDate(dttblrighe(nCont)("sc_datsca")).ToShortDateString + "| di conto/controp. |" + dttblrighe(nCont)("sc_conto").ToString + "/" + dttblrighe(nCont)("sc_controp").ToString + "|."))
+                        If CLN__STD.NTSCInt(dtrRighe(nCont)("sc_abi")) = 0 Or CLN__STD.NTSCInt(dtrRighe(nCont)("sc_cab")) = 0 Then
+                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994318085807, "Attenzione! Codice ABI e/o CAB mancante per la scadenza al |" + CLN__STD.NTSCDate(dtrRighe(nCont)("sc_datsca")).ToShortDateString + "| di conto/controp. |" + dtrRighe(nCont)("sc_conto").ToString + "/" + dtrRighe(nCont)("sc_controp").ToString + "|."))
                         End If
                         ' Besides sc_cin, the CIN may be stored in the account number after a '#'.
                         ' For example, "12345#K" gives account "12345", and "K" is used when
                         ' sc_cin is not a single letter. "#K" alone leaves the account empty, and
                         ' a '#' as the last character gives no CIN.
-                        strCodiceAbiCabCCPb = Trim(CLN__STD.NTSCStr(dttblrighe(nCont)("sc_cin")))
-                        strNumContoBenef = UCase(CLN__STD.NTSCStr((dttblrighe(nCont).Item("sc_numcc")))).Trim
+                        strCinBenef = Trim(CLN__STD.NTSCStr(dtrRighe(nCont)("sc_cin")))
+                        strNumContoBenef = UCase(CLN__STD.NTSCStr((dtrRighe(nCont).Item("sc_numcc")))).Trim
                         If InStr(strNumContoBenef, "#") > 0 Then
                             If InStr(strNumContoBenef, "#") < Len(strNumContoBenef) Then
-                                If strCodiceAbiCabCCPb Like "[A-Z]" = False Or strNumContoBenef = "" Then
-                                    strCodiceAbiCabCCPb = Mid(strNumContoBenef, InStr(strNumContoBenef, "#") + 1, 1)
+                                If strCinBenef Like "[A-Z]" = False Or strNumContoBenef = "" Then
+                                    strCinBenef = Mid(strNumContoBenef, InStr(strNumContoBenef, "#") + 1, 1)
                                 End If
                             End If
                             If InStr(strNumContoBenef, "#") > 1 Then
@@ -337,112 +337,112 @@ Partial Public Class CLELBMENU
                         ' still written with the IBAN built from whatever the fields hold, so the
                         ' caller must read strErr as well as the return value.
                         If strNumContoBenef = "" Or Len(strNumContoBenef) > 12 Then
-                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994492637929, "Attenzione! numero conto corrente non corretto |'" + CLN__STD.NTSCStr(dttblrighe(nCont)("sc_numcc")) + "'| per la scadenza al |" + CLN__STD.NTSCStr(dttblrighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dttblrighe(nCont)("sc_conto").ToString + "/" + dttblrighe(nCont)("sc_controp").ToString + "|." + vbCrLf + vbCrLf + "Non rispetta la convenzione adottata: max 12 caratteri per il num. conto corrente."))
+                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994492637929, "Attenzione! numero conto corrente non corretto |'" + CLN__STD.NTSCStr(dtrRighe(nCont)("sc_numcc")) + "'| per la scadenza al |" + CLN__STD.NTSCStr(dtrRighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dtrRighe(nCont)("sc_conto").ToString + "/" + dtrRighe(nCont)("sc_controp").ToString + "|." + vbCrLf + vbCrLf + "Non rispetta la convenzione adottata: max 12 caratteri per il num. conto corrente."))
                         End If
-                        If strCodiceAbiCabCCPb Like "[A-Z]" = False Then
-                            strErr = strErr & vbCrLf & oApp.Tr(Me, 130408994472960167, "Attenzione! il carattere di controllo CIN deve essere un carattere alfabetico A-Z per la scadenza al |" + CLN__STD.NTSCStr(dttblrighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dttblrighe(nCont)("sc_conto").ToString + "/" + dttblrighe(nCont)("sc_controp").ToString + "|.")
+                        If strCinBenef Like "[A-Z]" = False Then
+                            strErr = strErr & vbCrLf & oApp.Tr(Me, 130408994472960167, "Attenzione! il carattere di controllo CIN deve essere un carattere alfabetico A-Z per la scadenza al |" + CLN__STD.NTSCStr(dtrRighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dtrRighe(nCont)("sc_conto").ToString + "/" + dtrRighe(nCont)("sc_controp").ToString + "|.")
                         End If
-                        strIBAN = Trim(CLN__STD.NTSCStr(dttblrighe(nCont)("sc_prefiban"))).ToUpper
+                        strIBAN = Trim(CLN__STD.NTSCStr(dtrRighe(nCont)("sc_prefiban"))).ToUpper
                         If strIBAN = "" Then
-                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994455992716, "Attenzione! Non è indicato il 'prefisso IBAN' per la scadenza al |" + CLN__STD.NTSCStr(dttblrighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dttblrighe(nCont)("sc_conto").ToString + "/" + dttblrighe(nCont)("sc_controp").ToString + "|."))
+                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994455992716, "Attenzione! Non è indicato il 'prefisso IBAN' per la scadenza al |" + CLN__STD.NTSCStr(dtrRighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dtrRighe(nCont)("sc_conto").ToString + "/" + dtrRighe(nCont)("sc_controp").ToString + "|."))
                         End If
                         If Len(strIBAN) <> 4 Then
-                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994438876294, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" + CLN__STD.NTSCStr(dttblrighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dttblrighe(nCont)("sc_conto").ToString + "/" + dttblrighe(nCont)("sc_controp").ToString + "| deve essere di 4 caratteri"))
+                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994438876294, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" + CLN__STD.NTSCStr(dtrRighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dtrRighe(nCont)("sc_conto").ToString + "/" + dtrRighe(nCont)("sc_controp").ToString + "| deve essere di 4 caratteri"))
                         End If
                         If Left(strIBAN, 2) <> "IT" And Left(strIBAN, 2) <> "SM" Then
-                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994423513035, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" + CLN__STD.NTSCStr(dttblrighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dttblrighe(nCont)("sc_conto").ToString + "/" + dttblrighe(nCont)("sc_controp").ToString + "|, deve iniziare con i caratteri IT o SM."))
+                            strErr = strErr & vbCrLf & (oApp.Tr(Me, 130408994423513035, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" + CLN__STD.NTSCStr(dtrRighe(nCont)("sc_datsca")) + "| di conto/controp. |" + dtrRighe(nCont)("sc_conto").ToString + "/" + dtrRighe(nCont)("sc_controp").ToString + "|, deve iniziare con i caratteri IT o SM."))
                         End If
                         ' Beneficiary IBAN uses the same 4+1+5+5+12 layout as the company account.
                         ' ABI and CAB are zero-padded and the account is left-padded with zeros to
                         ' 12 characters.
-                        strIBAN = strIBAN + strCodiceAbiCabCCPb + Right("00000" & CLN__STD.NTSCInt(dttblrighe(nCont)("sc_abi")), 5) + Right("00000" & CLN__STD.NTSCInt(dttblrighe(nCont)("sc_cab")), 5) + Right("000000000000" + strNumContoBenef, 12)
+                        strIBAN = strIBAN + strCinBenef + Right("00000" & CLN__STD.NTSCInt(dtrRighe(nCont)("sc_abi")), 5) + Right("00000" & CLN__STD.NTSCInt(dtrRighe(nCont)("sc_cab")), 5) + Right("000000000000" + strNumContoBenef, 12)
                     End If
 
 
                     'ricerca la destinazione alternativa
 
-                    If ((dttblrighe(nCont)("sc_tippaga").ToString = "1" Or dttblrighe(nCont)("sc_tippaga").ToString = "2") And dttblrighe(nCont)("sc_darave").ToString = "D") Then
-                        oCldComm.ValCodiceDb(dttblrighe(nCont)("sc_controp").ToString, strDitta, "ANAGRA", "N", , dttDestDiv)
+                    If ((dtrRighe(nCont)("sc_tippaga").ToString = "1" Or dtrRighe(nCont)("sc_tippaga").ToString = "2") And dtrRighe(nCont)("sc_darave").ToString = "D") Then
+                        oCldComm.ValCodiceDb(dtrRighe(nCont)("sc_controp").ToString, strDitta, "ANAGRA", "N", , dttAnagra)
                     Else
-                        oCldComm.ValCodiceDb(dttblrighe(nCont)("sc_conto").ToString, strDitta, "ANAGRA", "N", , dttDestDiv)
+                        oCldComm.ValCodiceDb(dtrRighe(nCont)("sc_conto").ToString, strDitta, "ANAGRA", "N", , dttAnagra)
                     End If
 
-                    If dttDestDiv.Rows.Count > 0 Then
-                        strAziNomeFisc1 = ConvStrFileAbi(CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("an_descr1")))
-                        strAziNomeFisc2 = ConvStrFileAbi(CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("an_descr2")))
-                        strAziIndirFisc = ConvStrFileAbi(CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("an_indir")))
-                        strAziCapFisc = CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("an_cap"))
-                        strAziCittaFisc = ConvStrFileAbi(CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("an_citta")))
-                        strAziProvFisc = CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("an_prov"))
-                        strAziStatoFisc = CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("an_stato"))
-                        If strAziStatoFisc.ToUpper = "I" Then
+                    If dttAnagra.Rows.Count > 0 Then
+                        strBenefRagsoc1 = ConvStrFileAbi(CLN__STD.NTSCStr(dttAnagra.Rows(0).Item("an_descr1")))
+                        strBenefRagsoc2 = ConvStrFileAbi(CLN__STD.NTSCStr(dttAnagra.Rows(0).Item("an_descr2")))
+                        strBenefIndir = ConvStrFileAbi(CLN__STD.NTSCStr(dttAnagra.Rows(0).Item("an_indir")))
+                        strBenefCap = CLN__STD.NTSCStr(dttAnagra.Rows(0).Item("an_cap"))
+                        strBenefCitta = ConvStrFileAbi(CLN__STD.NTSCStr(dttAnagra.Rows(0).Item("an_citta")))
+                        strBenefProv = CLN__STD.NTSCStr(dttAnagra.Rows(0).Item("an_prov"))
+                        strBenefStato = CLN__STD.NTSCStr(dttAnagra.Rows(0).Item("an_stato"))
+                        If strBenefStato.ToUpper = "I" Then
                             ' se lo stato fiscale è Italia lo valorizzo a IT
-                            strAziStatoFisc = "IT"
+                            strBenefStato = "IT"
                         End If
                         ' Any country other than IT is looked up in TABSTAT and replaced by its
                         ' tb_siglacee code when that code is not blank. Otherwise the stored value
                         ' is kept, and "RSM" is then mapped to SM.
-                        If strAziStatoFisc <> "IT" And strAziStatoFisc.Trim <> "" Then
-                            oCldComm.ValCodiceDb(strAziStatoFisc, strDittaCorrente, "TABSTAT", "S", , dttPaese)
+                        If strBenefStato <> "IT" And strBenefStato.Trim <> "" Then
+                            oCldComm.ValCodiceDb(strBenefStato, strDittaCorrente, "TABSTAT", "S", , dttPaese)
                             If dttPaese.Rows.Count > 0 Then
-                                If CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper.Trim <> "" Then strAziStatoFisc = CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper
+                                If CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper.Trim <> "" Then strBenefStato = CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper
                             End If
                             dttPaese.Clear()
                         End If
-                        If strAziStatoFisc = "RSM" Then
+                        If strBenefStato = "RSM" Then
                             ' se lo stato fiscale è San Marino lo valorizzo a SM
-                            strAziStatoFisc = "SM"
+                            strBenefStato = "SM"
                         End If
                         'se e estero
-                        If CLN__STD.NTSCInt(dttblrighe(nCont).Item("sc_coddest")) > 0 Then
-                            If ((dttblrighe(nCont)("sc_tippaga").ToString = "1" Or dttblrighe(nCont)("sc_tippaga").ToString = "2") And dttblrighe(nCont)("sc_darave").ToString = "D") Then
-                                oCldComm.ValCodiceDb(dttblrighe(nCont)("sc_coddest").ToString, strDitta, "DESTDIV", "N", , dttEstero, dttblrighe(nCont)("sc_controp").ToString)
+                        If CLN__STD.NTSCInt(dtrRighe(nCont).Item("sc_coddest")) > 0 Then
+                            If ((dtrRighe(nCont)("sc_tippaga").ToString = "1" Or dtrRighe(nCont)("sc_tippaga").ToString = "2") And dtrRighe(nCont)("sc_darave").ToString = "D") Then
+                                oCldComm.ValCodiceDb(dtrRighe(nCont)("sc_coddest").ToString, strDitta, "DESTDIV", "N", , dttDestDiv, dtrRighe(nCont)("sc_controp").ToString)
                             Else
-                                oCldComm.ValCodiceDb(dttblrighe(nCont)("sc_coddest").ToString, strDitta, "DESTDIV", "N", , dttEstero, dttblrighe(nCont)("sc_conto").ToString)
+                                oCldComm.ValCodiceDb(dtrRighe(nCont)("sc_coddest").ToString, strDitta, "DESTDIV", "N", , dttDestDiv, dtrRighe(nCont)("sc_conto").ToString)
                             End If
-                            If dttEstero.Rows.Count > 0 Then
-                                strAziNomeFisc1 = ConvStrFileAbi(CLN__STD.NTSCStr(dttEstero.Rows(0).Item("dd_nomdest")))
-                                strAziNomeFisc2 = " "
-                                strAziIndirFisc = ConvStrFileAbi(CLN__STD.NTSCStr(dttEstero.Rows(0).Item("dd_inddest")))
-                                strAziCapFisc = CLN__STD.NTSCStr(dttEstero.Rows(0).Item("dd_capdest"))
-                                strAziCittaFisc = ConvStrFileAbi(CLN__STD.NTSCStr(dttEstero.Rows(0).Item("dd_locdest")))
-                                strAziProvFisc = CLN__STD.NTSCStr(dttEstero.Rows(0).Item("dd_prodest"))
-                                strAziStatoFisc = CLN__STD.NTSCStr(dttEstero.Rows(0).Item("dd_stato"))
-                                If strAziStatoFisc.ToUpper = "I" Then
+                            If dttDestDiv.Rows.Count > 0 Then
+                                strBenefRagsoc1 = ConvStrFileAbi(CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("dd_nomdest")))
+                                strBenefRagsoc2 = " "
+                                strBenefIndir = ConvStrFileAbi(CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("dd_inddest")))
+                                strBenefCap = CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("dd_capdest"))
+                                strBenefCitta = ConvStrFileAbi(CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("dd_locdest")))
+                                strBenefProv = CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("dd_prodest"))
+                                strBenefStato = CLN__STD.NTSCStr(dttDestDiv.Rows(0).Item("dd_stato"))
+                                If strBenefStato.ToUpper = "I" Then
                                     ' se lo stato fiscale è Italia lo valorizzo a IT
-                                    strAziStatoFisc = "IT"
+                                    strBenefStato = "IT"
                                 End If
-                                If strAziStatoFisc <> "IT" And strAziStatoFisc.Trim <> "" Then
-                                    oCldComm.ValCodiceDb(strAziStatoFisc, strDittaCorrente, "TABSTAT", "S", , dttPaese)
+                                If strBenefStato <> "IT" And strBenefStato.Trim <> "" Then
+                                    oCldComm.ValCodiceDb(strBenefStato, strDittaCorrente, "TABSTAT", "S", , dttPaese)
                                     If dttPaese.Rows.Count > 0 Then
-                                        If CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper.Trim <> "" Then strAziStatoFisc = CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper
+                                        If CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper.Trim <> "" Then strBenefStato = CLN__STD.NTSCStr(dttPaese.Rows(0).Item("tb_siglacee")).ToUpper
                                     End If
                                     dttPaese.Clear()
                                 End If
-                                If strAziStatoFisc = "RSM" Then
+                                If strBenefStato = "RSM" Then
                                     ' se lo stato fiscale è San Marino lo valorizzo a SM
-                                    strAziStatoFisc = "SM"
+                                    strBenefStato = "SM"
                                 End If
                             End If
                         End If
                     Else
-                        strAziNomeFisc1 = ""
-                        strAziNomeFisc2 = ""
-                        strAziIndirFisc = ""
-                        strAziCapFisc = ""
-                        strAziCittaFisc = ""
-                        strAziProvFisc = ""
-                        strAziStatoFisc = ""
+                        strBenefRagsoc1 = ""
+                        strBenefRagsoc2 = ""
+                        strBenefIndir = ""
+                        strBenefCap = ""
+                        strBenefCitta = ""
+                        strBenefProv = ""
+                        strBenefStato = ""
                     End If
 
                     ' The missing-BIC warning is raised only for a non-blank country other than
                     ' IT. It runs before blanks are defaulted to IT, so a blank country never
                     ' warns.
-                    If CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_swift")).Trim = "" And strAziStatoFisc.Trim <> "" And strAziStatoFisc.Trim <> "IT" Then
-                        strErr = strErr & vbCrLf & (oApp.Tr(Me, 130221491459576766, "Attenzione: codice 'BIC/SWIFT' beneficiario non indicato per la scadenza: |" + dttblrighe(nCont).Item("sc_conto").ToString + "| - |" + dttblrighe(nCont).Item("sc_annpar").ToString + "| - |" + dttblrighe(nCont).Item("sc_alfpar").ToString + "| - |" + dttblrighe(nCont).Item("sc_numpar").ToString + "| - |" + dttblrighe(nCont).Item("sc_numrata").ToString + "|.Si procedere comunque."))
+                    If CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_swift")).Trim = "" And strBenefStato.Trim <> "" And strBenefStato.Trim <> "IT" Then
+                        strErr = strErr & vbCrLf & (oApp.Tr(Me, 130221491459576766, "Attenzione: codice 'BIC/SWIFT' beneficiario non indicato per la scadenza: |" + dtrRighe(nCont).Item("sc_conto").ToString + "| - |" + dtrRighe(nCont).Item("sc_annpar").ToString + "| - |" + dtrRighe(nCont).Item("sc_alfpar").ToString + "| - |" + dtrRighe(nCont).Item("sc_numpar").ToString + "| - |" + dtrRighe(nCont).Item("sc_numrata").ToString + "|.Si procedere comunque."))
                     End If
-                    If strAziStatoFisc.Trim = "" Then
-                        strAziStatoFisc = "IT"
+                    If strBenefStato.Trim = "" Then
+                        strBenefStato = "IT"
                     End If
 
 
@@ -451,34 +451,34 @@ Partial Public Class CLELBMENU
                     ' A zero sc_causale means the document number is quoted; any other value
                     ' quotes the partita number. The output reads like "RIF. VS. FATT. N. 125/A
                     ' DEL " followed by the document date as dd/MM/yy.
-                    If CLN__STD.NTSCInt(dttblrighe(nCont).Item("sc_causale")) = 0 Then
-                        strCausale = strCausale + CLN__STD.NTSCInt(dttblrighe(nCont).Item("sc_numdoc")).ToString
-                        If CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_alfdoc")).Trim <> "" Then
-                            strCausale = strCausale & "/" & CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_alfdoc"))
+                    If CLN__STD.NTSCInt(dtrRighe(nCont).Item("sc_causale")) = 0 Then
+                        strCausale = strCausale + CLN__STD.NTSCInt(dtrRighe(nCont).Item("sc_numdoc")).ToString
+                        If CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_alfdoc")).Trim <> "" Then
+                            strCausale = strCausale & "/" & CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_alfdoc"))
                         End If
                     Else
-                        strCausale = strCausale + CLN__STD.NTSCInt(dttblrighe(nCont).Item("sc_numpar")).ToString
-                        If CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_alfpar")).Trim <> "" Then
-                            strCausale = strCausale & "/" & CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_alfpar"))
+                        strCausale = strCausale + CLN__STD.NTSCInt(dtrRighe(nCont).Item("sc_numpar")).ToString
+                        If CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_alfpar")).Trim <> "" Then
+                            strCausale = strCausale & "/" & CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_alfpar"))
                         End If
                     End If
-                    strCausale = strCausale + (" DEL " + CLN__STD.NTSCDate(dttblrighe(nCont).Item("sc_datdoc")).ToString("dd/MM/yy"))
+                    strCausale = strCausale + (" DEL " + CLN__STD.NTSCDate(dtrRighe(nCont).Item("sc_datdoc")).ToString("dd/MM/yy"))
                     '13/10/2021
                     'bonifici raggruppati
                     If bRaggruppaBonificiForn = True Then
                         'se almeno una scadenza
-                        If CLN__STD.NTSCInt(dttblrighe(nCont).Item("nrec")) > 1 Then
+                        If CLN__STD.NTSCInt(dtrRighe(nCont).Item("nrec")) > 1 Then
                             ' dttPaese is a scratch table shared by the country lookups and the
                             ' grouped-reference query. It is cleared before and after each use, so
                             ' results from one use never leak into the other.
                             dttPaese.Clear()
-                            If oCldComm.GetAbiBonifSepaRiferim(strDitta, IIf(strDtvalbon <> "", True, False), nDistAnno, lDistNum, strPnint, dttblrighe(nCont), dttPaese) = False Then
+                            If oCldComm.GetAbiBonifSepaRiferim(strDitta, IIf(strDtvalbon <> "", True, False), nDistAnno, lDistNum, strPnint, dtrRighe(nCont), dttPaese) = False Then
                                 Return False
                             End If
                             'aggiunge la parte fissa causale
                             strCausale = strPrefCausDoc
                             For Each drRowBon As DataRow In dttPaese.Rows
-                                If CLN__STD.NTSCInt(dttblrighe(nCont).Item("sc_causale")) = 0 Then
+                                If CLN__STD.NTSCInt(dtrRighe(nCont).Item("sc_causale")) = 0 Then
                                     strCausale = strCausale + CLN__STD.NTSCInt(drRowBon.Item("sc_numdoc")).ToString
                                     If CLN__STD.NTSCStr(drRowBon.Item("sc_alfdoc")).Trim <> "" Then
                                         strCausale = strCausale & "/" & CLN__STD.NTSCStr(drRowBon.Item("sc_alfdoc"))
@@ -498,14 +498,14 @@ Partial Public Class CLELBMENU
                             End If
                         End If
                     Else
-                        If CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_cup")).Trim <> "" Then
-                            strCausale = strCausale & " " & oApp.Tr(Me, 130474020611072098, "CUP:") & CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_cup")).Trim
+                        If CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_cup")).Trim <> "" Then
+                            strCausale = strCausale & " " & oApp.Tr(Me, 130474020611072098, "CUP:") & CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_cup")).Trim
                         End If
-                        If CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_cig")).Trim <> "" Then
-                            strCausale = strCausale & " " & oApp.Tr(Me, 130474020626382893, "CIG:") & CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_cig")).Trim
+                        If CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_cig")).Trim <> "" Then
+                            strCausale = strCausale & " " & oApp.Tr(Me, 130474020626382893, "CIG:") & CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_cig")).Trim
                         End If
-                        If bAccodaCigCup1 = True And CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_cig")).Trim = "" And CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_cup")).Trim = "" Then
-                            strCausale = strCausale & " " & CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_descr"))
+                        If bAccodaCIGCUPPinDescr = True And CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_cig")).Trim = "" And CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_cup")).Trim = "" Then
+                            strCausale = strCausale & " " & CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_descr"))
                         End If
                     End If
                     ' Characters are converted before the cut to 140, so the length limit applies
@@ -518,7 +518,7 @@ Partial Public Class CLELBMENU
                     ' id, it makes each InstrId and EndToEndId distinct inside the file.
                     nProgrRec = nProgrRec + 1
                     nContDisp = nContDisp + 1
-                    decTotDisp = decTotDisp + CLN__STD.NTSCDec(dttblrighe(nCont)("sc_importoda"))
+                    decTotDisp = decTotDisp + CLN__STD.NTSCDec(dtrRighe(nCont)("sc_importoda"))
                     sbXml.Append(" <PMRQ:CdtTrfTxInf>" + vbCrLf)
                     sbXml.Append("  <PMRQ:PmtId>" + vbCrLf)
                     sbXml.Append("   <PMRQ:InstrId>" + strNumeroApplic + "-" + nProgrRec.ToString + "</PMRQ:InstrId>" + vbCrLf)
@@ -541,27 +541,27 @@ Partial Public Class CLELBMENU
                     ' 1234.5 becomes "1234,50". Replace turns that into "1234.50", the decimal
                     ' form the XML needs. The "0.00" format emits no thousands separator, so only
                     ' the decimal comma has to be replaced.
-                    sbXml.Append("   <PMRQ:InstdAmt Ccy=""EUR"">" + CLN__STD.NTSCDec(dttblrighe(nCont)("sc_importoda")).ToString("0.00").Replace(",", ".") + "</PMRQ:InstdAmt>" + vbCrLf)
+                    sbXml.Append("   <PMRQ:InstdAmt Ccy=""EUR"">" + CLN__STD.NTSCDec(dtrRighe(nCont)("sc_importoda")).ToString("0.00").Replace(",", ".") + "</PMRQ:InstdAmt>" + vbCrLf)
                     sbXml.Append("  </PMRQ:Amt>" + vbCrLf)
 
-                    If CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_swift")).Trim <> "" And Left(strIBAN, 2) <> "IT" Then
+                    If CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_swift")).Trim <> "" And Left(strIBAN, 2) <> "IT" Then
                         sbXml.Append("  <PMRQ:CdtrAgt>" + vbCrLf)
                         sbXml.Append("   <PMRQ:FinInstnId>" + vbCrLf)
-                        sbXml.Append("    <PMRQ:BIC>" + CLN__STD.NTSCStr(dttblrighe(nCont).Item("sc_swift")).Trim + "</PMRQ:BIC>" + vbCrLf)
+                        sbXml.Append("    <PMRQ:BIC>" + CLN__STD.NTSCStr(dtrRighe(nCont).Item("sc_swift")).Trim + "</PMRQ:BIC>" + vbCrLf)
                         sbXml.Append("   </PMRQ:FinInstnId>" + vbCrLf)
                         sbXml.Append("  </PMRQ:CdtrAgt>" + vbCrLf)
                     End If
 
                     sbXml.Append("  <PMRQ:Cdtr>" + vbCrLf)
-                    sbXml.Append("   <PMRQ:Nm>" + (strAziNomeFisc1 + " " + strAziNomeFisc2).PadRight(70).Substring(0, 70).Trim + "</PMRQ:Nm>" + vbCrLf)
+                    sbXml.Append("   <PMRQ:Nm>" + (strBenefRagsoc1 + " " + strBenefRagsoc2).PadRight(70).Substring(0, 70).Trim + "</PMRQ:Nm>" + vbCrLf)
                     sbXml.Append("   <PMRQ:PstlAdr>" + vbCrLf)
                     If Left(strIBAN, 2).ToUpper <> "IT" Then
-                        sbXml.Append("    <PMRQ:TwnNm>" + strAziCittaFisc.PadRight(70).Substring(0, 70).Trim + "</PMRQ:TwnNm>" + vbCrLf)
+                        sbXml.Append("    <PMRQ:TwnNm>" + strBenefCitta.PadRight(70).Substring(0, 70).Trim + "</PMRQ:TwnNm>" + vbCrLf)
                     End If
-                    sbXml.Append("    <PMRQ:Ctry>" + strAziStatoFisc + "</PMRQ:Ctry>" + vbCrLf)
+                    sbXml.Append("    <PMRQ:Ctry>" + strBenefStato + "</PMRQ:Ctry>" + vbCrLf)
                     If Left(strIBAN, 2).ToUpper = "IT" Then
-                        sbXml.Append("    <PMRQ:AdrLine>" + (strAziIndirFisc).Trim + "</PMRQ:AdrLine>" + vbCrLf)
-                        sbXml.Append("    <PMRQ:AdrLine>" + (strAziCapFisc + " " + strAziCittaFisc + " " + strAziProvFisc).PadRight(70).Substring(0, 70).Trim + "</PMRQ:AdrLine>" + vbCrLf)
+                        sbXml.Append("    <PMRQ:AdrLine>" + (strBenefIndir).Trim + "</PMRQ:AdrLine>" + vbCrLf)
+                        sbXml.Append("    <PMRQ:AdrLine>" + (strBenefCap + " " + strBenefCitta + " " + strBenefProv).PadRight(70).Substring(0, 70).Trim + "</PMRQ:AdrLine>" + vbCrLf)
                     End If
                     sbXml.Append("   </PMRQ:PstlAdr>" + vbCrLf)
                     sbXml.Append("  </PMRQ:Cdtr>" + vbCrLf)
@@ -613,29 +613,29 @@ Partial Public Class CLELBMENU
                 ' example, batch 42 for company "AZ01" gives "AZ01_Bon00042_" + ddMMyy + ".xml".
                 If bBonifEst = True Then
                     If bPrefissaFileAbiConDitta = True Then
-                        strPathFileXml = strDitta + "_Bone" + Format(lDistNum, "0000") + strNomeFileBigliett
+                        strNomeFileXml = strDitta + "_Bone" + Format(lDistNum, "0000") + strNomeFileBigliett
                     Else
-                        strPathFileXml = "Bone" + Format(lDistNum, "0000") + strNomeFileBigliett
+                        strNomeFileXml = "Bone" + Format(lDistNum, "0000") + strNomeFileBigliett
                     End If
                 Else
                     If bPrefissaFileAbiConDitta = True Then
-                        strPathFileXml = strDitta + "_Bon" + Format(lDistNum, "00000") + strNomeFileBigliett
+                        strNomeFileXml = strDitta + "_Bon" + Format(lDistNum, "00000") + strNomeFileBigliett
                     Else
-                        strPathFileXml = "Bon" + Format(lDistNum, "00000") + strNomeFileBigliett
+                        strNomeFileXml = "Bon" + Format(lDistNum, "00000") + strNomeFileBigliett
                     End If
                 End If
                 ' strPathFileAbi is joined without a separator, so it must end with one.
-                strPathBig = strPathFileAbi & strPathFileXml
+                strNomeFileCompleto = strPathFileAbi & strNomeFileXml
 
                 ' A file already there with the same name is deleted and rewritten, so rerunning a
                 ' batch for the same date replaces the earlier file.
-                If System.IO.File.Exists(strPathBig) Then
-                    System.IO.File.Delete(strPathBig)
+                If System.IO.File.Exists(strNomeFileCompleto) Then
+                    System.IO.File.Delete(strNomeFileCompleto)
                 End If
 
                 ' StreamWriter(path, False) writes UTF-8 without a byte-order mark, which matches
                 ' the encoding in the XML declaration.
-                swrWriterFileAbi = New System.IO.StreamWriter(strPathBig, False)
+                swrWriterFileAbi = New System.IO.StreamWriter(strNomeFileCompleto, False)
                 swrWriterFileAbi.Write(strContenutoFile)
                 swrWriterFileAbi.Flush()
                 swrWriterFileAbi.Close()
@@ -648,25 +648,25 @@ Partial Public Class CLELBMENU
                 If strNomeFileBigliett <> "" Then
                     Try
                         ' effettuo la copia del file attuale
-                        System.IO.File.Copy(strPathBig, strNomeFileBigliett.TrimEnd("\"c) + "\" + strPathFileXml, True)
-                        strPathBig = strPathBig & vbCrLf & "e copiato in " & strNomeFileBigliett.TrimEnd("\"c) + "\" + strPathFileXml
-                    Catch exCprFileBigC As Exception
+                        System.IO.File.Copy(strNomeFileCompleto, strNomeFileBigliett.TrimEnd("\"c) + "\" + strNomeFileXml, True)
+                        strNomeFileCompleto = strNomeFileCompleto & vbCrLf & "e copiato in " & strNomeFileBigliett.TrimEnd("\"c) + "\" + strNomeFileXml
+                    Catch ex As Exception
                     End Try
                 End If
 
                 'setta i valori dei file prodotti
-                strNomeFileOut = strNomeFileOut & vbCrLf & strPathBig & vbCrLf
+                strNomeFileOut = strNomeFileOut & vbCrLf & strNomeFileCompleto & vbCrLf
 
             Next
 
             Return True
-        Catch exGenAbiBo As Exception
+        Catch ex As Exception
             ' Closes the writer if the failure happened while the file was being written, so the
             ' file is not left locked.
             If Not swrWriterFileAbi Is Nothing Then
                 swrWriterFileAbi.Close()
             End If
-            Throw New NTSException(CLN__STD.GestError(exGenAbiBo, Me, "", oApp.InfoError))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError))
         End Try
 
 

@@ -25,9 +25,9 @@ Partial Public Class CLELBMENU
 		Dim i As Integer = 0
 		Dim lNumeff As Integer = 0
 		Dim lNumscad As Integer = 0
-		Dim nImpDare As Decimal = 0
-		Dim nTotDista As Decimal = 0
-		Dim strCCDitta As String = ""
+		Dim dImpDare As Decimal = 0
+		Dim dTotDista As Decimal = 0
+		Dim strNumCC As String = ""
 		Dim strCCControp As String = ""
 		Dim strRagsoc1 As String = ""
 		Dim strRagsoc2 As String = ""
@@ -48,8 +48,8 @@ Partial Public Class CLELBMENU
 
 		lNumeff = 0
 		lNumscad = 0
-		nImpDare = 0
-		nTotDista = 0
+		dImpDare = 0
+		dTotDista = 0
 		strRagsoc1 = ""
 		strRagsoc2 = ""
 		strIndir = ""
@@ -57,37 +57,37 @@ Partial Public Class CLELBMENU
 		strLocal = ""
 		strCodStatoOrigine = ""
 		strPIvaCodFis = ""
-		strCCDitta = ""
+		strNumCC = ""
 		strCodiceAssociato = ""
 		strPrefisso = ""
 		strDescriz = ""
 		Dim strEstensione As String = ".asc"
-		Dim strCancFileAbi As String = ""
+		Dim strRiapriPartiteRaggPartita As String = ""
 
-		Dim strDizRagSocDitta As String, strRootDescrizione As String
-		Dim bImpostaDescrizFattZeri As Boolean, strRiga As String, bPIVAinDS13 As Boolean
+		Dim strRifDistinta As String, strRootDescrizione As String
+		Dim bFileCBInumdoc9Char As Boolean, strRiga As String, bCodFisPrimaDiPiva As Boolean
 
 
-		bImpostaDescrizFattZeri = (oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", "FileCBInumdoc9Char", "0", " ", "0"))
+		bFileCBInumdoc9Char = (oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", "FileCBInumdoc9Char", "0", " ", "0"))
 
 		Dim nDimCamponeNumDoc As Integer = 5
 		strRootDescrizione = "RIF.ESTR.CONTO N. "
 		strDescriz = "RIF. NS. FATT. N. "
 
-		bPIVAinDS13 = oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", "FileRibaCodFisElsePiva", "0", " ", "0")
+		bCodFisPrimaDiPiva = oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", "FileRibaCodFisElsePiva", "0", " ", "0")
 		bAccodaCIGCUPPinDescr = False
 		strRiga = ""
 
 		Try
 			' The 9-character option widens the document number from 5 to 9 and shortens both
 			' roots from 18 to 14 characters, so record 50 keeps the same length.
-			If bImpostaDescrizFattZeri Then
+			If bFileCBInumdoc9Char Then
 				nDimCamponeNumDoc = 9
 				strRootDescrizione = "RF.ES.CONTO N "
 				strDescriz = "RIF.NS.FAT.N. "
 			End If
 
-			strCancFileAbi = oCldComm.GetSettingBusDitt(strDitta, "BSCGINSO", "OPZIONI", ".", "RiapriPartiteRaggPartita", "X", " ", "X")
+			strRiapriPartiteRaggPartita = oCldComm.GetSettingBusDitt(strDitta, "BSCGINSO", "OPZIONI", ".", "RiapriPartiteRaggPartita", "X", " ", "X")
 
 			strEstensione = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBIEstensioneFile", ".asc", " ", ".asc")
 
@@ -140,11 +140,11 @@ Partial Public Class CLELBMENU
 
 			' This is exactly 20 characters for a 4-digit year: number 42 of 2024 gives "Dist.
 			' 000000042-2024". The trailer reuses it, so both records carry the same label.
-			strDizRagSocDitta = Left(("Dist. " & Format(lDistNum, "000000000")) & "-" & nDistAnno.ToString, 20)
+			strRifDistinta = Left(("Dist. " & Format(lDistNum, "000000000")) & "-" & nDistAnno.ToString, 20)
 
 			' dttTabbanc needs at least one row. tb_rifriba is padded or cut to 5 characters, and
 			' tb_abi is zero-padded and keeps its last 5 characters.
-			writer.WriteLine(strPrefisso & Left(NTSCStr(dttTabbanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_abi")), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strDizRagSocDitta & Space(20), 20) & "".PadLeft(6) & "".PadLeft(68) & strCodiceValuta & "".PadLeft(6))
+			writer.WriteLine(strPrefisso & Left(NTSCStr(dttTabbanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_abi")), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strRifDistinta & Space(20), 20) & "".PadLeft(6) & "".PadLeft(68) & strCodiceValuta & "".PadLeft(6))
 
 			' lNumscad counts every record written: 1 for the header plus 7 per item (14, 20, 30,
 			' 40, 50, 51, 70). The trailer adds itself, so 3 items give 1 + 21 = 22, and the
@@ -153,7 +153,7 @@ Partial Public Class CLELBMENU
 			' lNumeff is the 1-based progressive number shared by an item's records. After the
 			' loop it is one past the last item, so the trailer writes lNumeff - 1.
 			lNumeff = 1
-			nTotDista = 0
+			dTotDista = 0
 			drwScaden = dttScaden.Select
 			For i = 0 To drwScaden.Length - 1
 				With drwScaden(i)
@@ -166,19 +166,19 @@ Partial Public Class CLELBMENU
 					' The text before '#' is the account and the single character after it goes to
 					' strCCControp. "1234#K" gives "1234" and "K". "#K" gives an empty account,
 					' and a trailing '#' leaves strCCControp a space.
-					strCCDitta = UCase(NTSCStr(.Item("sc_numcc")))
-					If InStr(strCCDitta, "#") > 0 Then
-						If InStr(strCCDitta, "#") < Len(strCCDitta) Then strCCControp = Mid(strCCDitta, InStr(strCCDitta, "#") + 1, 1)
-						If InStr(strCCDitta, "#") > 1 Then strCCDitta = Left(strCCDitta, InStr(strCCDitta, "#") - 1) Else strCCDitta = ""
+					strNumCC = UCase(NTSCStr(.Item("sc_numcc")))
+					If InStr(strNumCC, "#") > 0 Then
+						If InStr(strNumCC, "#") < Len(strNumCC) Then strCCControp = Mid(strNumCC, InStr(strNumCC, "#") + 1, 1)
+						If InStr(strNumCC, "#") > 1 Then strNumCC = Left(strNumCC, InStr(strNumCC, "#") - 1) Else strNumCC = ""
 					End If
 
 					' Mode 0 sends sc_importoda in hundredths, so 123.45 becomes 12345, written as
 					' 13 digits. Mode 100 uses sc_impvalda unscaled.
 					Select Case nValuta
 						Case 0
-							nImpDare = NTSCDec(drwScaden(i).Item("sc_importoda")) * 100
+							dImpDare = NTSCDec(drwScaden(i).Item("sc_importoda")) * 100
 						Case 100
-							nImpDare = NTSCDec(drwScaden(i).Item("sc_impvalda"))
+							dImpDare = NTSCDec(drwScaden(i).Item("sc_impvalda"))
 					End Select
 
 					' For payment types 1 and 2 on the debit side with a counterpart, the name and
@@ -200,7 +200,7 @@ Partial Public Class CLELBMENU
 						strSiglaProv = NTSCStr(dttAnagra.Rows(0).Item("an_prov"))
 						strCodStatoOrigine = NTSCStr(dttAnagra.Rows(0).Item("an_stato"))
 						' Whichever code is chosen, the other one is used when it is empty.
-						If Not bPIVAinDS13 Then
+						If Not bCodFisPrimaDiPiva Then
 							If NTSCStr(dttAnagra.Rows(0).Item("an_pariva")) <> "" Then
 								strPIvaCodFis = NTSCStr(dttAnagra.Rows(0).Item("an_pariva"))
 							Else
@@ -255,13 +255,13 @@ Partial Public Class CLELBMENU
 						strErr &= vbCrLf & oApp.Tr(Me, 128939604974332564, "Attenzione: non è stato indicato il codice fiscale/partita IVA in anagrafica ditta, relativa alla ditta corrente |" & strDitta & "| . Il file generato non sarà corretto.")
 					End If
 					' -- Record  14 --
-					writer.WriteLine(" 14" & Format(lNumeff, "0000000") & "".PadLeft(12) & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "30000" & Format(nImpDare, "0000000000000") & "-" & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_cab")), 5) & Right("".PadLeft(12, "0"c) & dttTabbanc.Rows(0).Item("tb_csbf").ToString, 12) & Right(Format(.Item("sc_abi"), "00000"), 5) & Right(Format(.Item("sc_cab"), "00000"), 5) & Right("".PadLeft(12, "0"c) & strCCDitta, 12) & Left(dttTabbanc.Rows(0).Item("tb_rifriba").ToString & "     ", 5) & "4" & Format(.Item("sc_controp"), "0000000000000000") & "".PadLeft(6) & strCodiceValuta)
+					writer.WriteLine(" 14" & Format(lNumeff, "0000000") & "".PadLeft(12) & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "30000" & Format(dImpDare, "0000000000000") & "-" & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_cab")), 5) & Right("".PadLeft(12, "0"c) & dttTabbanc.Rows(0).Item("tb_csbf").ToString, 12) & Right(Format(.Item("sc_abi"), "00000"), 5) & Right(Format(.Item("sc_cab"), "00000"), 5) & Right("".PadLeft(12, "0"c) & strNumCC, 12) & Left(dttTabbanc.Rows(0).Item("tb_rifriba").ToString & "     ", 5) & "4" & Format(.Item("sc_controp"), "0000000000000000") & "".PadLeft(6) & strCodiceValuta)
 
 					' -- Record  20 --
 					writer.WriteLine(" 20" & Format(lNumeff, "0000000") & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azrags1").ToString) & "".PadLeft(24), 24) & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azrags2").ToString) & "".PadLeft(24), 24) & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azindir").ToString) & "".PadLeft(24), 24) & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azcitta").ToString) & "".PadLeft(24), 24) & "".PadLeft(14))
 
 					' -- Record  30 --
-					writer.WriteLine(" 30" & Format(lNumeff, "0000000") & Left(NTSCStr(strRagsoc1) & "".PadLeft(30), 30) & Left(NTSCStr(strRagsoc2) & "".PadLeft(30), 30) & Left(NTSCStr(strPIvaCodFis) & "".PadLeft(16), 16) & "".PadLeft(34))
+					writer.WriteLine(" 30" & Format(lNumeff, "0000000") & Left(strRagsoc1 & "".PadLeft(30), 30) & Left(strRagsoc2 & "".PadLeft(30), 30) & Left(strPIvaCodFis & "".PadLeft(16), 16) & "".PadLeft(34))
 
 
 					' -- Record  40 --
@@ -273,15 +273,15 @@ Partial Public Class CLELBMENU
 						' first five characters.
 						strCAP = strCAP.PadLeft(5, "0"c).Substring(0, 5)
 					End If
-					writer.WriteLine(" 40" & Format(lNumeff, "0000000") & Left(NTSCStr(strIndir) & "".PadLeft(30), 30) & Format(Val(NTSCStr(strCAP)), "00000") & Left(NTSCStr(strLocal) & "".PadLeft(23), 23) & Left(NTSCStr(strSiglaProv) & "".PadLeft(2), 2) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc1"))) & "".PadLeft(20), 20) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc2"))) & "".PadLeft(20), 20) & "".PadLeft(10))
+					writer.WriteLine(" 40" & Format(lNumeff, "0000000") & Left(strIndir & "".PadLeft(30), 30) & Format(Val(strCAP), "00000") & Left(strLocal & "".PadLeft(23), 23) & Left(strSiglaProv & "".PadLeft(2), 2) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc1"))) & "".PadLeft(20), 20) & Left(ConvStrFileAbi(NTSCStr(.Item("sc_banc2"))) & "".PadLeft(20), 20) & "".PadLeft(10))
 
 					' A blank document series compares as a single space. If the series' first
 					' letter matches the RiapriPartiteRaggPartita setting (default "X", case
 					' ignored), record 50 uses the statement wording with "/" and that letter.
 					' Otherwise it uses the invoice wording.
-					If IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", " ", Left(.Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strCancFileAbi.ToUpper Then
+					If IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", " ", Left(.Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strRiapriPartiteRaggPartita.ToUpper Then
 						If bStampaRiferimentiFatture And Not bAccodaCIGCUPPinDescr Then
-							writer.WriteLine(" 50" & Format(lNumeff, "0000000") & Left(NTSCStr(.Item("sc_descr")) & Space(80), 80) & Space(10) & Left(NTSCStr(strCodiceAssociato) & Space(16), 16) & Space(4))
+							writer.WriteLine(" 50" & Format(lNumeff, "0000000") & Left(NTSCStr(.Item("sc_descr")) & Space(80), 80) & Space(10) & Left(strCodiceAssociato & Space(16), 16) & Space(4))
 						Else
 							If NTSCStr(.Item("sc_cup")).Trim <> "" Or NTSCStr(.Item("sc_cig")).Trim <> "" Then
 								strRiga = " " & oApp.Tr(Me, 130474020661944044, "CUP:") & NTSCStr(.Item("sc_cup")).Trim & " " & oApp.Tr(Me, 130474020682296458, "CIG:") & NTSCStr(.Item("sc_cig")).Trim
@@ -298,7 +298,7 @@ Partial Public Class CLELBMENU
 							End If
 							' The document number is right-aligned in the chosen width, so 123 at
 							' width 5 gives "  123".
-							strRiga = " 50" & Format(lNumeff, "0000000") & strRootDescrizione & Right("".PadLeft(nDimCamponeNumDoc) & CStr(.Item("sc_numdoc")), nDimCamponeNumDoc) & "/" & strCancFileAbi & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strRiga & "".PadLeft(10) & Left(NTSCStr(strCodiceAssociato) & "".PadLeft(16), 16) & "".PadLeft(4)
+							strRiga = " 50" & Format(lNumeff, "0000000") & strRootDescrizione & Right("".PadLeft(nDimCamponeNumDoc) & CStr(.Item("sc_numdoc")), nDimCamponeNumDoc) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strRiga & "".PadLeft(10) & Left(strCodiceAssociato & "".PadLeft(16), 16) & "".PadLeft(4)
 							writer.WriteLine(strRiga)
 						End If
 					Else
@@ -314,14 +314,14 @@ Partial Public Class CLELBMENU
 						End If
 						' A blank series becomes two spaces, so the date stays in the same column
 						' as with "/A".
-						strRiga = " 50" & Format(lNumeff, "0000000") & strDescriz & Right("".PadLeft(nDimCamponeNumDoc) & CStr(.Item("sc_numdoc")), nDimCamponeNumDoc) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(NTSCStr(.Item("sc_alfdoc")), 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strRiga & "".PadLeft(10) & Left(NTSCStr(strCodiceAssociato) & "".PadLeft(16), 16) & "".PadLeft(4)
+						strRiga = " 50" & Format(lNumeff, "0000000") & strDescriz & Right("".PadLeft(nDimCamponeNumDoc) & CStr(.Item("sc_numdoc")), nDimCamponeNumDoc) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(NTSCStr(.Item("sc_alfdoc")), 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & strRiga & "".PadLeft(10) & Left(strCodiceAssociato & "".PadLeft(16), 16) & "".PadLeft(4)
 						writer.WriteLine(strRiga)
 					End If
 
 					writer.WriteLine(" 51" & Format(lNumeff, "0000000") & Format(.Item("sc_numeff"), "0000000000") & Left(ConvStrFileAbi(dttAnaz.Rows(0).Item("tb_azrags1").ToString) & "".PadLeft(20), 20) & "".PadLeft(15) & "".PadLeft(16, "0"c) & "".PadLeft(49))
 					writer.WriteLine(" 70" & Format(lNumeff, "0000000") & "".PadLeft(110))
 
-					nTotDista = nTotDista + nImpDare
+					dTotDista = dTotDista + dImpDare
 					lNumscad = lNumscad + 7
 					lNumeff = lNumeff + 1
 
@@ -329,7 +329,7 @@ Partial Public Class CLELBMENU
 			Next
 
 			' -- Record Ef --
-			writer.WriteLine(" EF" & Left(NTSCStr(dttTabbanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_abi")), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strDizRagSocDitta & Space(20), 20) & "".PadLeft(6) & Format(lNumeff - 1, "0000000") & Format(nTotDista, "000000000000000") & "".PadLeft(15, "0"c) & Format(lNumscad + 1, "0000000") & "".PadLeft(24) & strCodiceValuta & "".PadLeft(6))
+			writer.WriteLine(" EF" & Left(NTSCStr(dttTabbanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & Right("00000" & NTSCStr(dttTabbanc.Rows(0).Item("tb_abi")), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strRifDistinta & Space(20), 20) & "".PadLeft(6) & Format(lNumeff - 1, "0000000") & Format(dTotDista, "000000000000000") & "".PadLeft(15, "0"c) & Format(lNumscad + 1, "0000000") & "".PadLeft(24) & strCodiceValuta & "".PadLeft(6))
 
 			' The file must be closed before the copy, or the copy could miss records.
 			writer.Flush()

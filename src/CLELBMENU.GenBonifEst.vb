@@ -16,7 +16,7 @@ Partial Public Class CLELBMENU
     ''' a non-empty strErr is normal. strErr is only ever appended to.
     ''' </summary>
     Public Overridable Function GenBonifEst(ByVal strDitta As String, ByVal strOperat As String, ByVal strDtdist As String, ByVal strDtvalbon As String, ByRef strNomeFile As String, ByVal strTipoScadenze As String, ByVal strTippaga As String, ByVal nDistAnno As Integer, ByVal lDistNum As Integer, ByVal strPnint As String, ByVal bPrefissaFileAbiConDitta As Boolean, ByVal strPathFileAbi As String, ByRef strErr As String, ByVal bRaggruppaBonificiForn As Boolean) As Boolean
-        Dim tabval As DataTable = New DataTable
+        Dim dttAnaz As DataTable = New DataTable
         Dim tabban As DataTable = New DataTable
         Dim tabscad As DataTable = New DataTable
         Dim tabpag As DataTable = New DataTable
@@ -24,26 +24,20 @@ Partial Public Class CLELBMENU
         Dim tabcab As DataTable = New DataTable
         Dim rScad() As DataRow = Nothing
 
-        Dim lRecFile As Integer = 0
+        Dim i As Integer = 0
         Dim lRec As Integer
         Dim lCodValFor As Integer
         Dim lProgRec As Integer
         Dim dTotBon As Decimal
         Dim dTotVal As Decimal
-        Dim strRecvalda As String
+        Dim strNomeFileAbi As String
         Dim strRecvalim As String
-        Dim strDitov As String
-        Dim strDiser As String
+        Dim strRifDistinta As String
         Dim strCodval As String
         Dim strCodValFor As String
-        Dim strSiaf As String
-        Dim strStr As String
-        Dim strBen As String
-        Dim strAcre As String
-        Dim strNumTransc As String
+        Dim strIbanBenef As String
+        Dim strRecord As String
         Dim strNumDisp As String
-        Dim strClasDoc As String
-        Dim strIndPagam As String
         Dim strCauVal As String
         Dim strCin As String
         Dim strAbi As String
@@ -55,19 +49,17 @@ Partial Public Class CLELBMENU
         Dim strApp As String
         Dim strEstBon As String
         Dim sw As StreamWriter = Nothing
-        Dim sCod770 As String
         Dim nCod770 As Integer
         Dim evnt As NTSEventArgs
-        strNumTransc = ""
+        strRecord = ""
         strNumDisp = ""
         lRec = 0
         lProgRec = 0
         dTotBon = 0
         dTotVal = 0
-        strRecvalda = ""
+        strNomeFileAbi = ""
         strRecvalim = ""
-        strDitov = ""
-        strDiser = ""
+        strRifDistinta = ""
         strCodval = ""
         strCauVal = ""
         strCin = ""
@@ -77,7 +69,7 @@ Partial Public Class CLELBMENU
         strCodValFor = ""
         strApp = ""
         strSwift = ""
-        strBen = ""
+        strIbanBenef = ""
         nCod770 = 0
         strEstBon = ".asc"
         lCodValFor = 0
@@ -85,7 +77,6 @@ Partial Public Class CLELBMENU
         Try
             Dim ArgArr As ArrayList
             Dim objResult As Object = Nothing
-            Dim nRetArgs As Integer
             ArgArr = New ArrayList(New Object() {strDitta, strOperat, strDtdist, strDtvalbon, strNomeFile, strTipoScadenze, strTippaga, nDistAnno, lDistNum, strPnint, bPrefissaFileAbiConDitta, strPathFileAbi, strErr, bRaggruppaBonificiForn})
             ' A custom class can replace this method. The ByRef outputs are read back from
             ' positions 4 and 12 of ArgArr, so those indexes must follow the argument order above.
@@ -110,7 +101,7 @@ Partial Public Class CLELBMENU
                 Return (False)
             End If
 
-            oCldComm.ValCodiceDb(strDitta, strDitta, "TABANAZ", "S", "", tabval, "", "", "")
+            oCldComm.ValCodiceDb(strDitta, strDitta, "TABANAZ", "S", "", dttAnaz, "", "", "")
 
             If Not oCldComm.GetDataScadenDistinta(strDitta, strTippaga, nDistAnno, lDistNum, strPnint, False, tabscad) Then
                 Return (False)
@@ -132,12 +123,12 @@ Partial Public Class CLELBMENU
             If bPrefissaFileAbiConDitta Then
                 ' Example: company ABC, batch 7 and extension .asc give ABC_Bone0007.asc. Batch
                 ' numbers above 9999 are not cut.
-                strRecvalda = strDitta & "_Bone" & Format(lDistNum, "0000") & strEstBon
+                strNomeFileAbi = strDitta & "_Bone" & Format(lDistNum, "0000") & strEstBon
             Else
-                strRecvalda = "Bone" & Format(lDistNum, "0000") & strEstBon
+                strNomeFileAbi = "Bone" & Format(lDistNum, "0000") & strEstBon
             End If
             ' The path is joined with no separator, so strPathFileAbi must already end with one.
-            strNomeFile = strPathFileAbi & strRecvalda
+            strNomeFile = strPathFileAbi & strNomeFileAbi
 
             ' The currency comes from the first maturity only, and it is applied to every record
             ' in the batch.
@@ -208,34 +199,32 @@ Partial Public Class CLELBMENU
             If File.Exists(strNomeFile) Then File.Delete(strNomeFile)
             sw = New StreamWriter(strNomeFile, False)
 
-            strDiser = " PE"
-
             ' The batch year is followed by the unpadded batch number, left-aligned in 20
             ' characters. The header and trailer repeat it.
-            strDitov = Left(nDistAnno.ToString & lDistNum.ToString & Space(20), 20)
+            strRifDistinta = Left(nDistAnno.ToString & lDistNum.ToString & Space(20), 20)
 
-            sw.WriteLine(strDiser & _
+            sw.WriteLine(" PE" & _
             Left(NTSCStr(tabban.Rows(0).Item("tb_rifriba")) & "     ", 5) & _
             Right("00000" & NTSCStr(tabban.Rows(0).Item("tb_abi")), 5) & _
             NTSCDate(strDtdist).ToString("ddMMyy") & _
-            Left(strDitov & Space(20), 20) & _
+            Left(strRifDistinta & Space(20), 20) & _
             Space(6) & Space(70) & "".PadLeft(5))
             ' lProgRec counts every line written, starting with the header. lRec numbers the
             ' payments from 1, and all six records of one payment share it.
             lProgRec = 1
             lRec = 1
             dTotBon = 0
-            For lRecFile = 0 To rScad.Length - 1
+            For i = 0 To rScad.Length - 1
                 ' A missing ABI or CAB is only a warning. The bank is treated as domestic (DO) and
                 ' no SWIFT code is sent.
-                If NTSCInt(rScad(lRecFile).Item("sc_abi")) = 0 Or NTSCInt(rScad(lRecFile).Item("sc_cab")) = 0 Then
-                    strErr &= vbCrLf & oApp.Tr(Me, 128238887427877740, "Attenzione: impossibile determinare lo stato e il codice SWIFT/BIC della banca per la scadenza: |" & rScad(lRecFile).Item("sc_conto").ToString & "| - |" & rScad(lRecFile).Item("sc_annpar").ToString & "| - |" & rScad(lRecFile).Item("sc_alfpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numrata").ToString & "| a causa della mancanza della codifica di ABI o CAB. Verrà considerata una filiale nel territorio italiano.")
+                If NTSCInt(rScad(i).Item("sc_abi")) = 0 Or NTSCInt(rScad(i).Item("sc_cab")) = 0 Then
+                    strErr &= vbCrLf & oApp.Tr(Me, 128238887427877740, "Attenzione: impossibile determinare lo stato e il codice SWIFT/BIC della banca per la scadenza: |" & rScad(i).Item("sc_conto").ToString & "| - |" & rScad(i).Item("sc_annpar").ToString & "| - |" & rScad(i).Item("sc_alfpar").ToString & "| - |" & rScad(i).Item("sc_numpar").ToString & "| - |" & rScad(i).Item("sc_numrata").ToString & "| a causa della mancanza della codifica di ABI o CAB. Verrà considerata una filiale nel territorio italiano.")
                     strStatobanc = "DO"
                     strSwift = ""
                 Else
-                    oCldComm.ValCodiceDb(rScad(lRecFile).Item("sc_cab").ToString, strDitta, "CAB", "N", "", tabcab, rScad(lRecFile).Item("sc_abi").ToString, "", "")
+                    oCldComm.ValCodiceDb(rScad(i).Item("sc_cab").ToString, strDitta, "CAB", "N", "", tabcab, rScad(i).Item("sc_abi").ToString, "", "")
                     If tabcab.Rows.Count = 0 Then
-                        strErr &= vbCrLf & oApp.Tr(Me, 128238889871814480, "Attenzione: impossibile determinare lo stato della banca per la scadenza: |" & rScad(lRecFile).Item("sc_conto").ToString & "| - |" & rScad(lRecFile).Item("sc_annpar").ToString & "| - |" & rScad(lRecFile).Item("sc_alfpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numrata").ToString & "| a causa della mancanza della codifica di ABI o CAB. Verrà considerata una filiale nel territorio italiano.")
+                        strErr &= vbCrLf & oApp.Tr(Me, 128238889871814480, "Attenzione: impossibile determinare lo stato della banca per la scadenza: |" & rScad(i).Item("sc_conto").ToString & "| - |" & rScad(i).Item("sc_annpar").ToString & "| - |" & rScad(i).Item("sc_alfpar").ToString & "| - |" & rScad(i).Item("sc_numpar").ToString & "| - |" & rScad(i).Item("sc_numrata").ToString & "| a causa della mancanza della codifica di ABI o CAB. Verrà considerata una filiale nel territorio italiano.")
                         strStatobanc = "DO"
                         strSwift = ""
                     Else
@@ -252,98 +241,98 @@ Partial Public Class CLELBMENU
                         tabcab.Clear()
                         If Trim(strSwift) = "" Then
                             '- Forzo il codice internazionale al codice ABI
-                            oCldComm.ValCodiceDb(rScad(lRecFile).Item("sc_abi").ToString, strDitta, "ABI", "N", "", tabcab, "", "", "")
+                            oCldComm.ValCodiceDb(rScad(i).Item("sc_abi").ToString, strDitta, "ABI", "N", "", tabcab, "", "", "")
                             If tabcab.Rows.Count > 0 Then strSwift = NTSCStr(tabcab.Rows(0).Item("AbiCodalf"))
                             tabcab.Clear()
                         End If
                         If strSwift = "" Then
-                            strErr &= vbCrLf & oApp.Tr(Me, 128238892588497372, "Attenzione: codice internazionale SWIFT (tabella CAB) o BIC (tabella ABI) non rilevato per la banca per la scadenza: |" & rScad(lRecFile).Item("sc_conto").ToString & "| - |" & rScad(lRecFile).Item("sc_annpar").ToString & "| - |" & rScad(lRecFile).Item("sc_alfpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numrata").ToString & "|.Si procedere comunque.")
+                            strErr &= vbCrLf & oApp.Tr(Me, 128238892588497372, "Attenzione: codice internazionale SWIFT (tabella CAB) o BIC (tabella ABI) non rilevato per la banca per la scadenza: |" & rScad(i).Item("sc_conto").ToString & "| - |" & rScad(i).Item("sc_annpar").ToString & "| - |" & rScad(i).Item("sc_alfpar").ToString & "| - |" & rScad(i).Item("sc_numpar").ToString & "| - |" & rScad(i).Item("sc_numrata").ToString & "|.Si procedere comunque.")
                         End If
                     End If
                 End If
 
-                strBen = NTSCStr(rScad(lRecFile).Item("sc_iban"))
+                strIbanBenef = NTSCStr(rScad(i).Item("sc_iban"))
                 ' A blank beneficiary IBAN only gives a warning. The PH record then carries blanks
                 ' for it.
-                If Trim(strBen) = "" Then
-                    strErr &= vbCrLf & oApp.Tr(Me, 128238892570064356, "Attenzione: codice IBAN beneficiario (ossia il campo 'IBAN estero') non indicato per la scadenza: |" & rScad(lRecFile).Item("sc_conto").ToString & "| - |" & rScad(lRecFile).Item("sc_annpar").ToString & "| - |" & rScad(lRecFile).Item("sc_alfpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numpar").ToString & "| - |" & rScad(lRecFile).Item("sc_numrata").ToString & "|.Si procedere comunque.")
+                If Trim(strIbanBenef) = "" Then
+                    strErr &= vbCrLf & oApp.Tr(Me, 128238892570064356, "Attenzione: codice IBAN beneficiario (ossia il campo 'IBAN estero') non indicato per la scadenza: |" & rScad(i).Item("sc_conto").ToString & "| - |" & rScad(i).Item("sc_annpar").ToString & "| - |" & rScad(i).Item("sc_alfpar").ToString & "| - |" & rScad(i).Item("sc_numpar").ToString & "| - |" & rScad(i).Item("sc_numrata").ToString & "|.Si procedere comunque.")
                 End If
 
                 ' The reference is account (last 9 digits), year, series, number (6) and
                 ' instalment (2). Year and series are not padded, so their lengths change the
                 ' width of this record.
-                strNumTransc = " H1" & Format(lRec, "0000000") & "PAYORDD  93AUN450" & _
-                        Right(Format(rScad(lRecFile).Item("sc_conto"), "000000000"), 9) & _
-                        rScad(lRecFile).Item("sc_annpar").ToString & _
-                        rScad(lRecFile).Item("sc_alfpar").ToString & _
-                        Right(Format(rScad(lRecFile).Item("sc_numpar"), "000000"), 6) & _
-                        Right(Format(rScad(lRecFile).Item("sc_numrata"), "00"), 2) & Space(12)
-                strNumTransc &= " 9 " & Space(14) & Space(14) & Space(14)
-                strNumTransc &= strStatobanc & " "
-                strNumTransc &= Space(3) & Space(3) & Space(5)
+                strRecord = " H1" & Format(lRec, "0000000") & "PAYORDD  93AUN450" & _
+                        Right(Format(rScad(i).Item("sc_conto"), "000000000"), 9) & _
+                        rScad(i).Item("sc_annpar").ToString & _
+                        rScad(i).Item("sc_alfpar").ToString & _
+                        Right(Format(rScad(i).Item("sc_numpar"), "000000"), 6) & _
+                        Right(Format(rScad(i).Item("sc_numrata"), "00"), 2) & Space(12)
+                strRecord &= " 9 " & Space(14) & Space(14) & Space(14)
+                strRecord &= strStatobanc & " "
+                strRecord &= Space(3) & Space(3) & Space(5)
                 lProgRec += 1
-                sw.WriteLine(strNumTransc)
+                sw.WriteLine(strRecord)
 
-                strNumTransc = " P1" & Format(lRec, "0000000") & "9  "
+                strRecord = " P1" & Format(lRec, "0000000") & "9  "
                 ' With the company currency (code 0), sc_importoda is written; otherwise
                 ' sc_impvalda is written. dTotBon adds up the same field, so the trailer total
                 ' matches the P1 records. Format gives 15 integer digits and 2 decimals, e.g.
                 ' 1234.5 -> 000000000001234.50, with the decimal separator taken from the current
                 ' culture.
                 If lCodValFor = 0 Then
-                    strNumTransc &= Format(rScad(lRecFile).Item("sc_importoda"), "000000000000000.00")
-                    dTotBon += NTSCDec(rScad(lRecFile).Item("sc_importoda"))
+                    strRecord &= Format(rScad(i).Item("sc_importoda"), "000000000000000.00")
+                    dTotBon += NTSCDec(rScad(i).Item("sc_importoda"))
                 Else
-                    strNumTransc &= Format(rScad(lRecFile).Item("sc_impvalda"), "000000000000000.00")
-                    dTotBon += NTSCDec(rScad(lRecFile).Item("sc_impvalda"))
+                    strRecord &= Format(rScad(i).Item("sc_impvalda"), "000000000000000.00")
+                    dTotBon += NTSCDec(rScad(i).Item("sc_impvalda"))
                 End If
                 ' The currency code is padded or cut to exactly 3 characters.
-                strNumTransc &= Left(strCodValFor & "   ", 3)
-                strNumTransc &= Space(18) & Space(18) & Space(11) & Space(38) & " "
+                strRecord &= Left(strCodValFor & "   ", 3)
+                strRecord &= Space(18) & Space(18) & Space(11) & Space(38) & " "
                 lProgRec += 1
-                sw.WriteLine(strNumTransc)
+                sw.WriteLine(strRecord)
 
-                strNumTransc = " PH" & Format(lRec, "0000000")
+                strRecord = " PH" & Format(lRec, "0000000")
                 ' Field order: ordering IBAN 34, ordering BIC 11, 5 blanks, beneficiary IBAN 34,
                 ' beneficiary SWIFT 11.
-                strNumTransc &= Left(strIban & Space(34), 34)
-                strNumTransc &= Left(strCodInt & Space(11), 11)
-                strNumTransc &= Space(5)
-                strNumTransc &= Left(strBen & Space(34), 34)
-                strNumTransc &= Left(strSwift & Space(11), 11)
-                strNumTransc &= Space(15)
+                strRecord &= Left(strIban & Space(34), 34)
+                strRecord &= Left(strCodInt & Space(11), 11)
+                strRecord &= Space(5)
+                strRecord &= Left(strIbanBenef & Space(34), 34)
+                strRecord &= Left(strSwift & Space(11), 11)
+                strRecord &= Space(15)
                 lProgRec += 1
-                sw.WriteLine(strNumTransc)
+                sw.WriteLine(strRecord)
 
-                strNumTransc = " P5" & Format(lRec, "0000000") & "BE "
-                oCldComm.ValCodiceDb(rScad(lRecFile).Item("sc_conto").ToString, strDitta, "ANAGRA", "N", "", tabanag, "", "", "")
+                strRecord = " P5" & Format(lRec, "0000000") & "BE "
+                oCldComm.ValCodiceDb(rScad(i).Item("sc_conto").ToString, strDitta, "ANAGRA", "N", "", tabanag, "", "", "")
                 ' Both description parts are joined before being cut to 35 characters.
-                strNumTransc &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_descr1")) & NTSCStr(tabanag.Rows(0).Item("an_descr2"))) & Space(35), 35)
-                strNumTransc &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_indir"))) & Space(35), 35)
-                strNumTransc &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_citta"))) & Space(32), 32)
-                strNumTransc &= Space(5)
+                strRecord &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_descr1")) & NTSCStr(tabanag.Rows(0).Item("an_descr2"))) & Space(35), 35)
+                strRecord &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_indir"))) & Space(35), 35)
+                strRecord &= Left(ConvStrFileAbi(NTSCStr(tabanag.Rows(0).Item("an_citta"))) & Space(32), 32)
+                strRecord &= Space(5)
                 lProgRec += 1
-                sw.WriteLine(strNumTransc)
+                sw.WriteLine(strRecord)
 
-                strNumTransc = " P8" & Format(lRec, "0000000") & "380" & Left(rScad(lRecFile).Item("sc_numpar").ToString & NTSCStr(rScad(lRecFile).Item("sc_alfpar")) & Space(17), 17) & "171" & Format(NTSCDate(rScad(lRecFile).Item("sc_datdoc")), "yyyyMMdd") & "102" & Space(16) & Space(34) & Space(26)
+                strRecord = " P8" & Format(lRec, "0000000") & "380" & Left(rScad(i).Item("sc_numpar").ToString & NTSCStr(rScad(i).Item("sc_alfpar")) & Space(17), 17) & "171" & Format(NTSCDate(rScad(i).Item("sc_datdoc")), "yyyyMMdd") & "102" & Space(16) & Space(34) & Space(26)
                 lProgRec += 1
-                sw.WriteLine(strNumTransc)
+                sw.WriteLine(strRecord)
 
-                strNumTransc = " P9" & Format(lRec, "0000000") & "ZZ RA "
+                strRecord = " P9" & Format(lRec, "0000000") & "ZZ RA "
                 ' When sc_tipcvs is blank, the code depends on sc_importoda: strictly above 12500
                 ' writes EMI, and 12500 or less writes INF. sc_importoda is used here even when
                 ' the amounts are in foreign currency.
-                If NTSCStr(rScad(lRecFile).Item("sc_tipcvs")) = " " Or NTSCStr(rScad(lRecFile).Item("sc_tipcvs")) = "" Then
-                    If CDbl(rScad(lRecFile).Item("sc_importoda")) > 12500 Then
-                        strNumTransc &= "EMI"
+                If NTSCStr(rScad(i).Item("sc_tipcvs")) = " " Or NTSCStr(rScad(i).Item("sc_tipcvs")) = "" Then
+                    If CDbl(rScad(i).Item("sc_importoda")) > 12500 Then
+                        strRecord &= "EMI"
                     Else
-                        strNumTransc &= "INF"
+                        strRecord &= "INF"
                     End If
                 Else
-                    strNumTransc &= NTSCStr(rScad(lRecFile).Item("sc_tipcvs"))
+                    strRecord &= NTSCStr(rScad(i).Item("sc_tipcvs"))
                 End If
 
-                strNumTransc &= "".PadLeft(8, "0"c) _
+                strRecord &= "".PadLeft(8, "0"c) _
                 & "".PadLeft(8, "0"c) _
                 & "".PadLeft(7, "0"c) _
                 & Space(12) _
@@ -351,29 +340,29 @@ Partial Public Class CLELBMENU
 
                 ' A missing currency reason only gives a warning. Five blanks are written in its
                 ' place.
-                If NTSCStr(rScad(lRecFile).Item("sc_cauval")) = "" Then
+                If NTSCStr(rScad(i).Item("sc_cauval")) = "" Then
                     strErr &= vbCrLf & oApp.Tr(Me, 128939609404318069, "Attenzione!" & vbCrLf & "Il bonifico estero generato per:" & vbCrLf _
-                                          & "  Numero conto..: |'" & NTSCStr(rScad(lRecFile).Item("sc_conto")) & "'|" & vbCrLf & "  Anno partita..: |'" & NTSCStr(rScad(lRecFile).Item("sc_annpar")) & "'|" & vbCrLf _
-                                          & "  Serie partita.: |'" & NTSCStr(rScad(lRecFile).Item("sc_alfpar")) & "'|" & vbCrLf & "  Numero partita: |'" & NTSCStr(rScad(lRecFile).Item("sc_numpar")) & "'|" & vbCrLf _
-                                          & "  Numero rata...: |'" & NTSCStr(rScad(lRecFile).Item("sc_numrata")) & "'|" & vbCrLf & "Non possiede una causale valutaria valida (scaden.sc_cauval).")
+                                          & "  Numero conto..: |'" & NTSCStr(rScad(i).Item("sc_conto")) & "'|" & vbCrLf & "  Anno partita..: |'" & NTSCStr(rScad(i).Item("sc_annpar")) & "'|" & vbCrLf _
+                                          & "  Serie partita.: |'" & NTSCStr(rScad(i).Item("sc_alfpar")) & "'|" & vbCrLf & "  Numero partita: |'" & NTSCStr(rScad(i).Item("sc_numpar")) & "'|" & vbCrLf _
+                                          & "  Numero rata...: |'" & NTSCStr(rScad(i).Item("sc_numrata")) & "'|" & vbCrLf & "Non possiede una causale valutaria valida (scaden.sc_cauval).")
                 End If
-                strNumTransc &= Left(NTSCStr(rScad(lRecFile).Item("sc_cauval")) & Space(5), 5) _
+                strRecord &= Left(NTSCStr(rScad(i).Item("sc_cauval")) & Space(5), 5) _
                 & "".PadLeft(15, "0"c) _
                 & ",00  " _
                 & "".PadLeft(15, "0"c) _
                 & ",00"
-                nCod770 = oCldComm.GenAnagraCod770BonifEst(strDitta, NTSCInt(rScad(lRecFile).Item("sc_conto")))
+                nCod770 = oCldComm.GenAnagraCod770BonifEst(strDitta, NTSCInt(rScad(i).Item("sc_conto")))
                 ' A missing country code only gives a warning. It is written as 000, and e.g. 36
                 ' becomes 036.
                 If nCod770 = 0 Then
                     strErr &= vbCrLf & oApp.Tr(Me, 128939609467445089, "Attenzione!" & vbCrLf & "Il bonifico estero generato per:" & vbCrLf _
-                                          & "  Numero conto..: |'" & NTSCStr(rScad(lRecFile).Item("sc_conto")) & "'|" & vbCrLf & "  Anno partita..: |'" & NTSCStr(rScad(lRecFile).Item("sc_annpar")) & "'|" & vbCrLf _
-                                          & "  Serie partita.: |'" & NTSCStr(rScad(lRecFile).Item("sc_alfpar")) & "'|" & vbCrLf & "  Numero partita: |'" & NTSCStr(rScad(lRecFile).Item("sc_numpar")) & "'|" & vbCrLf _
-                                          & "  Numero rata...: |'" & NTSCStr(rScad(lRecFile).Item("sc_numrata")) & "'|" & vbCrLf & "Non possiede un codice paese del Fornirore beneficiario valido (tabstat.tb_cod770).")
+                                          & "  Numero conto..: |'" & NTSCStr(rScad(i).Item("sc_conto")) & "'|" & vbCrLf & "  Anno partita..: |'" & NTSCStr(rScad(i).Item("sc_annpar")) & "'|" & vbCrLf _
+                                          & "  Serie partita.: |'" & NTSCStr(rScad(i).Item("sc_alfpar")) & "'|" & vbCrLf & "  Numero partita: |'" & NTSCStr(rScad(i).Item("sc_numpar")) & "'|" & vbCrLf _
+                                          & "  Numero rata...: |'" & NTSCStr(rScad(i).Item("sc_numrata")) & "'|" & vbCrLf & "Non possiede un codice paese del Fornirore beneficiario valido (tabstat.tb_cod770).")
                 End If
-                strNumTransc &= Right("000" & nCod770, 3) & Space(15)
+                strRecord &= Right("000" & nCod770, 3) & Space(15)
                 lProgRec += 1
-                sw.WriteLine(strNumTransc)
+                sw.WriteLine(strRecord)
                 ' The increment comes after all six records so they share one payment number.
                 lRec = lRec + 1
             Next
@@ -386,7 +375,7 @@ Partial Public Class CLELBMENU
             Left(NTSCStr(tabban.Rows(0).Item("tb_rifriba")) & "     ", 5) & _
             Right("00000" & NTSCStr(tabban.Rows(0).Item("tb_abi")), 5) & _
             NTSCDate(strDtdist).ToString("ddMMyy") & _
-            Left(strDitov & Space(20), 20) & _
+            Left(strRifDistinta & Space(20), 20) & _
             "".PadLeft(6) & Format(lRec - 1, "0000000") & Space(12) & Format(dTotBon, "000000000000000.00") & Format(lProgRec + 1, "0000000") & Space(25) & "".PadLeft(6))
             sw.Flush()
             sw.Close()
@@ -396,10 +385,10 @@ Partial Public Class CLELBMENU
             strEstBon = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBICopiaIn", "", " ", "").Trim
             If strEstBon <> "" Then
                 Try
-                    File.Copy(strNomeFile, strEstBon.TrimEnd("\"c) & "\" & strRecvalda, True)
+                    File.Copy(strNomeFile, strEstBon.TrimEnd("\"c) & "\" & strNomeFileAbi, True)
                     ' strNomeFile gains a line break and a note only when the copy succeeds. A
                     ' failed copy is ignored and the method still returns True.
-                    strNomeFile &= vbCrLf & "e copiato in " & strEstBon.TrimEnd("\"c) & "\" & strRecvalda
+                    strNomeFile &= vbCrLf & "e copiato in " & strEstBon.TrimEnd("\"c) & "\" & strNomeFileAbi
                 Catch e As Exception
                 End Try
             End If
@@ -412,7 +401,7 @@ Partial Public Class CLELBMENU
         Finally
             ' This also runs on every early Return above, so the tables are always emptied.
             tabscad.Clear()
-            tabval.Clear()
+            dttAnaz.Clear()
             tabban.Clear()
         End Try
     End Function

@@ -19,39 +19,38 @@ Partial Public Class CLELBMENU
                                         ByVal strPathFileAbi As String, ByRef strErr As String) As Boolean
 
         Dim bSistemaCBI, bNumDoc9Char As Boolean
-        Dim cImportoDett, nImportoTot6 As Decimal
-        Dim dtAzie As New DataTable
-        Dim dtBanc As New DataTable
-        Dim dtScaden As New DataTable
-        Dim dtClie As New DataTable
-        Dim rstDestDiv As New DataTable
-        Dim dtMovMag As New DataTable
+        Dim dImportoDett, dImportoTot As Decimal
+        Dim dttAzie As New DataTable
+        Dim dttBanc As New DataTable
+        Dim dttScaden As New DataTable
+        Dim dttClie As New DataTable
+        Dim dttDestDiv As New DataTable
+        Dim dttMovMag As New DataTable
         Dim rows() As DataRow = Nothing
         Dim nRow As Integer = 0, nRow1 As Integer = 0
-        Dim cProgFile, cProgRec, iLenNDR As Integer
-        Dim strANA_RE, strANA_ND, strANA_RS, strANA_V, strEstensione113, strANA_CF As String
-        Dim m_nomeFileTmp As String = "", strNomeFileOpen As String = ""
+        Dim lNumeff, nProgRec, iLenNDR As Integer
+        Dim strANA_CAP, strANA_CITTA, strANA_RS, strANA_RS2, strEstensione, strANA_IND As String
+        Dim strNomeFileAbi As String = "", strNomeFileOpen As String = ""
         Dim ev As NTSEventArgs = Nothing
-        Dim dtMovMagFields, strANA_CAP, ProgFil, strANA_R, strRiapriPartiteRaggPartita As String
-        Dim strRifer21, strRifer22, str113, strANA_ST As String
-        Dim Stream As StreamWriter = Nothing
+        Dim strRifDistinta, strANA_CF, strANA_PROV, strRiapriPartiteRaggPartita As String
+        Dim strRifer21, strRifer22, strRecord, strANA_ST As String
+        Dim swFile As StreamWriter = Nothing
 
-        ProgFil = ""
-        dtMovMagFields = ""
-        cProgFile = 0
-        cProgRec = 0
-        nImportoTot6 = 0
-        cImportoDett = 0
-        str113 = ""
+        strRifDistinta = ""
+        lNumeff = 0
+        nProgRec = 0
+        dImportoTot = 0
+        dImportoDett = 0
+        strRecord = ""
         strANA_RS = ""
-        strANA_V = ""
-        strANA_CF = ""
-        strANA_RE = ""
-        strANA_ND = ""
-        strANA_R = ""
-        strANA_ST = ""
+        strANA_RS2 = ""
+        strANA_IND = ""
         strANA_CAP = ""
-        strEstensione113 = ".asc"
+        strANA_CITTA = ""
+        strANA_PROV = ""
+        strANA_ST = ""
+        strANA_CF = ""
+        strEstensione = ".asc"
         strRiapriPartiteRaggPartita = ""
         bNumDoc9Char = CBool(oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", _
               "FileCBInumdoc9Char", "0", " ", "0"))
@@ -79,14 +78,14 @@ Partial Public Class CLELBMENU
             End If
 
             oCldComm. _
-                ValCodiceDb(strDitta, strDitta, "TABANAZ", "S", "", dtAzie, "", "", "")
+                ValCodiceDb(strDitta, strDitta, "TABANAZ", "S", "", dttAzie, "", "", "")
 
             If Not oCldComm. _
-                GetDataScadenDistinta(strDitta, strTippaga, nDistAnno, lDistNum, strPnint, False, dtScaden) Then
+                GetDataScadenDistinta(strDitta, strTippaga, nDistAnno, lDistNum, strPnint, False, dttScaden) Then
                 Return False
             End If
 
-            rows = dtScaden.Select()
+            rows = dttScaden.Select()
             If rows.Length = 0 Then
                 strErr &= vbNewLine & oApp.Tr(Me, 128939605979364724, "Nessuna scadenza autorizzata")
                 Return False
@@ -95,7 +94,7 @@ Partial Public Class CLELBMENU
             ' The bank of the first instalment is used for the header, for every record 14 and for
             ' the trailer.
             If rows.Length > 0 Then
-                oCldComm.ValCodiceDb(rows(0)("sc_codbanc").ToString, strDitta, "TABBANC", "N", "", dtBanc, "", "", "")
+                oCldComm.ValCodiceDb(rows(0)("sc_codbanc").ToString, strDitta, "TABBANC", "N", "", dttBanc, "", "", "")
             End If
 
 
@@ -107,80 +106,79 @@ Partial Public Class CLELBMENU
             End If
 
             'Si costruisce il  nome  del file di testo ABI
-            strEstensione113 = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", _
+            strEstensione = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", _
                   "FileABICBIEstensioneFile", ".asc", " ", ".asc")
 
             If bPrefissaFileAbiConDitta = True Then
                 ' Batch 42 with extension ".asc" gives "Mav00042.asc", prefixed by the company
                 ' code and "_" when requested.
-                m_nomeFileTmp = strDitta & "_Mav" & _
-                                Format(lDistNum, "00000") & strEstensione113       'Nome Provvisorio
+                strNomeFileAbi = strDitta & "_Mav" & _
+                                Format(lDistNum, "00000") & strEstensione       'Nome Provvisorio
             Else
-                m_nomeFileTmp = "Mav" & _
-                                Format(lDistNum, "00000") & strEstensione113       'Nome Provvisorio
+                strNomeFileAbi = "Mav" & _
+                                Format(lDistNum, "00000") & strEstensione       'Nome Provvisorio
             End If
 
             ' The folder is concatenated directly, so strPathFileAbi must end with a path
             ' separator.
-            strNomeFile = strPathFileAbi & m_nomeFileTmp
+            strNomeFile = strPathFileAbi & strNomeFileAbi
 
             If File.Exists(strNomeFile) = True Then
                 File.Delete(strNomeFile)
             End If
 
-            Stream = New StreamWriter(strNomeFile, False)
+            swFile = New StreamWriter(strNomeFile, False)
 
             'BENEFICIARIO
             'Record IM
-            ProgFil = " IM"
             ' The batch reference is the year and the number joined and fitted to 20 characters.
             ' For year 7 and number 15 it is "715" followed by 17 spaces. EF repeats it so that
             ' header and trailer match.
-            dtMovMagFields = Left(nDistAnno.ToString & lDistNum.ToString & Space(20), 20)
+            strRifDistinta = Left(nDistAnno.ToString & lDistNum.ToString & Space(20), 20)
             ' Every record except 59 is 120 characters wide. Left(x & spaces, n) and Right(zeros &
             ' x, n) both pad and truncate. Here: 3 + 5 + 5 + 6 + 20 + 74 + 2 + 5.
-            Stream.WriteLine(ProgFil & _
-                            Left(NTSCStr(dtBanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & _
-                            Right("00000" & NTSCStr(dtBanc.Rows(0).Item("tb_abi")), 5) & _
+            swFile.WriteLine(" IM" & _
+                            Left(NTSCStr(dttBanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & _
+                            Right("00000" & NTSCStr(dttBanc.Rows(0).Item("tb_abi")), 5) & _
                             NTSCDate(strDtdist).ToString("ddMMyy") & _
-                            dtMovMagFields & _
+                            strRifDistinta & _
                             Space(74) & _
                             "E " & _
                             IIf(bSistemaCBI, "".PadLeft(5), "".PadLeft(5, "0"c)).ToString)
 
-            cProgRec = 1
-            cProgFile = 1
-            nImportoTot6 = 0
+            nProgRec = 1
+            lNumeff = 1
+            dImportoTot = 0
 
             For nRow = 0 To rows.Length - 1
                 With rows(nRow)
                     ' Amounts go into the file in cents: 12.34 becomes 1234, written as 13 digits
                     ' in record 14.
-                    cImportoDett = NTSCDec(.Item("sc_importoda")) * 100
+                    dImportoDett = NTSCDec(.Item("sc_importoda")) * 100
                     If (.Item("sc_tippaga").ToString = "1" Or .Item("sc_tippaga").ToString = "2") _
                       And .Item("sc_darave").ToString = "D" Then
                         oCldComm.ValCodiceDb(.Item("sc_controp").ToString, _
-                                             strDitta, "ANAGRA", "N", "", dtClie, "", "", "")
+                                             strDitta, "ANAGRA", "N", "", dttClie, "", "", "")
                     Else
                         oCldComm.ValCodiceDb(.Item("sc_conto").ToString, _
-                                             strDitta, "ANAGRA", "N", "", dtClie, "", "", "")
+                                             strDitta, "ANAGRA", "N", "", dttClie, "", "", "")
                     End If
-                    If dtClie.Rows.Count > 0 Then 'solo se trova un codice valido si mette questo , altrimenti bianco
-                        strANA_RS = ConvStrFileAbi(NTSCStr(dtClie.Rows(0).Item("an_descr1")))
-                        strANA_V = ConvStrFileAbi(NTSCStr(dtClie.Rows(0).Item("an_descr2")))
-                        strANA_CF = ConvStrFileAbi(NTSCStr(dtClie.Rows(0).Item("an_indir")))
-                        strANA_RE = NTSCStr(dtClie.Rows(0).Item("an_cap"))
-                        strANA_ND = ConvStrFileAbi(NTSCStr(dtClie.Rows(0).Item("an_citta")))
-                        strANA_R = NTSCStr(dtClie.Rows(0).Item("an_prov"))
-                        strANA_ST = NTSCStr(dtClie.Rows(0).Item("an_stato"))
+                    If dttClie.Rows.Count > 0 Then 'solo se trova un codice valido si mette questo , altrimenti bianco
+                        strANA_RS = ConvStrFileAbi(NTSCStr(dttClie.Rows(0).Item("an_descr1")))
+                        strANA_RS2 = ConvStrFileAbi(NTSCStr(dttClie.Rows(0).Item("an_descr2")))
+                        strANA_IND = ConvStrFileAbi(NTSCStr(dttClie.Rows(0).Item("an_indir")))
+                        strANA_CAP = NTSCStr(dttClie.Rows(0).Item("an_cap"))
+                        strANA_CITTA = ConvStrFileAbi(NTSCStr(dttClie.Rows(0).Item("an_citta")))
+                        strANA_PROV = NTSCStr(dttClie.Rows(0).Item("an_prov"))
+                        strANA_ST = NTSCStr(dttClie.Rows(0).Item("an_stato"))
 
-                        ' strANA_CAP receives the VAT number, or the tax code when the VAT number
-                        ' is empty, and is written in record 30. strANA_CF holds the street
-                        ' address and strANA_RE the postcode, both written in record 40.
-                        If NTSCStr(dtClie.Rows(0).Item("an_pariva")) <> "" Then
-                            strANA_CAP = NTSCStr(dtClie.Rows(0).Item("an_pariva"))
+                        ' strANA_CF receives the VAT number, or the tax code when the VAT number
+                        ' is empty, and is written in record 30. strANA_IND holds the street
+                        ' address and strANA_CAP the postcode, both written in record 40.
+                        If NTSCStr(dttClie.Rows(0).Item("an_pariva")) <> "" Then
+                            strANA_CF = NTSCStr(dttClie.Rows(0).Item("an_pariva"))
                         Else
-                            strANA_CAP = NTSCStr(dtClie.Rows(0).Item("an_codfis"))
+                            strANA_CF = NTSCStr(dttClie.Rows(0).Item("an_codfis"))
                         End If
 
                         ' A delivery destination replaces name, address, postcode, city and
@@ -191,18 +189,18 @@ Partial Public Class CLELBMENU
                             If (.Item("sc_tippaga").ToString = "1" Or .Item("sc_tippaga").ToString = "2") _
                                 And .Item("sc_darave").ToString = "D" Then
                                 oCldComm.ValCodiceDb(.Item("sc_coddest").ToString, strDitta, _
-                                                      "DESTDIV", "N", "", rstDestDiv, .Item("sc_controp").ToString, "", "")
+                                                      "DESTDIV", "N", "", dttDestDiv, .Item("sc_controp").ToString, "", "")
                             Else
                                 oCldComm.ValCodiceDb(.Item("sc_coddest").ToString, strDitta, _
-                                                      "DESTDIV", "N", "", rstDestDiv, .Item("sc_conto").ToString, "", "")
+                                                      "DESTDIV", "N", "", dttDestDiv, .Item("sc_conto").ToString, "", "")
                             End If
-                            If rstDestDiv.Rows.Count > 0 Then 'solo se trova un codice valido si mette questo , altrimenti bianco
-                                strANA_RS = ConvStrFileAbi(NTSCStr(rstDestDiv.Rows(0).Item("dd_nomdest")))
-                                strANA_V = " "
-                                strANA_CF = ConvStrFileAbi(NTSCStr(rstDestDiv.Rows(0).Item("dd_inddest")))
-                                strANA_RE = NTSCStr(rstDestDiv.Rows(0).Item("dd_capdest"))
-                                strANA_ND = ConvStrFileAbi(NTSCStr(rstDestDiv.Rows(0).Item("dd_locdest")))
-                                strANA_R = NTSCStr(rstDestDiv.Rows(0).Item("dd_prodest"))
+                            If dttDestDiv.Rows.Count > 0 Then 'solo se trova un codice valido si mette questo , altrimenti bianco
+                                strANA_RS = ConvStrFileAbi(NTSCStr(dttDestDiv.Rows(0).Item("dd_nomdest")))
+                                strANA_RS2 = " "
+                                strANA_IND = ConvStrFileAbi(NTSCStr(dttDestDiv.Rows(0).Item("dd_inddest")))
+                                strANA_CAP = NTSCStr(dttDestDiv.Rows(0).Item("dd_capdest"))
+                                strANA_CITTA = ConvStrFileAbi(NTSCStr(dttDestDiv.Rows(0).Item("dd_locdest")))
+                                strANA_PROV = NTSCStr(dttDestDiv.Rows(0).Item("dd_prodest"))
                                 strANA_ST = " "
                             End If
                         End If ' dest.Merce
@@ -211,86 +209,86 @@ Partial Public Class CLELBMENU
                         ' would be written for a customer that is not found, because these
                         ' variables are reused across the loop.
                         strANA_RS = ""
-                        strANA_V = ""
-                        strANA_CF = ""
-                        strANA_RE = ""
-                        strANA_ND = ""
-                        strANA_R = ""
-                        strANA_ST = ""
+                        strANA_RS2 = ""
+                        strANA_IND = ""
                         strANA_CAP = ""
+                        strANA_CITTA = ""
+                        strANA_PROV = ""
+                        strANA_ST = ""
+                        strANA_CF = ""
                     End If
-                    cImportoDett = NTSCDec(.Item("sc_importoda")) * 100
+                    dImportoDett = NTSCDec(.Item("sc_importoda")) * 100
 
                     'Record 14
-                    str113 = " 14" & _
-                                (Format(cProgFile, "0000000")) & _
+                    strRecord = " 14" & _
+                                (Format(lNumeff, "0000000")) & _
                                 Space(12) & _
                                 NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & _
                                 "07000"
                     'imponibile
-                    str113 = str113 & Format(cImportoDett, "0000000000000") & _
-                                "-" & Right("00000" & NTSCStr(dtBanc.Rows(0).Item("tb_abi")), 5)
-                    str113 = str113 & Right("00000" & NTSCStr(dtBanc.Rows(0).Item("tb_cab")), 5) _
-                    & Left(dtBanc.Rows(0).Item("tb_csbf").ToString & "".PadLeft(12), 12)
-                    str113 = str113 & Space(22) & _
-                             Left(dtBanc.Rows(0).Item("tb_rifriba").ToString & "     ", 5) & "4" & _
+                    strRecord = strRecord & Format(dImportoDett, "0000000000000") & _
+                                "-" & Right("00000" & NTSCStr(dttBanc.Rows(0).Item("tb_abi")), 5)
+                    strRecord = strRecord & Right("00000" & NTSCStr(dttBanc.Rows(0).Item("tb_cab")), 5) _
+                    & Left(dttBanc.Rows(0).Item("tb_csbf").ToString & "".PadLeft(12), 12)
+                    strRecord = strRecord & Space(22) & _
+                             Left(dttBanc.Rows(0).Item("tb_rifriba").ToString & "     ", 5) & "4" & _
                              Left((.Item("sc_conto").ToString) & Space(16), 16)
-                    str113 = str113 & Space(6) & "E"
+                    strRecord = strRecord & Space(6) & "E"
 
-                    cProgRec = cProgRec + 1
-                    Stream.WriteLine(str113)
+                    nProgRec = nProgRec + 1
+                    swFile.WriteLine(strRecord)
 
                     'Record 20
-                    str113 = " 20" & Format(cProgFile, "0000000") & _
-                    Left(ConvStrFileAbi(NTSCStr(dtAzie.Rows(0).Item("tb_azrags1"))) & "".PadLeft(24), 24) & _
-                    Left(ConvStrFileAbi(NTSCStr(dtAzie.Rows(0).Item("tb_azrags2"))) & "".PadLeft(24), 24) & _
-                    Left(ConvStrFileAbi(NTSCStr(dtAzie.Rows(0).Item("tb_azindir"))) & "".PadLeft(24), 24) & _
-                    Left(ConvStrFileAbi(NTSCStr(dtAzie.Rows(0).Item("tb_azcitta"))) & "".PadLeft(24), 24) & _
+                    strRecord = " 20" & Format(lNumeff, "0000000") & _
+                    Left(ConvStrFileAbi(NTSCStr(dttAzie.Rows(0).Item("tb_azrags1"))) & "".PadLeft(24), 24) & _
+                    Left(ConvStrFileAbi(NTSCStr(dttAzie.Rows(0).Item("tb_azrags2"))) & "".PadLeft(24), 24) & _
+                    Left(ConvStrFileAbi(NTSCStr(dttAzie.Rows(0).Item("tb_azindir"))) & "".PadLeft(24), 24) & _
+                    Left(ConvStrFileAbi(NTSCStr(dttAzie.Rows(0).Item("tb_azcitta"))) & "".PadLeft(24), 24) & _
                     "".PadLeft(14)
-                    cProgRec = cProgRec + 1
-                    Stream.WriteLine(str113)
+                    nProgRec = nProgRec + 1
+                    swFile.WriteLine(strRecord)
 
                     'DEBITORE
                     'Record 30
                     If bGestMavExt = False Then
-                        str113 = " 30" & Format(cProgFile, "0000000") & _
-                            Left(NTSCStr(strANA_RS) & "".PadLeft(30), 30)
-                        str113 = str113 & Left(NTSCStr(strANA_V) & "".PadLeft(30), 30)
-                        str113 = str113 & Left(NTSCStr(strANA_CAP) & "".PadLeft(16), 16)
-                        str113 = str113 & "".PadLeft(34)
+                        strRecord = " 30" & Format(lNumeff, "0000000") & _
+                            Left(strANA_RS & "".PadLeft(30), 30)
+                        strRecord = strRecord & Left(strANA_RS2 & "".PadLeft(30), 30)
+                        strRecord = strRecord & Left(strANA_CF & "".PadLeft(16), 16)
+                        strRecord = strRecord & "".PadLeft(34)
                     Else
-                        str113 = " 30" & Format(cProgFile, "0000000") & _
-                            Left(NTSCStr(strANA_V) & "".PadLeft(30), 30)
-                        str113 = str113 & "".PadLeft(80)
+                        strRecord = " 30" & Format(lNumeff, "0000000") & _
+                            Left(strANA_RS2 & "".PadLeft(30), 30)
+                        strRecord = strRecord & "".PadLeft(80)
                     End If
 
-                    cProgRec = cProgRec + 1
-                    Stream.WriteLine(str113)
+                    nProgRec = nProgRec + 1
+                    swFile.WriteLine(strRecord)
 
                     'Record 40   '"INDIRIZZO, CAP, CITTA, PROVINCIA"
-                    str113 = " 40" & Format(cProgFile, "0000000") & _
-                             Left(NTSCStr(strANA_CF) & "".PadLeft(30), 30)
+                    strRecord = " 40" & Format(lNumeff, "0000000") & _
+                             Left(strANA_IND & "".PadLeft(30), 30)
                     ' The postcode is left-padded with zeros and cut to five characters, then
                     ' passed through Val, so "123" becomes "00123", "12A45" becomes "00012" and an
                     ' empty or non-numeric postcode becomes "00000".
-                    strANA_RE = strANA_RE.PadLeft(5, "0"c).Substring(0, 5)
-                    str113 = str113 & Format(Val(NTSCStr(strANA_RE)), "00000") & _
-                    Left(NTSCStr(strANA_ND) & "".PadLeft(23), 23)
-                    str113 = str113 & Left(NTSCStr(strANA_R) & "".PadLeft(2), 2) & _
+                    strANA_CAP = strANA_CAP.PadLeft(5, "0"c).Substring(0, 5)
+                    strRecord = strRecord & Format(Val(strANA_CAP), "00000") & _
+                    Left(strANA_CITTA & "".PadLeft(23), 23)
+                    strRecord = strRecord & Left(strANA_PROV & "".PadLeft(2), 2) & _
                     Space(50)
-                    cProgRec = cProgRec + 1
-                    Stream.WriteLine(str113)
+                    nProgRec = nProgRec + 1
+                    swFile.WriteLine(strRecord)
 
                     'Record 51 CAB e Abi banca Debitore
                     'Record non obbligatorio
-                    str113 = " 51" & Format(cProgFile, "0000000") & "0000000000" & Space(54)
-                    str113 = str113 & "000000000000" & Space(34)
+                    strRecord = " 51" & Format(lNumeff, "0000000") & "0000000000" & Space(54)
+                    strRecord = strRecord & "000000000000" & Space(34)
 
-                    cProgRec = cProgRec + 1
-                    Stream.WriteLine(str113)
+                    nProgRec = nProgRec + 1
+                    swFile.WriteLine(strRecord)
 
                     'Record 59     RIFERIMENTI DELL'OPERAZIONE
-                    str113 = " 59" & Format(cProgFile, "0000000")
+                    strRecord = " 59" & Format(lNumeff, "0000000")
 
                     If bGestMavExt = False Then
                         ' The first letter of the document series, or a space when blank, is
@@ -299,107 +297,107 @@ Partial Public Class CLELBMENU
                         ' reference. The document number is right-aligned in six characters, so
                         ' 1234567 becomes "234567".
                         If IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", " ", Left(.Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strRiapriPartiteRaggPartita.ToUpper Then
-                            str113 = str113 & strRifer21 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(19)
+                            strRecord = strRecord & strRifer21 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(19)
                         Else
-                            str113 = str113 & strRifer22 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(19)
+                            strRecord = strRecord & strRifer22 & Right("".PadLeft(iLenNDR) & CStr(.Item("sc_numdoc")), iLenNDR) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & Space(19)
                         End If
                     Else
-                        str113 = str113 & Left(strANA_RS & Space(55), 55)
+                        strRecord = strRecord & Left(strANA_RS & Space(55), 55)
                     End If
-                    str113 = str113 & Right(Format(.Item("sc_conto"), "000000000"), 9) & _
+                    strRecord = strRecord & Right(Format(.Item("sc_conto"), "000000000"), 9) & _
                              .Item("sc_annpar").ToString & _
                              .Item("sc_alfpar").ToString & _
                              Right(Format(.Item("sc_numpar"), "000000"), 6) & _
                              Right("00" & .Item("sc_numrata").ToString, 2) & _
                              Space(33)
 
-                    cProgRec = cProgRec + 1
-                    Stream.WriteLine(str113)
+                    nProgRec = nProgRec + 1
+                    swFile.WriteLine(strRecord)
 
                     ' In standard mode a second 59 record is written only for a non-blank
                     ' description. In extended mode a "RIF.N." record is always written, followed
                     ' by one record per stock movement line.
                     If bGestMavExt = False Then
                         If Trim(NTSCStr(.Item("sc_descr"))) <> "" Then
-                            str113 = " 59" & Format(cProgFile, "0000000")
-                            str113 = str113 & Left(ConvStrFileAbi(NTSCStr(.Item("sc_descr"))) & "".PadLeft(55), 55) & _
+                            strRecord = " 59" & Format(lNumeff, "0000000")
+                            strRecord = strRecord & Left(ConvStrFileAbi(NTSCStr(.Item("sc_descr"))) & "".PadLeft(55), 55) & _
                                                  Space(55)
-                            cProgRec = cProgRec + 1
-                            Stream.WriteLine(str113)
+                            nProgRec = nProgRec + 1
+                            swFile.WriteLine(strRecord)
                         End If
                     Else
-                        str113 = " 59" & Format(cProgFile, "0000000")
-                        str113 = str113 & Left("RIF.N. " & CStr(.Item("sc_numdoc")) & Space(110), 110)
+                        strRecord = " 59" & Format(lNumeff, "0000000")
+                        strRecord = strRecord & Left("RIF.N. " & CStr(.Item("sc_numdoc")) & Space(110), 110)
 
-                        cProgRec = cProgRec + 1
-                        Stream.WriteLine(str113)
+                        nProgRec = nProgRec + 1
+                        swFile.WriteLine(strRecord)
                         If oCldComm.GenMavGetMovmag(strDitta, NTSCDate(.Item("sc_datdoc")).Year, _
                                                     .Item("sc_alfdoc").ToString, _
-                                                    NTSCInt(.Item("sc_numdoc")), dtMovMag) Then
+                                                    NTSCInt(.Item("sc_numdoc")), dttMovMag) Then
 
-                            For nRow1 = 0 To dtMovMag.Rows.Count - 1
-                                str113 = " 59" & Format(cProgFile, "0000000")
+                            For nRow1 = 0 To dttMovMag.Rows.Count - 1
+                                strRecord = " 59" & Format(lNumeff, "0000000")
                                 ' Each movement line is description (40), unit (3), quantity and
                                 ' value, cut to 110 characters.
-                                str113 = str113 & Left(Left(dtMovMag.Rows(nRow1).Item("mm_descr").ToString & Space(40), 40) & _
-                                         " " & Left(dtMovMag.Rows(nRow1).Item("mm_ump").ToString & Space(3), 3) & " " & _
-                                         dtMovMag.Rows(nRow1).Item("mm_quant").ToString & " " & _
-                                         NTSCDec(dtMovMag.Rows(nRow1).Item("mm_valore")).ToString(oApp.FormatImporti) & _
+                                strRecord = strRecord & Left(Left(dttMovMag.Rows(nRow1).Item("mm_descr").ToString & Space(40), 40) & _
+                                         " " & Left(dttMovMag.Rows(nRow1).Item("mm_ump").ToString & Space(3), 3) & " " & _
+                                         dttMovMag.Rows(nRow1).Item("mm_quant").ToString & " " & _
+                                         NTSCDec(dttMovMag.Rows(nRow1).Item("mm_valore")).ToString(oApp.FormatImporti) & _
                                          Space(110), 110)
 
-                                cProgRec = cProgRec + 1
-                                Stream.WriteLine(str113)
+                                nProgRec = nProgRec + 1
+                                swFile.WriteLine(strRecord)
                             Next nRow1
                             ' Cleared so that the next instalment does not repeat these movement
                             ' lines.
-                            dtMovMag.Clear()
+                            dttMovMag.Clear()
                         End If
                     End If
 
                     'Record 70
-                    Stream.WriteLine(" 70" & Format(cProgFile, "0000000") & Space(110))
+                    swFile.WriteLine(" 70" & Format(lNumeff, "0000000") & Space(110))
 
                     ' The running total is in cents. EF writes it in 15 digits.
-                    nImportoTot6 = nImportoTot6 + cImportoDett
-                    ' cProgRec counts every record written, starting at 1 for IM. With one
+                    dImportoTot = dImportoTot + dImportoDett
+                    ' nProgRec counts every record written, starting at 1 for IM. With one
                     ' instalment in standard mode and no description it reaches 8, and EF writes 9
                     ' so that the trailer counts itself.
-                    cProgRec = cProgRec + 1
+                    nProgRec = nProgRec + 1
 
-                    ' cProgFile numbers the instalments, and every record of one instalment
-                    ' carries the same value. EF writes cProgFile - 1, the number of instalments.
-                    cProgFile = cProgFile + 1
+                    ' lNumeff numbers the instalments, and every record of one instalment
+                    ' carries the same value. EF writes lNumeff - 1, the number of instalments.
+                    lNumeff = lNumeff + 1
                 End With
             Next 'SCADEN LOOP
 
             'Record EF
-            Stream.WriteLine(" EF" & _
-                             Left(NTSCStr(dtBanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & _
-                             Right("00000" & NTSCStr(dtBanc.Rows(0).Item("tb_abi")), 5) & _
+            swFile.WriteLine(" EF" & _
+                             Left(NTSCStr(dttBanc.Rows(0).Item("tb_rifriba")) & "     ", 5) & _
+                             Right("00000" & NTSCStr(dttBanc.Rows(0).Item("tb_abi")), 5) & _
                              NTSCDate(strDtdist).ToString("ddMMyy") & _
-                             Left(dtMovMagFields & Space(20), 20) & _
-                             "".PadLeft(6) & Format(cProgFile - 1, "0000000") & _
-                             Format(nImportoTot6, "000000000000000") & _
-                             "".PadLeft(15, "0"c) & Format(cProgRec + 1, "0000000") & _
+                             Left(strRifDistinta & Space(20), 20) & _
+                             "".PadLeft(6) & Format(lNumeff - 1, "0000000") & _
+                             Format(dImportoTot, "000000000000000") & _
+                             "".PadLeft(15, "0"c) & Format(nProgRec + 1, "0000000") & _
                              "".PadLeft(24) & "E" & _
                              IIf(bSistemaCBI, "".PadLeft(6), "".PadLeft(6, "0"c)).ToString)
-            Stream.Flush()
+            swFile.Flush()
             ' The file is closed here so that it is complete and released before the copy below
             ' reads it.
-            Stream.Close()
+            swFile.Close()
 
             'Aggiunta opzione per la copia del file destinato al commercialista..
-            strEstensione113 = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBICopiaIn", "", " ", "").Trim
-            ' strEstensione113 now holds the copy folder, and an empty value means no copy. Its
+            strEstensione = oCldComm.GetSettingBusDitt(strDitta, "OPZIONI", ".", ".", "FileABICBICopiaIn", "", " ", "").Trim
+            ' strEstensione now holds the copy folder, and an empty value means no copy. Its
             ' trailing backslash is dropped before the join, and an existing copy is overwritten.
-            If strEstensione113 <> "" Then
+            If strEstensione <> "" Then
                 ' A failed copy is ignored: the main file exists and True is still returned,
                 ' without the extra line.
                 Try
-                    File.Copy(strNomeFile, strEstensione113.TrimEnd("\"c) & "\" & m_nomeFileTmp, True)
+                    File.Copy(strNomeFile, strEstensione.TrimEnd("\"c) & "\" & strNomeFileAbi, True)
                     ' strNomeFile gains a second line for display. The path is only its first
                     ' line.
-                    strNomeFile &= vbCrLf & "e copiato in " & strEstensione113.TrimEnd("\"c) & "\" & m_nomeFileTmp
+                    strNomeFile &= vbCrLf & "e copiato in " & strEstensione.TrimEnd("\"c) & "\" & strNomeFileAbi
                 Catch ex As Exception
                 End Try
             End If
@@ -408,14 +406,14 @@ Partial Public Class CLELBMENU
 
         Catch ex As Exception
             ' Closing releases the file on error. The partly written file stays on disk.
-            If Stream Is Nothing = False Then Stream.Close()
+            If swFile Is Nothing = False Then swFile.Close()
             Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
 
         Finally
             ' Runs on every exit, including the early False returns.
-            dtScaden.Clear()
-            dtAzie.Clear()
-            dtBanc.Clear()
+            dttScaden.Clear()
+            dttAzie.Clear()
+            dttBanc.Clear()
         End Try
     End Function
 

@@ -24,19 +24,19 @@ Partial Public Class CLELBMENU
       Dim rsScadenze As New DataTable
       Dim dtrScad() As DataRow = Nothing
       Dim lRighe As Integer = 0, i As Integer = 0
-      Dim strFile As String = "", strBanca As String = ""
+      Dim strFile As String = "", strRagsoc1 As String = ""
       Dim TMsgBox As NTSEventArgs = Nothing
-      Dim strTmp As String = "", strRadome As String = ""
-      Dim strValSupp As String = ""
-      Dim strRifAbi As String = ""
+      Dim strTmp As String = "", strRagsoc2 As String = ""
+      Dim strCin As String = ""
+      Dim strNumCC As String = ""
       Dim nPag As Integer = 0
-      Dim ab As System.IO.StreamWriter = Nothing
-      Dim strRaBeni As String = "", strAfRaBeni As String = ""
+      Dim swFile As System.IO.StreamWriter = Nothing
+      Dim strRifDistinta As String = ""
       Dim dTotalRid As Decimal = 0
       Dim dImpori As Decimal = 0
-      Dim strRaAziAl1 As String = "", strRaAziInd As String = ""
-      Dim strRaAziCap As String = "", strRaAziLocal As String = "", strRaAziProvin As String = "", strRaAziContatt As String = ""
-      Dim strRaAziCoFi As String = ""
+      Dim strIndir As String = "", strContatt As String = ""
+      Dim strCap As String = "", strLocal As String = "", strProv As String = "", strStato As String = ""
+      Dim strPIvaCodFis As String = ""
       Dim strValuta As String = ""
       Dim strExtFile As String = ".asc"
       Dim bRidVeloce As Boolean = False
@@ -44,27 +44,27 @@ Partial Public Class CLELBMENU
       Dim bNumDocX9C As Boolean = CBool(oCldComm.GetSettingBusDitt(strDittaCorrente, "OPZIONI", ".", ".", "FileCBInumdoc9Char", "0", " ", "0"))
       Dim nMaxLenRifDoc1 As Integer = 5
       Dim nMaxLenRifDoc2 As Integer = 6
-      Dim strRifFatt1 As String = "RIF.ESTR.CONTO N. "
-      Dim strRifFatt2 As String = "RIF. NS. FATT. N."
-      Dim bCommInizialeCBISetNumDocX9Char As Boolean = False
+      Dim strRifEstrConto As String = "RIF.ESTR.CONTO N. "
+      Dim strRifNsFatt As String = "RIF. NS. FATT. N."
+      Dim bRec10CodCliDebZeri As Boolean = False
 
       Try
 
          ' The wider document number is balanced by shorter labels, so record 50 keeps its width.
-         ' strRifFatt1 loses 4 characters (18 to 14) while its number gains 4 (5 to 9).
-         ' strRifFatt2 loses 3 (17 to 14) while its number gains 3 (6 to 9).
+         ' strRifEstrConto loses 4 characters (18 to 14) while its number gains 4 (5 to 9).
+         ' strRifNsFatt loses 3 (17 to 14) while its number gains 3 (6 to 9).
          If bNumDocX9C = True Then
             nMaxLenRifDoc1 = 9
             nMaxLenRifDoc2 = 9
-            strRifFatt1 = "RF.ES.CONTO N "
-            strRifFatt2 = "RIF.NS.FATT.N."
+            strRifEstrConto = "RF.ES.CONTO N "
+            strRifNsFatt = "RIF.NS.FATT.N."
          End If
 
          strRiapriPartiteRaggPartita = oCldComm.GetSettingBusDitt(strDitta, "BSCGINSO", "OPZIONI", ".", "RiapriPartiteRaggPartita", "X", " ", "X")
 
          ' The flag is read from the RIDRec10CodCliDebFillWithZeroLeft setting. It only selects
          ' the record 10 variant that left-pads sc_controp with zeros.
-         bCommInizialeCBISetNumDocX9Char = CBool(oCldComm.GetSettingBus("BSCGINSO", "OPZIONI", ".", "RIDRec10CodCliDebFillWithZeroLeft", "0", " ", "0"))
+         bRec10CodCliDebZeri = CBool(oCldComm.GetSettingBus("BSCGINSO", "OPZIONI", ".", "RIDRec10CodCliDebFillWithZeroLeft", "0", " ", "0"))
 
          If Not IsDate(strDtdist) Then
             strErr &= vbCrLf & oApp.Tr(Me, 130408994623181631, "Data distinta obbligatoria per la generazione dei file RID")
@@ -136,21 +136,20 @@ Partial Public Class CLELBMENU
 
          If File.Exists(strNomeFile) Then File.Delete(strNomeFile)
 
-         ab = New System.IO.StreamWriter(strNomeFile, False)
+         swFile = New System.IO.StreamWriter(strNomeFile, False)
 
-         strRaBeni = " IR"
          ' "Dist. " + 9 digits + "-" + year is 6+9+1+4 = 20 characters, so a four-digit year fits
          ' exactly. Anything longer is cut off.
-         strAfRaBeni = Left("Dist. " & Format(lDistNum, "000000000") & "-" & nDistAnno.ToString, 20)
-         strTmp = strRaBeni & Left(NTSCStr(rsBanc.Rows(0).Item("tb_rifriba")) + "     ", 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & _
-                  NTSCDate(strDtdist).ToString("ddMMyy") & Left(strAfRaBeni + Space(20), 20) & "".PadLeft(6) & "".PadLeft(68) & strValuta & "".PadLeft(6)
+         strRifDistinta = Left("Dist. " & Format(lDistNum, "000000000") & "-" & nDistAnno.ToString, 20)
+         strTmp = " IR" & Left(NTSCStr(rsBanc.Rows(0).Item("tb_rifriba")) + "     ", 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & _
+                  NTSCDate(strDtdist).ToString("ddMMyy") & Left(strRifDistinta + Space(20), 20) & "".PadLeft(6) & "".PadLeft(68) & strValuta & "".PadLeft(6)
          If bRidVeloce Then
             ' The header record is 120 characters and position 112 (zero-based) is the last of the
             ' 68 blank spaces, so the "V" overwrites a filler space and the currency letter at 113
             ' stays put. If fields are added before this point, this index has to move too.
             strTmp = strTmp.Substring(0, 112) & "V" & strTmp.Substring(113)
          End If
-         ab.WriteLine(strTmp)
+         swFile.WriteLine(strTmp)
          '* RECORD 20 Beneficiario --------------------------------------
          nPag = 1
          ' Counting starts at 1 for the header record.
@@ -165,17 +164,17 @@ Partial Public Class CLELBMENU
                   strErr &= vbCrLf & oApp.Tr(Me, 128939605798265179, "Attenzione! Codice ABI e/o CAB mancante per la scadenza al |" & NTSCDate(.Item("sc_datsca")).ToShortDateString & "| di conto/controp. |" & .Item("sc_conto").ToString & "/" & .Item("sc_controp").ToString & "|.")
                End If
 
-               ' Example: sc_numcc "12345#x" gives strRifAbi "12345" and strValSupp "X". "#X"
-               ' gives an empty strRifAbi. A trailing "#" leaves strValSupp as a space.
-               strValSupp = " " : strRifAbi = UCase(NTSCStr(.Item("sc_numcc")))
-               If InStr(strRifAbi, "#") > 0 Then
-                  If InStr(strRifAbi, "#") < Len(strRifAbi) Then
-                     strValSupp = Mid(strRifAbi, InStr(strRifAbi, "#") + 1, 1)
+               ' Example: sc_numcc "12345#x" gives strNumCC "12345" and strCin "X". "#X"
+               ' gives an empty strNumCC. A trailing "#" leaves strCin as a space.
+               strCin = " " : strNumCC = UCase(NTSCStr(.Item("sc_numcc")))
+               If InStr(strNumCC, "#") > 0 Then
+                  If InStr(strNumCC, "#") < Len(strNumCC) Then
+                     strCin = Mid(strNumCC, InStr(strNumCC, "#") + 1, 1)
                   End If
-                  If InStr(strRifAbi, "#") > 1 Then
-                     strRifAbi = Left(strRifAbi, InStr(strRifAbi, "#") - 1)
+                  If InStr(strNumCC, "#") > 1 Then
+                     strNumCC = Left(strNumCC, InStr(strNumCC, "#") - 1)
                   Else
-                     strRifAbi = ""
+                     strNumCC = ""
                   End If
                End If
                Select Case Me.nValuta
@@ -199,20 +198,20 @@ Partial Public Class CLELBMENU
                End If
 
                If rsAnagra.Rows.Count > 0 Then
-                  strBanca = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_descr1")))
-                  strRadome = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_descr2")))
-                  strRaAziAl1 = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_indir")))
-                  strRaAziCap = NTSCStr(rsAnagra.Rows(0).Item("an_cap"))
-                  strRaAziLocal = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_citta")))
-                  strRaAziProvin = NTSCStr(rsAnagra.Rows(0).Item("an_prov"))
-                  strRaAziContatt = NTSCStr(rsAnagra.Rows(0).Item("an_stato"))
-                  strRaAziInd = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_contatt")))
+                  strRagsoc1 = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_descr1")))
+                  strRagsoc2 = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_descr2")))
+                  strIndir = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_indir")))
+                  strCap = NTSCStr(rsAnagra.Rows(0).Item("an_cap"))
+                  strLocal = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_citta")))
+                  strProv = NTSCStr(rsAnagra.Rows(0).Item("an_prov"))
+                  strStato = NTSCStr(rsAnagra.Rows(0).Item("an_stato"))
+                  strContatt = ConvStrFileAbi(NTSCStr(rsAnagra.Rows(0).Item("an_contatt")))
                   ' The VAT number takes precedence. The fiscal code is used only when the VAT
                   ' number is empty.
                   If NTSCStr(rsAnagra.Rows(0).Item("an_pariva")) <> "" Then
-                     strRaAziCoFi = NTSCStr(rsAnagra.Rows(0).Item("an_pariva"))
+                     strPIvaCodFis = NTSCStr(rsAnagra.Rows(0).Item("an_pariva"))
                   Else
-                     strRaAziCoFi = NTSCStr(rsAnagra.Rows(0).Item("an_codfis"))
+                     strPIvaCodFis = NTSCStr(rsAnagra.Rows(0).Item("an_codfis"))
                   End If
 
                   ' A destination replaces the name, address and town. It blanks the second name
@@ -227,49 +226,49 @@ Partial Public Class CLELBMENU
                      End If
 
                      If rsDestDiv.Rows.Count > 0 Then
-                        strBanca = ConvStrFileAbi(NTSCStr(rsDestDiv.Rows(0).Item("dd_nomdest")))
-                        strRadome = " "
-                        strRaAziAl1 = ConvStrFileAbi(NTSCStr(rsDestDiv.Rows(0).Item("dd_inddest")))
-                        strRaAziCap = NTSCStr(rsDestDiv.Rows(0).Item("dd_capdest"))
-                        strRaAziLocal = ConvStrFileAbi(NTSCStr(rsDestDiv.Rows(0).Item("dd_locdest")))
-                        strRaAziProvin = NTSCStr(rsDestDiv.Rows(0).Item("dd_prodest"))
+                        strRagsoc1 = ConvStrFileAbi(NTSCStr(rsDestDiv.Rows(0).Item("dd_nomdest")))
+                        strRagsoc2 = " "
+                        strIndir = ConvStrFileAbi(NTSCStr(rsDestDiv.Rows(0).Item("dd_inddest")))
+                        strCap = NTSCStr(rsDestDiv.Rows(0).Item("dd_capdest"))
+                        strLocal = ConvStrFileAbi(NTSCStr(rsDestDiv.Rows(0).Item("dd_locdest")))
+                        strProv = NTSCStr(rsDestDiv.Rows(0).Item("dd_prodest"))
 
                         If Me.ocldBase.GetSettingBus("BSCGDIST", "OPZIONI", ".", "RidCFPIdaDestDiv", "0", ".", "0") = "-1" Then
                            If NTSCStr(rsDestDiv.Rows(0).Item("dd_pariva")) <> "" Then
-                              strRaAziCoFi = NTSCStr(rsDestDiv.Rows(0).Item("dd_pariva"))
+                              strPIvaCodFis = NTSCStr(rsDestDiv.Rows(0).Item("dd_pariva"))
                            ElseIf NTSCStr(rsDestDiv.Rows(0).Item("dd_codfis")) <> "" Then
-                              strRaAziCoFi = NTSCStr(rsDestDiv.Rows(0).Item("dd_codfis"))
+                              strPIvaCodFis = NTSCStr(rsDestDiv.Rows(0).Item("dd_codfis"))
                            End If
                         End If
 
-                        strRaAziContatt = " "
+                        strStato = " "
                      End If
                   End If
                Else
                   ' With no master record every field is blank. The empty CAP then fails the
                   ' numeric check below and is written as "00000" with a warning.
-                  strBanca = "" : strRadome = "" : strRaAziAl1 = "" : strRaAziCap = "" : strRaAziLocal = "" : strRaAziProvin = "" : strRaAziContatt = "" : strRaAziCoFi = "" : strRaAziInd = ""
+                  strRagsoc1 = "" : strRagsoc2 = "" : strIndir = "" : strCap = "" : strLocal = "" : strProv = "" : strStato = "" : strPIvaCodFis = "" : strContatt = ""
                End If
 
                ' The layout choice goes in this priority: bRidCodClieDebTurnoDest, then
                ' bRidCodCLieDeb, then the zero-fill setting, then the default. The first two write
                ' tb_csbf left-aligned, the last two right-aligned with leading zeros. All four write
-               ' the debtor account strRifAbi right-aligned with leading zeros.
+               ' the debtor account strNumCC right-aligned with leading zeros.
                If bRidCodClieDebTurnoDest Then
                   strTmp = " 10" & Format(nPag, "0000000") & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "      " & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "50000" & Format(dImpori, "0000000000000") & "-" & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_cab")), 5) & Left(rsBanc.Rows(0).Item("tb_csbf").ToString + "".PadLeft(12), 12) & _
-                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strRifAbi, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(NTSCStr(.Item("sc_descr")) & "".PadLeft(16, "0"c), 16) & "".PadLeft(6) & strValuta
+                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strNumCC, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(NTSCStr(.Item("sc_descr")) & "".PadLeft(16, "0"c), 16) & "".PadLeft(6) & strValuta
                Else
                   If bRidCodCLieDeb Then
                      strTmp = " 10" & Format(nPag, "0000000") & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "      " & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "50000" & Format(dImpori, "0000000000000") & "-" & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_cab")), 5) & Left(rsBanc.Rows(0).Item("tb_csbf").ToString + "".PadLeft(12), 12) & _
-                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strRifAbi, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(strRaAziInd & "".PadLeft(16, " "c), 16) & "".PadLeft(6) & strValuta
+                        Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strNumCC, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(strContatt & "".PadLeft(16, " "c), 16) & "".PadLeft(6) & strValuta
                   Else
 
-                     If bCommInizialeCBISetNumDocX9Char Then
+                     If bRec10CodCliDebZeri Then
                         strTmp = " 10" & Format(nPag, "0000000") & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "      " & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "50000" & Format(dImpori, "0000000000000") & "-" & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_cab")), 5) & Right("".PadLeft(12, "0"c) + rsBanc.Rows(0).Item("tb_csbf").ToString, 12) & _
-                           Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strRifAbi, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Right(NTSCStr(.Item("sc_controp")).PadLeft(16, "0"c), 16) & "".PadLeft(6) & strValuta
+                           Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strNumCC, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Right(NTSCStr(.Item("sc_controp")).PadLeft(16, "0"c), 16) & "".PadLeft(6) & strValuta
                      Else
                         strTmp = " 10" & Format(nPag, "0000000") & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "      " & NTSCDate(.Item("sc_datsca")).ToString("ddMMyy") & "50000" & Format(dImpori, "0000000000000") & "-" & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_cab")), 5) & Right("".PadLeft(12, "0"c) + rsBanc.Rows(0).Item("tb_csbf").ToString, 12) & _
-                           Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strRifAbi, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(NTSCStr(.Item("sc_controp")) & "".PadLeft(16), 16) & "".PadLeft(6) & strValuta
+                           Right("00000" & NTSCStr(.Item("sc_abi")), 5) & Right("00000" & NTSCStr(.Item("sc_cab")), 5) & Right("".PadLeft(16, "0"c) + strNumCC, 12) & Left(rsBanc.Rows(0).Item("tb_rifriba").ToString + "     ", 5) & "4" & Left(NTSCStr(.Item("sc_controp")) & "".PadLeft(16), 16) & "".PadLeft(6) & strValuta
                      End If
 
                   End If
@@ -280,40 +279,40 @@ Partial Public Class CLELBMENU
                   ' currency letter. This only holds while the amount fits its 13 digits.
                   strTmp = strTmp.Substring(0, 118) & "V" & strTmp.Substring(119)
                End If
-               ab.WriteLine(strTmp)
-               ab.WriteLine(" 20" & Format(nPag, "0000000") & Left(ConvStrFileAbi(rsDatiDitta.Rows(0).Item("tb_azrags1").ToString) & "".PadLeft(30), 30) & Left(ConvStrFileAbi(rsDatiDitta.Rows(0).Item("tb_azindir").ToString) & "".PadLeft(30), 30) & Left(ConvStrFileAbi(rsDatiDitta.Rows(0).Item("tb_azcitta").ToString) & "".PadLeft(30), 30) & "".PadLeft(20))
-               ab.WriteLine(" 30" & Format(nPag, "0000000") & Left(NTSCStr(strBanca) & "".PadLeft(30), 30) & Left(NTSCStr(strRadome) & "".PadLeft(30), 30) & "".PadLeft(30) & Left(NTSCStr(strRaAziCoFi) & "".PadLeft(16), 16) & "".PadLeft(4))
-               If Not IsNumeric(strRaAziCap) Then
+               swFile.WriteLine(strTmp)
+               swFile.WriteLine(" 20" & Format(nPag, "0000000") & Left(ConvStrFileAbi(rsDatiDitta.Rows(0).Item("tb_azrags1").ToString) & "".PadLeft(30), 30) & Left(ConvStrFileAbi(rsDatiDitta.Rows(0).Item("tb_azindir").ToString) & "".PadLeft(30), 30) & Left(ConvStrFileAbi(rsDatiDitta.Rows(0).Item("tb_azcitta").ToString) & "".PadLeft(30), 30) & "".PadLeft(20))
+               swFile.WriteLine(" 30" & Format(nPag, "0000000") & Left(strRagsoc1 & "".PadLeft(30), 30) & Left(strRagsoc2 & "".PadLeft(30), 30) & "".PadLeft(30) & Left(strPIvaCodFis & "".PadLeft(16), 16) & "".PadLeft(4))
+               If Not IsNumeric(strCap) Then
                   strErr &= vbCrLf & oApp.Tr(Me, 129973853643801964, "Attenzione: il CAP relativo al Conto/controp. '|" & .Item("sc_conto").ToString & "/" & .Item("sc_controp").ToString & "|' è sbagliato (non è un numero reale). Pertanto sarà generato il file con un CAP a zero.")
-                  strRaAziCap = "00000"
+                  strCap = "00000"
                Else
                   ' Example: "123" becomes "00123", and "123456" is cut to "12345".
-                  strRaAziCap = strRaAziCap.PadLeft(5, "0"c).Substring(0, 5)
+                  strCap = strCap.PadLeft(5, "0"c).Substring(0, 5)
                End If
-               ab.WriteLine(" 40" & Format(nPag, "0000000") & Left(NTSCStr(strRaAziAl1) & "".PadLeft(30), 30) & Format(Val(NTSCStr(strRaAziCap)), "00000") & Left(NTSCStr(strRaAziLocal) & "".PadLeft(23), 23) & Left(NTSCStr(strRaAziProvin) & "".PadLeft(2), 2) & "".PadLeft(50))
+               swFile.WriteLine(" 40" & Format(nPag, "0000000") & Left(strIndir & "".PadLeft(30), 30) & Format(Val(strCap), "00000") & Left(strLocal & "".PadLeft(23), 23) & Left(strProv & "".PadLeft(2), 2) & "".PadLeft(50))
                ' The comparison ignores case. A blank sc_alfdoc is compared as a single space, so
                ' it matches only if the setting itself is a space.
                If IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", " ", Left(.Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strRiapriPartiteRaggPartita.ToUpper Then
 
                   If bStampaRiferimentiFatture Then
-                     ab.WriteLine(" 50" & Format(nPag, "0000000") & Left(NTSCStr(.Item("sc_descr")) & Space(40), 40) & Space(40) & Space(30))
+                     swFile.WriteLine(" 50" & Format(nPag, "0000000") & Left(NTSCStr(.Item("sc_descr")) & Space(40), 40) & Space(40) & Space(30))
                   Else
                      ' The number is right-aligned and keeps only its last digits. Example: with a
                      ' 5-character field, 1234567 is written as "34567".
-                     ab.WriteLine(" 50" & Format(nPag, "0000000") & strRifFatt1 & Right("".PadLeft(nMaxLenRifDoc1) & CStr(.Item("sc_numdoc")), nMaxLenRifDoc1) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & "".PadLeft(52) & "".PadLeft(20))
+                     swFile.WriteLine(" 50" & Format(nPag, "0000000") & strRifEstrConto & Right("".PadLeft(nMaxLenRifDoc1) & CStr(.Item("sc_numdoc")), nMaxLenRifDoc1) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & "".PadLeft(52) & "".PadLeft(20))
                   End If
 
                Else
                   If Not (NTSCInt(.Item("sc_controp")) = 0) Then
                      ' The counterpart code goes in only when it is non-zero, and it is
                      ' left-padded with zeros to 9 digits.
-                     ab.WriteLine(" 50" & Format(nPag, "0000000") & strRifFatt2 & Right("".PadLeft(nMaxLenRifDoc2) & CStr(.Item("sc_numdoc")), nMaxLenRifDoc2) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & " C:" & Right("".PadLeft(9, "0"c) & NTSCStr(.Item("sc_controp")), 9) & "".PadLeft(40) & "".PadLeft(20))
+                     swFile.WriteLine(" 50" & Format(nPag, "0000000") & strRifNsFatt & Right("".PadLeft(nMaxLenRifDoc2) & CStr(.Item("sc_numdoc")), nMaxLenRifDoc2) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & " C:" & Right("".PadLeft(9, "0"c) & NTSCStr(.Item("sc_controp")), 9) & "".PadLeft(40) & "".PadLeft(20))
                   Else
-                     ab.WriteLine(" 50" & Format(nPag, "0000000") & strRifFatt2 & Right("".PadLeft(nMaxLenRifDoc2) & CStr(.Item("sc_numdoc")), nMaxLenRifDoc2) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & "".PadLeft(52) & "".PadLeft(20))
+                     swFile.WriteLine(" 50" & Format(nPag, "0000000") & strRifNsFatt & Right("".PadLeft(nMaxLenRifDoc2) & CStr(.Item("sc_numdoc")), nMaxLenRifDoc2) & IIf(Trim(NTSCStr(.Item("sc_alfdoc"))) = "", "  ", "/" & Left(.Item("sc_alfdoc").ToString, 1)).ToString & " DEL " & NTSCDate(.Item("sc_datdoc")).ToString("dd/MM/yy") & "".PadLeft(52) & "".PadLeft(20))
                   End If
                End If
 
-               ab.WriteLine(" 70" & Format(nPag, "0000000") & "".PadLeft(15) & "".PadLeft(69) & "".PadLeft(3, " "c) & "".PadLeft(23))
+               swFile.WriteLine(" 70" & Format(nPag, "0000000") & "".PadLeft(15) & "".PadLeft(69) & "".PadLeft(3, " "c) & "".PadLeft(23))
 
                dTotalRid = dTotalRid + dImpori
                ' Six records are written per payment: 10, 20, 30, 40, 50 and 70. This step must
@@ -326,13 +325,13 @@ Partial Public Class CLELBMENU
          ' including this closing record. Example: 3 due payments give lRighe = 1 + 3*6 = 19, so
          ' 20 is written. The "V" index 112 again falls on the last filler space before the
          ' currency letter.
-         strTmp = " EF" & Left(NTSCStr(rsBanc.Rows(0).Item("tb_rifriba")) + "     ", 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strAfRaBeni + Space(20), 20) & "".PadLeft(6) & Format(nPag - 1, "0000000") & Format(dTotalRid, "000000000000000") & "".PadLeft(15, "0"c) & Format(lRighe + 1, "0000000") & "".PadLeft(24) & strValuta & "".PadLeft(6)
+         strTmp = " EF" & Left(NTSCStr(rsBanc.Rows(0).Item("tb_rifriba")) + "     ", 5) & Right("00000" & NTSCStr(rsBanc.Rows(0).Item("tb_abi")), 5) & NTSCDate(strDtdist).ToString("ddMMyy") & Left(strRifDistinta + Space(20), 20) & "".PadLeft(6) & Format(nPag - 1, "0000000") & Format(dTotalRid, "000000000000000") & "".PadLeft(15, "0"c) & Format(lRighe + 1, "0000000") & "".PadLeft(24) & strValuta & "".PadLeft(6)
          If bRidVeloce Then
             strTmp = strTmp.Substring(0, 112) & "V" & strTmp.Substring(113)
          End If
-         ab.WriteLine(strTmp)
-         ab.Flush()
-         ab.Close()
+         swFile.WriteLine(strTmp)
+         swFile.Flush()
+         swFile.Close()
 
          ' strExtFile is reused here as the copy folder. A failed copy is ignored and only skips
          ' the note appended to strNomeFile. After a successful copy, strNomeFile holds the path
@@ -353,8 +352,8 @@ Partial Public Class CLELBMENU
       Catch ex As Exception
          ' The writer is closed before rethrowing so the file is not left locked. Records already
          ' written stay in the file.
-         If Not ab Is Nothing Then
-            ab.Close()
+         If Not swFile Is Nothing Then
+            swFile.Close()
          End If
          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
       Finally

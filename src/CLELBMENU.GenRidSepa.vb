@@ -43,31 +43,31 @@ Partial Public Class CLELBMENU
         Dim datAnagraf As New DataTable
         Dim datDestDiv As New DataTable
         Dim arrScade() As DataRow = Nothing
-        Dim nPosizioneNEiRecRidinArray As Integer = 0
-        Dim strTipissRIDinScadiarr As String = ""
-        Dim strAuxPrtId As String = ""
+        Dim i As Integer = 0
+        Dim strTipoRidPrec As String = ""
+        Dim strMsgId As String = ""
 
         Dim strAuxidoper As String = ""
         Dim sw As StreamWriter = Nothing
         Dim strNomeFileAbi As String = ""
         Dim strEstensFileAbi As String = ".asc"
-        Dim strauxDes As String = ""
+        Dim strRiapriPartiteRaggPartita As String = ""
         Dim strRifEstrConto As String = "RIF.ESTR.CONTO N. "
         Dim strRifNsFatt As String = "RIF. NS. FATT. N."
         Dim strRiferimentoPagam As String = ""
-        Dim strDenominazCred As String = ""
-        Dim strMatrCred As String = ""
-        Dim strNomeConto As String = ""
-        Dim strCapCred As String = ""
-        Dim strLocCred As String = ""
-        Dim strProvCred As String = ""
-        Dim strIBANeue As String = ""
-        Dim strStatoCred As String = ""
-        Dim mdtDataScadiniziale As DateTime = System.DateTime.Now
-        Dim mcontDispos As Integer = 0
+        Dim strDenominazDeb As String = ""
+        Dim strDenominazDeb2 As String = ""
+        Dim strIndirDeb As String = ""
+        Dim strCapDeb As String = ""
+        Dim strLocDeb As String = ""
+        Dim strProvDeb As String = ""
+        Dim strIbanDeb As String = ""
+        Dim strStatoDeb As String = ""
+        Dim dtDataScadPrec As DateTime = System.DateTime.Now
+        Dim nNumPmtInf As Integer = 0
         Dim conDispCorrente As Integer = 0
         Dim nNumeroDisposizEffettive As Integer = 0
-        Dim totImporto As Decimal = 0
+        Dim dTotImporto As Decimal = 0
         Dim strIbanCCNostro As String = ""
         Dim strTipoSeqRidPrec As String = ""
         Dim strTipoSeqRid As String = ""
@@ -82,7 +82,7 @@ Partial Public Class CLELBMENU
 
             ' The value read here, default "X", is later compared with the first letter of each
             ' item's document series.
-            strauxDes = oCldComm.GetSettingBusDitt(strDitta, "BSCGINSO", "OPZIONI", ".", "RiapriPartiteRaggPartita", "X", " ", "X")
+            strRiapriPartiteRaggPartita = oCldComm.GetSettingBusDitt(strDitta, "BSCGINSO", "OPZIONI", ".", "RiapriPartiteRaggPartita", "X", " ", "X")
 
             'Causale RID SEPA. Di default CASH.
             strCausaleRidSepa = oCldComm.GetSettingBusDitt(strDitta, "BSCGDIST", "OPZIONI", ".", "CausaleRidSepa", "CASH", " ", "CASH")
@@ -241,7 +241,7 @@ Partial Public Class CLELBMENU
             End If
 
             'Identificativo messaggio: ditta + data e ora.
-            strAuxPrtId = strDitta.PadRight(10).Substring(0, 8).Trim & DateTime.Now.ToString("yyMMddHHmmss")
+            strMsgId = strDitta.PadRight(10).Substring(0, 8).Trim & DateTime.Now.ToString("yyMMddHHmmss")
 
             'Apre struttura XML File
             sOut.Append("<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf)
@@ -261,7 +261,7 @@ Partial Public Class CLELBMENU
             ' runs for the same company in the same second share it. PadRight(10) keeps Substring
             ' from throwing on shorter codes. MsgId is also the prefix of every PmtInfId, InstrId
             ' and EndToEndId.
-            sOut.Append(" <RLM:MsgId>" & strAuxPrtId & "</RLM:MsgId>" & vbCrLf)
+            sOut.Append(" <RLM:MsgId>" & strMsgId & "</RLM:MsgId>" & vbCrLf)
             ' In a custom .NET format string ":" stands for the culture's time separator, so a
             ' culture that uses "." would write "09.30.12"; the Replace turns it back into the
             ' colon the XML date-time needs. The "T" has no format meaning, so it is written
@@ -286,19 +286,19 @@ Partial Public Class CLELBMENU
 
             'ciclo x ogni: 
             'tipo rid.
-            For nPosizioneNEiRecRidinArray = 0 To arrScade.Length - 1
+            For i = 0 To arrScade.Length - 1
 
                 ' +data scadenza +tipo sequenz rid (singolo/prima/ricorrente/ultima)
-                If NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_tiporid")) = strTipissRIDinScadiarr And _
-                    NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_tiposeqrid")) = strTipoSeqRidPrec And _
-                    NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")) = mdtDataScadiniziale Then
+                If NTSCStr(arrScade(i).Item("sc_tiporid")) = strTipoRidPrec And _
+                    NTSCStr(arrScade(i).Item("sc_tiposeqrid")) = strTipoSeqRidPrec And _
+                    NTSCDate(arrScade(i).Item("sc_datsca")) = dtDataScadPrec Then
                 Else
                     ' A new PmtInf opens whenever the type, sequence or due date differs from the
                     ' previous item. The previous block is closed only if one was already opened.
                     ' The due date is not part of the sort key, so items with the same type and
                     ' sequence whose dates are not next to each other open a new block at every
                     ' change of date.
-                    If mcontDispos > 0 Then
+                    If nNumPmtInf > 0 Then
                         sOut.Append("</RLM:PmtInf>" & vbCrLf)
                     End If
 
@@ -310,17 +310,16 @@ Partial Public Class CLELBMENU
                     sOut.Append(strAuxdoc)
 
 
-                    strTipissRIDinScadiarr = NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_tiporid"))
-                    strTipoSeqRidPrec = NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_tiposeqrid"))
-                    mdtDataScadiniziale = NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca"))
+                    strTipoRidPrec = NTSCStr(arrScade(i).Item("sc_tiporid"))
+                    strTipoSeqRidPrec = NTSCStr(arrScade(i).Item("sc_tiposeqrid"))
+                    dtDataScadPrec = NTSCDate(arrScade(i).Item("sc_datsca"))
 
 
 
                     'Scrivo opzioni e sotto opzioni...
-                    Dim strLclInstrmTmp As String = NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_tiporid"))
                     ' A code other than C or B leaves the instrument from the previous block, or
                     ' empty in the first block. The sequence mapping below behaves the same way.
-                    Select Case strLclInstrmTmp
+                    Select Case NTSCStr(arrScade(i).Item("sc_tiporid"))
                         Case " "
                         Case "C" 'CORE
                             strLclIntrm = "CORE"
@@ -329,8 +328,7 @@ Partial Public Class CLELBMENU
                     End Select
 
 
-                    Dim strTipSeqRidTmp As String = NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_tiposeqrid"))
-                    Select Case strTipSeqRidTmp
+                    Select Case NTSCStr(arrScade(i).Item("sc_tiposeqrid"))
                         Case " "
                             strTipoSeqRid = "OOFF"
                         Case "P"
@@ -341,9 +339,9 @@ Partial Public Class CLELBMENU
                             strTipoSeqRid = "FNAL"
                     End Select
 
-                    mcontDispos += 1
+                    nNumPmtInf += 1
                     sOut.Append("<RLM:PmtInf>" & vbCrLf)
-                    sOut.Append(" <RLM:PmtInfId>" & strAuxPrtId & "-" & mcontDispos.ToString & "</RLM:PmtInfId>" & vbCrLf)
+                    sOut.Append(" <RLM:PmtInfId>" & strMsgId & "-" & nNumPmtInf.ToString & "</RLM:PmtInfId>" & vbCrLf)
                     sOut.Append(" <RLM:PmtMtd>DD</RLM:PmtMtd>" & vbCrLf) 'Direct Debit
                     sOut.Append(" <RLM:PmtTpInf>" & vbCrLf)
                     sOut.Append("  <RLM:SvcLvl>" & vbCrLf)
@@ -358,7 +356,7 @@ Partial Public Class CLELBMENU
                     sOut.Append("  </RLM:CtgyPurp>" & vbCrLf)
                     sOut.Append(" </RLM:PmtTpInf>" & vbCrLf)
                     ' Every item in the block shares this date because of the grouping rule.
-                    sOut.Append(" <RLM:ReqdColltnDt>" & NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")).ToString("yyyy-MM-dd") & "</RLM:ReqdColltnDt>" & vbCrLf)
+                    sOut.Append(" <RLM:ReqdColltnDt>" & NTSCDate(arrScade(i).Item("sc_datsca")).ToString("yyyy-MM-dd") & "</RLM:ReqdColltnDt>" & vbCrLf)
 
                     'Fisso del creditore...
                     sOut.Append(" <RLM:Cdtr>" & vbCrLf)
@@ -410,77 +408,77 @@ Partial Public Class CLELBMENU
 
 
                 ' anagrafica del debitore: contropartita o conto
-                If (arrScade(nPosizioneNEiRecRidinArray).Item("sc_tippaga").ToString = "1" Or arrScade(nPosizioneNEiRecRidinArray).Item("sc_tippaga").ToString = "2") And arrScade(nPosizioneNEiRecRidinArray).Item("sc_darave").ToString = "D" Then
-                    oCldComm.ValCodiceDb(arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString, strDitta, "ANAGRA", "N", , datAnagraf)
+                If (arrScade(i).Item("sc_tippaga").ToString = "1" Or arrScade(i).Item("sc_tippaga").ToString = "2") And arrScade(i).Item("sc_darave").ToString = "D" Then
+                    oCldComm.ValCodiceDb(arrScade(i).Item("sc_controp").ToString, strDitta, "ANAGRA", "N", , datAnagraf)
                 Else
-                    oCldComm.ValCodiceDb(arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString, strDitta, "ANAGRA", "N", , datAnagraf)
+                    oCldComm.ValCodiceDb(arrScade(i).Item("sc_conto").ToString, strDitta, "ANAGRA", "N", , datAnagraf)
                 End If
                 ' If no master record is found, every debtor field is blanked so that the previous
                 ' item's values are not written again.
                 If datAnagraf.Rows.Count > 0 Then
-                    strDenominazCred = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_descr1")))
-                    strMatrCred = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_descr2")))
-                    strNomeConto = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_indir")))
-                    strCapCred = NTSCStr(datAnagraf.Rows(0).Item("an_cap"))
-                    strLocCred = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_citta")))
-                    strProvCred = NTSCStr(datAnagraf.Rows(0).Item("an_prov"))
-                    strStatoCred = NTSCStr(datAnagraf.Rows(0).Item("an_stato"))
+                    strDenominazDeb = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_descr1")))
+                    strDenominazDeb2 = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_descr2")))
+                    strIndirDeb = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_indir")))
+                    strCapDeb = NTSCStr(datAnagraf.Rows(0).Item("an_cap"))
+                    strLocDeb = ConvStrFileAbi(NTSCStr(datAnagraf.Rows(0).Item("an_citta")))
+                    strProvDeb = NTSCStr(datAnagraf.Rows(0).Item("an_prov"))
+                    strStatoDeb = NTSCStr(datAnagraf.Rows(0).Item("an_stato"))
 
 
                     'se c'è indicata la destinazione diversa allora leggo anagr dest.
-                    If NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_coddest")) > 0 Then
-                        If (arrScade(nPosizioneNEiRecRidinArray).Item("sc_tippaga").ToString = "1" Or arrScade(nPosizioneNEiRecRidinArray).Item("sc_tippaga").ToString = "2") And arrScade(nPosizioneNEiRecRidinArray).Item("sc_darave").ToString = "D" Then
-                            oCldComm.ValCodiceDb(arrScade(nPosizioneNEiRecRidinArray).Item("sc_coddest").ToString, strDitta, "DESTDIV", "N", , datDestDiv, arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString)
+                    If NTSCInt(arrScade(i).Item("sc_coddest")) > 0 Then
+                        If (arrScade(i).Item("sc_tippaga").ToString = "1" Or arrScade(i).Item("sc_tippaga").ToString = "2") And arrScade(i).Item("sc_darave").ToString = "D" Then
+                            oCldComm.ValCodiceDb(arrScade(i).Item("sc_coddest").ToString, strDitta, "DESTDIV", "N", , datDestDiv, arrScade(i).Item("sc_controp").ToString)
                         Else
-                            oCldComm.ValCodiceDb(arrScade(nPosizioneNEiRecRidinArray).Item("sc_coddest").ToString, strDitta, "DESTDIV", "N", , datDestDiv, arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString)
+                            oCldComm.ValCodiceDb(arrScade(i).Item("sc_coddest").ToString, strDitta, "DESTDIV", "N", , datDestDiv, arrScade(i).Item("sc_conto").ToString)
                         End If
                         If datDestDiv.Rows.Count > 0 Then
-                            strDenominazCred = ConvStrFileAbi(NTSCStr(datDestDiv.Rows(0).Item("dd_nomdest")))
-                            strMatrCred = " "
-                            strNomeConto = ConvStrFileAbi(NTSCStr(datDestDiv.Rows(0).Item("dd_inddest")))
-                            strCapCred = NTSCStr(datDestDiv.Rows(0).Item("dd_capdest"))
-                            strLocCred = ConvStrFileAbi(NTSCStr(datDestDiv.Rows(0).Item("dd_locdest")))
-                            strProvCred = NTSCStr(datDestDiv.Rows(0).Item("dd_prodest"))
-                            strStatoCred = NTSCStr(datDestDiv.Rows(0).Item("dd_stato"))
+                            strDenominazDeb = ConvStrFileAbi(NTSCStr(datDestDiv.Rows(0).Item("dd_nomdest")))
+                            strDenominazDeb2 = " "
+                            strIndirDeb = ConvStrFileAbi(NTSCStr(datDestDiv.Rows(0).Item("dd_inddest")))
+                            strCapDeb = NTSCStr(datDestDiv.Rows(0).Item("dd_capdest"))
+                            strLocDeb = ConvStrFileAbi(NTSCStr(datDestDiv.Rows(0).Item("dd_locdest")))
+                            strProvDeb = NTSCStr(datDestDiv.Rows(0).Item("dd_prodest"))
+                            strStatoDeb = NTSCStr(datDestDiv.Rows(0).Item("dd_stato"))
                         End If
                     End If
 
                 Else
-                    strDenominazCred = ""
-                    strMatrCred = ""
-                    strNomeConto = ""
-                    strCapCred = ""
-                    strLocCred = ""
-                    strProvCred = ""
-                    strStatoCred = ""
+                    strDenominazDeb = ""
+                    strDenominazDeb2 = ""
+                    strIndirDeb = ""
+                    strCapDeb = ""
+                    strLocDeb = ""
+                    strProvDeb = ""
+                    strStatoDeb = ""
 
                 End If
 
 
                 ' A missing mandate or a future mandate date only adds a warning. The item is
                 ' still written, so strErr can hold text even when the function returns True.
-                If NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_idmandrid")).Trim = "" Then
-                    strErr &= vbCrLf & oApp.Tr(Me, 130198401314537523, "Attenzione: il Mandato RID sul Conto/controp. '|" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|' non è stato impostato. Pertanto il file generato non sarà corretto.")
+                If NTSCStr(arrScade(i).Item("sc_idmandrid")).Trim = "" Then
+                    strErr &= vbCrLf & oApp.Tr(Me, 130198401314537523, "Attenzione: il Mandato RID sul Conto/controp. '|" & arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|' non è stato impostato. Pertanto il file generato non sarà corretto.")
                 End If
 
-                If NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_dtmandrid")) > DateTime.Now Then
-                    strErr &= vbCrLf & oApp.Tr(Me, 130198401960205895, "Attenzione: la data inizio Mandato RID sul Conto/controp. '|" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|' è successiva alla data odierna.")
+                If NTSCDate(arrScade(i).Item("sc_dtmandrid")) > DateTime.Now Then
+                    strErr &= vbCrLf & oApp.Tr(Me, 130198401960205895, "Attenzione: la data inizio Mandato RID sul Conto/controp. '|" & arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|' è successiva alla data odierna.")
                 End If
 
-                Select Case strStatoCred.Trim.ToUpper
+                Select Case strStatoDeb.Trim.ToUpper
                     Case "", "I"
-                        strStatoCred = "IT"
+                        strStatoDeb = "IT"
                 End Select
 
                 'dati coordinate banca debitore 
-                If strStatoCred <> "IT" Then
+                If strStatoDeb <> "IT" Then
                     ' For a non-Italian country, the code from tb_siglacee replaces the stored one
                     ' when it is not blank. If it is blank, the stored code is kept.
-                    oCldComm.ValCodiceDb(strStatoCred, strDittaCorrente, "TABSTAT", "S", , datStato)
+                    oCldComm.ValCodiceDb(strStatoDeb, strDittaCorrente, "TABSTAT", "S", , datStato)
 
                     If datStato.Rows.Count > 0 Then
                         If NTSCStr(datStato.Rows(0).Item("tb_siglacee")).ToUpper.Trim <> "" Then
-                            strStatoCred = NTSCStr(datStato.Rows(0).Item("tb_siglacee")).ToUpper
+                            strStatoDeb = NTSCStr(datStato.Rows(0).Item("tb_siglacee")).ToUpper
                         End If
                     End If
                     ' The state table is cleared so that the next debtor's lookup does not see
@@ -489,55 +487,55 @@ Partial Public Class CLELBMENU
                 End If
 
                 ' This step also covers "RSM" when no state row was found.
-                If strStatoCred = "RSM" Then strStatoCred = "SM"
-                If strStatoCred.Trim = "" Then strStatoCred = "IT" 'se è vuoto nel cred vale ITALIA.
+                If strStatoDeb = "RSM" Then strStatoDeb = "SM"
+                If strStatoDeb.Trim = "" Then strStatoDeb = "IT" 'se è vuoto nel cred vale ITALIA.
 
-                If strStatoCred.ToUpper <> "IT" And strStatoCred.ToUpper <> "SM" Then
+                If strStatoDeb.ToUpper <> "IT" And strStatoDeb.ToUpper <> "SM" Then
                     'Qui non ci sono conti correnti "numerici"
                     'Sarà sempre un IBAN estero.
-                    strIBANeue = NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_iban"))
-                    If Trim(strIBANeue) = "" Then
+                    strIbanDeb = NTSCStr(arrScade(i).Item("sc_iban"))
+                    If Trim(strIbanDeb) = "" Then
                         strErr &= vbCrLf & oApp.Tr(Me, 130221483605934265, "Attenzione: codice IBAN debitore (ossia il campo 'IBAN estero') non indicato per la scadenza: |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_annpar").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfpar").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_numpar").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_numrata").ToString & "|.Si procedere comunque.")
+                            arrScade(i).Item("sc_conto").ToString & "| - |" & _
+                            arrScade(i).Item("sc_annpar").ToString & "| - |" & _
+                            arrScade(i).Item("sc_alfpar").ToString & "| - |" & _
+                            arrScade(i).Item("sc_numpar").ToString & "| - |" & _
+                            arrScade(i).Item("sc_numrata").ToString & "|.Si procedere comunque.")
                     End If
 
-                    If NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_swift")).Trim = "" And strStatoCred.Trim <> "" And strStatoCred.Trim <> "IT" Then
+                    If NTSCStr(arrScade(i).Item("sc_swift")).Trim = "" And strStatoDeb.Trim <> "" And strStatoDeb.Trim <> "IT" Then
                         strErr &= vbCrLf & oApp.Tr(Me, 130378794174829212, "Attenzione: codice 'BIC/SWIFT' debitore estero non indicato per la scadenza: |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_annpar").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfpar").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_numpar").ToString & "| - |" & _
-                            arrScade(nPosizioneNEiRecRidinArray).Item("sc_numrata").ToString & "|.Si procedere comunque.")
+                            arrScade(i).Item("sc_conto").ToString & "| - |" & _
+                            arrScade(i).Item("sc_annpar").ToString & "| - |" & _
+                            arrScade(i).Item("sc_alfpar").ToString & "| - |" & _
+                            arrScade(i).Item("sc_numpar").ToString & "| - |" & _
+                            arrScade(i).Item("sc_numrata").ToString & "|.Si procedere comunque.")
                     End If
                 Else
                     ' When the debtor is IT/SM, ABI and CAB are both zero and a foreign IBAN is
                     ' filled in, that IBAN is used as stored instead of being built from its
                     ' parts.
-                    If (NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_abi")) = 0) And (NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cab")) = 0) And NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_iban")).Trim <> "" Then
+                    If (NTSCInt(arrScade(i).Item("sc_abi")) = 0) And (NTSCInt(arrScade(i).Item("sc_cab")) = 0) And NTSCStr(arrScade(i).Item("sc_iban")).Trim <> "" Then
                         'caso ABI-CC-CAB vuoti ma IBAN compilato, proseguo con IBAN estero
-                        strIBANeue = NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_iban"))
+                        strIbanDeb = NTSCStr(arrScade(i).Item("sc_iban"))
                     Else
                         ' If only one of ABI/CAB is zero, this is just a warning, and the IBAN is
                         ' still built with "00000" in place of the missing code.
-                        If NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_abi")) = 0 Or NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cab")) = 0 Then
-                            If NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_iban")).Trim <> "" Then
+                        If NTSCInt(arrScade(i).Item("sc_abi")) = 0 Or NTSCInt(arrScade(i).Item("sc_cab")) = 0 Then
+                            If NTSCStr(arrScade(i).Item("sc_iban")).Trim <> "" Then
                                 'caso ABI o CAB mancante ma IBAN impostato, mostro warning e procedo
                                 strErr &= vbCrLf & oApp.Tr(Me, 130662454384884621, "Attenzione! Codice ABI e/o CAB mancante MA indicato il codice IBAM estero per la scadenza al |" & _
-                                    NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")).ToShortDateString & "| di conto/controp. |" & _
-                                    arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|. Impostare correttamente ABI e CAB, oppure azzerarli per usare l'IBAN estero.")
+                                    NTSCDate(arrScade(i).Item("sc_datsca")).ToShortDateString & "| di conto/controp. |" & _
+                                    arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|. Impostare correttamente ABI e CAB, oppure azzerarli per usare l'IBAN estero.")
                             Else
                                 'caso ABI o CAB mancante e IBAN non impostato, segnalo l'errore
                                 strErr &= vbCrLf & oApp.Tr(Me, 130221486246273818, "Attenzione! Codice ABI e/o CAB mancante per la scadenza al |" & _
-                                    NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")).ToShortDateString & "| di conto/controp. |" & _
-                                    arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|.")
+                                    NTSCDate(arrScade(i).Item("sc_datsca")).ToShortDateString & "| di conto/controp. |" & _
+                                    arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|.")
                             End If
                         End If
-                        strAuxCin = Trim(NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cin")))
-                        strAuxCc = UCase(NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_numcc"))).Trim
+                        strAuxCin = Trim(NTSCStr(arrScade(i).Item("sc_cin")))
+                        strAuxCc = UCase(NTSCStr(arrScade(i).Item("sc_numcc"))).Trim
                         'TROVATO # quindi PESCO IL CARATTERE ALFANUMERICO INSERITO DOPO # COME CIN
                         If InStr(strAuxCc, "#") > 0 Then
                             If InStr(strAuxCc, "#") < Len(strAuxCc) Then
@@ -556,27 +554,27 @@ Partial Public Class CLELBMENU
                         ' and the IBAN is still assembled. The checks on the company's own bank,
                         ' by contrast, abort the run.
                         If strAuxCc = "" Or Len(strAuxCc) > 12 Then 'Campo obbligatorio
-                            strErr &= vbCrLf & oApp.Tr(Me, 130221486319768546, "Attenzione! numero conto corrente non corretto |'" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_numcc")) & "'| per la scadenza al |" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|." & vbCrLf & vbCrLf & "Non rispetta la convenzione adottata: max 12 caratteri per il num. conto corrente.")
+                            strErr &= vbCrLf & oApp.Tr(Me, 130221486319768546, "Attenzione! numero conto corrente non corretto |'" & NTSCStr(arrScade(i).Item("sc_numcc")) & "'| per la scadenza al |" & NTSCStr(arrScade(i).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|." & vbCrLf & vbCrLf & "Non rispetta la convenzione adottata: max 12 caratteri per il num. conto corrente.")
                         End If
 
                         If Not strAuxCin Like "[A-Z]" Then ' Campo obbligatorio
-                            strErr &= vbCrLf & oApp.Tr(Me, 130221486385035415, "Attenzione! il carattere di controllo CIN deve essere un carattere alfabetico A-Z per la scadenza al |" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|.")
+                            strErr &= vbCrLf & oApp.Tr(Me, 130221486385035415, "Attenzione! il carattere di controllo CIN deve essere un carattere alfabetico A-Z per la scadenza al |" & NTSCStr(arrScade(i).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|.")
                         End If
 
                         'Definizione dell'IBAN che prevede PREFISSO.CIN.ABI.CAB.N°CONTO
-                        strIBANeue = Trim(NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_prefiban"))).ToUpper
+                        strIbanDeb = Trim(NTSCStr(arrScade(i).Item("sc_prefiban"))).ToUpper
 
-                        If strIBANeue = "" Then
-                            strErr &= vbCrLf & oApp.Tr(Me, 130221486468750523, "Attenzione! Non è indicato il 'prefisso IBAN' per la scadenza al |" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|.")
+                        If strIbanDeb = "" Then
+                            strErr &= vbCrLf & oApp.Tr(Me, 130221486468750523, "Attenzione! Non è indicato il 'prefisso IBAN' per la scadenza al |" & NTSCStr(arrScade(i).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|.")
                         End If
-                        If Len(strIBANeue) <> 4 Then
-                            strErr &= vbCrLf & oApp.Tr(Me, 130221486484669295, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "| deve essere di 4 caratteri")
+                        If Len(strIbanDeb) <> 4 Then
+                            strErr &= vbCrLf & oApp.Tr(Me, 130221486484669295, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" & NTSCStr(arrScade(i).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "| deve essere di 4 caratteri")
                         End If
-                        If Left(strIBANeue, 2) <> "IT" And Left(strIBANeue, 2) <> "SM" Then
-                            strErr &= vbCrLf & oApp.Tr(Me, 130221486573931767, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_conto").ToString & "/" & arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp").ToString & "|, deve iniziare con i caratteri IT o SM.")
+                        If Left(strIbanDeb, 2) <> "IT" And Left(strIbanDeb, 2) <> "SM" Then
+                            strErr &= vbCrLf & oApp.Tr(Me, 130221486573931767, "Attenzione! Il 'prefisso IBAN', per la scadenza al |" & NTSCStr(arrScade(i).Item("sc_datsca")) & "| di conto/controp. |" & arrScade(i).Item("sc_conto").ToString & "/" & arrScade(i).Item("sc_controp").ToString & "|, deve iniziare con i caratteri IT o SM.")
                         End If
 
-                        strIBANeue = strIBANeue & strAuxCin & Right("00000" & NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_abi")), 5) & Right("00000" & NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cab")), 5) & Right("000000000000" & strAuxCc, 12)
+                        strIbanDeb = strIbanDeb & strAuxCin & Right("00000" & NTSCInt(arrScade(i).Item("sc_abi")), 5) & Right("00000" & NTSCInt(arrScade(i).Item("sc_cab")), 5) & Right("000000000000" & strAuxCc, 12)
                     End If
 
                 End If
@@ -585,31 +583,31 @@ Partial Public Class CLELBMENU
                 ' the setting read at the start (case-insensitive), the reference is sc_descr or a
                 ' statement-of-account text. Otherwise it is an invoice reference, e.g. "RIF. NS.
                 ' FATT. N.125/A DEL 05/03/24 C:1234".
-                If IIf(Trim(NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfdoc"))) = "", " ", Left(arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strauxDes.ToUpper Then
+                If IIf(Trim(NTSCStr(arrScade(i).Item("sc_alfdoc"))) = "", " ", Left(arrScade(i).Item("sc_alfdoc").ToString, 1)).ToString.ToUpper = strRiapriPartiteRaggPartita.ToUpper Then
                     If bStampaRiferimentiFatture Then
-                        strRiferimentoPagam = NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_descr"))
+                        strRiferimentoPagam = NTSCStr(arrScade(i).Item("sc_descr"))
                     Else
-                        strRiferimentoPagam = strRifEstrConto & CStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_numdoc")) & "/" & strauxDes & " DEL " & NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datdoc")).ToString("dd/MM/yy")
+                        strRiferimentoPagam = strRifEstrConto & CStr(arrScade(i).Item("sc_numdoc")) & "/" & strRiapriPartiteRaggPartita & " DEL " & NTSCDate(arrScade(i).Item("sc_datdoc")).ToString("dd/MM/yy")
                     End If
                 Else
-                    If NTSCInt(arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp")) <> 0 Then
-                        strRiferimentoPagam = strRifNsFatt & CStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_numdoc")) & _
-                            IIf(Trim(NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfdoc"))) = "", "  ", "/" & Left(arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfdoc").ToString, 1)).ToString & _
-                            " DEL " & NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datdoc")).ToString("dd/MM/yy") & " C:" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_controp"))
+                    If NTSCInt(arrScade(i).Item("sc_controp")) <> 0 Then
+                        strRiferimentoPagam = strRifNsFatt & CStr(arrScade(i).Item("sc_numdoc")) & _
+                            IIf(Trim(NTSCStr(arrScade(i).Item("sc_alfdoc"))) = "", "  ", "/" & Left(arrScade(i).Item("sc_alfdoc").ToString, 1)).ToString & _
+                            " DEL " & NTSCDate(arrScade(i).Item("sc_datdoc")).ToString("dd/MM/yy") & " C:" & NTSCStr(arrScade(i).Item("sc_controp"))
                     Else
-                        strRiferimentoPagam = strRifNsFatt & CStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_numdoc")) & _
-                            IIf(Trim(NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfdoc"))) = "", "  ", "/" & Left(arrScade(nPosizioneNEiRecRidinArray).Item("sc_alfdoc").ToString, 1)).ToString & _
-                            " DEL " & NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_datdoc")).ToString("dd/MM/yy")
+                        strRiferimentoPagam = strRifNsFatt & CStr(arrScade(i).Item("sc_numdoc")) & _
+                            IIf(Trim(NTSCStr(arrScade(i).Item("sc_alfdoc"))) = "", "  ", "/" & Left(arrScade(i).Item("sc_alfdoc").ToString, 1)).ToString & _
+                            " DEL " & NTSCDate(arrScade(i).Item("sc_datdoc")).ToString("dd/MM/yy")
                     End If
                 End If
 
                 ' CUP and CIG are appended before the 140-character cut, so a long reference can
                 ' lose them.
-                If NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cup")).Trim <> "" Then
-                    strRiferimentoPagam &= " " & oApp.Tr(Me, 130540426108281220, "CUP:") & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cup")).Trim
+                If NTSCStr(arrScade(i).Item("sc_cup")).Trim <> "" Then
+                    strRiferimentoPagam &= " " & oApp.Tr(Me, 130540426108281220, "CUP:") & NTSCStr(arrScade(i).Item("sc_cup")).Trim
                 End If
-                If NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cig")).Trim <> "" Then
-                    strRiferimentoPagam &= " " & oApp.Tr(Me, 130540426286883070, "CIG:") & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_cig")).Trim
+                If NTSCStr(arrScade(i).Item("sc_cig")).Trim <> "" Then
+                    strRiferimentoPagam &= " " & oApp.Tr(Me, 130540426286883070, "CIG:") & NTSCStr(arrScade(i).Item("sc_cig")).Trim
                 End If
 
                 strRiferimentoPagam = ConvStrFileAbi(strRiferimentoPagam)
@@ -621,44 +619,44 @@ Partial Public Class CLELBMENU
                 ' items, gets InstrId "<MsgId>-6" and EndToEndId "<MsgId>-2-6".
                 conDispCorrente += 1
                 nNumeroDisposizEffettive += 1
-                totImporto += NTSCDec(arrScade(nPosizioneNEiRecRidinArray).Item("sc_importo"))
+                dTotImporto += NTSCDec(arrScade(i).Item("sc_importo"))
 
                 sOut.Append(" <RLM:DrctDbtTxInf>" & vbCrLf)
                 sOut.Append("  <RLM:PmtId>" & vbCrLf)
-                sOut.Append("   <RLM:InstrId>" & strAuxPrtId & "-" & conDispCorrente.ToString & "</RLM:InstrId>" & vbCrLf)
-                sOut.Append("   <RLM:EndToEndId>" & strAuxPrtId & "-" & mcontDispos.ToString & "-" & conDispCorrente.ToString & "</RLM:EndToEndId>" & vbCrLf)
+                sOut.Append("   <RLM:InstrId>" & strMsgId & "-" & conDispCorrente.ToString & "</RLM:InstrId>" & vbCrLf)
+                sOut.Append("   <RLM:EndToEndId>" & strMsgId & "-" & nNumPmtInf.ToString & "-" & conDispCorrente.ToString & "</RLM:EndToEndId>" & vbCrLf)
                 sOut.Append("  </RLM:PmtId>" & vbCrLf)
 
                 ' "0.00" writes the culture's decimal separator and no group separator, so the
                 ' Replace turns an Italian "1234,50" into "1234.50". Ccy is fixed to EUR, which
                 ' matches the currency check above that lets only EUR through.
-                sOut.Append("  <RLM:InstdAmt Ccy=""EUR"">" & NTSCDec(arrScade(nPosizioneNEiRecRidinArray).Item("sc_importo")).ToString("0.00").Replace(",", ".") & "</RLM:InstdAmt>" & vbCrLf)
+                sOut.Append("  <RLM:InstdAmt Ccy=""EUR"">" & NTSCDec(arrScade(i).Item("sc_importo")).ToString("0.00").Replace(",", ".") & "</RLM:InstdAmt>" & vbCrLf)
                 sOut.Append("  <RLM:DrctDbtTx>" & vbCrLf)
                 sOut.Append("   <RLM:MndtRltdInf>" & vbCrLf)
-                sOut.Append("    <RLM:MndtId>" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_idmandrid")).Trim & "</RLM:MndtId>" & vbCrLf)
-                sOut.Append("    <RLM:DtOfSgntr>" & NTSCDate(arrScade(nPosizioneNEiRecRidinArray).Item("sc_dtmandrid")).ToString("yyyy-MM-dd") & "</RLM:DtOfSgntr>" & vbCrLf)
+                sOut.Append("    <RLM:MndtId>" & NTSCStr(arrScade(i).Item("sc_idmandrid")).Trim & "</RLM:MndtId>" & vbCrLf)
+                sOut.Append("    <RLM:DtOfSgntr>" & NTSCDate(arrScade(i).Item("sc_dtmandrid")).ToString("yyyy-MM-dd") & "</RLM:DtOfSgntr>" & vbCrLf)
                 sOut.Append("    <RLM:AmdmntInd>false</RLM:AmdmntInd>" & vbCrLf)
                 sOut.Append("   </RLM:MndtRltdInf>" & vbCrLf)
                 sOut.Append("  </RLM:DrctDbtTx>" & vbCrLf)
                 'BIC solo per IBAN non italiani/sammarinesi
-                If Not strIBANeue.ToUpper.StartsWith("IT") And Not strIBANeue.ToUpper.StartsWith("SM") Then
+                If Not strIbanDeb.ToUpper.StartsWith("IT") And Not strIbanDeb.ToUpper.StartsWith("SM") Then
                     sOut.Append("  <RLM:DbtrAgt>" & vbCrLf)
                     sOut.Append("   <RLM:FinInstnId>" & vbCrLf)
-                    sOut.Append("    <RLM:BIC>" & NTSCStr(arrScade(nPosizioneNEiRecRidinArray).Item("sc_swift")).Trim & "</RLM:BIC>" & vbCrLf)
+                    sOut.Append("    <RLM:BIC>" & NTSCStr(arrScade(i).Item("sc_swift")).Trim & "</RLM:BIC>" & vbCrLf)
                     sOut.Append("   </RLM:FinInstnId>" & vbCrLf)
                     sOut.Append("  </RLM:DbtrAgt>" & vbCrLf)
                 End If
                 sOut.Append("  <RLM:Dbtr>" & vbCrLf)
-                sOut.Append("   <RLM:Nm>" & (strDenominazCred & " " & strMatrCred).PadRight(70).Substring(0, 70).Trim & "</RLM:Nm>" & vbCrLf)
+                sOut.Append("   <RLM:Nm>" & (strDenominazDeb & " " & strDenominazDeb2).PadRight(70).Substring(0, 70).Trim & "</RLM:Nm>" & vbCrLf)
                 sOut.Append("   <RLM:PstlAdr>" & vbCrLf)
-                sOut.Append("    <RLM:Ctry>" & strStatoCred & "</RLM:Ctry>" & vbCrLf)
-                sOut.Append("    <RLM:AdrLine>" & strNomeConto.Trim & "</RLM:AdrLine>" & vbCrLf)
-                sOut.Append("    <RLM:AdrLine>" & (strCapCred & " " & strLocCred & " " & strProvCred).PadRight(70).Substring(0, 70).Trim & "</RLM:AdrLine>" & vbCrLf)
+                sOut.Append("    <RLM:Ctry>" & strStatoDeb & "</RLM:Ctry>" & vbCrLf)
+                sOut.Append("    <RLM:AdrLine>" & strIndirDeb.Trim & "</RLM:AdrLine>" & vbCrLf)
+                sOut.Append("    <RLM:AdrLine>" & (strCapDeb & " " & strLocDeb & " " & strProvDeb).PadRight(70).Substring(0, 70).Trim & "</RLM:AdrLine>" & vbCrLf)
                 sOut.Append("   </RLM:PstlAdr>" & vbCrLf)
                 sOut.Append("  </RLM:Dbtr>" & vbCrLf)
                 sOut.Append("  <RLM:DbtrAcct>" & vbCrLf)
                 sOut.Append("   <RLM:Id>" & vbCrLf)
-                sOut.Append("    <RLM:IBAN>" & strIBANeue.Trim & "</RLM:IBAN>" & vbCrLf)
+                sOut.Append("    <RLM:IBAN>" & strIbanDeb.Trim & "</RLM:IBAN>" & vbCrLf)
                 sOut.Append("   </RLM:Id>" & vbCrLf)
                 sOut.Append("  </RLM:DbtrAcct>" & vbCrLf)
                 sOut.Append("  <RLM:Purp>" & vbCrLf)
@@ -685,7 +683,7 @@ Partial Public Class CLELBMENU
             ' in the generated text. They can only be filled in now, because the count and the
             ' total are known only after the loop.
             strAuxdoc = strAuxdoc.Replace("°NUM_DISP°", nNumeroDisposizEffettive.ToString)
-            strAuxdoc = strAuxdoc.Replace("°TOT_DISP°", totImporto.ToString("0.00").Replace(",", "."))
+            strAuxdoc = strAuxdoc.Replace("°TOT_DISP°", dTotImporto.ToString("0.00").Replace(",", "."))
 
             'scrivo il file...
             sw = New StreamWriter(strNomeFile, False)
