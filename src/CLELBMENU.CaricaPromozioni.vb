@@ -260,16 +260,16 @@ Partial Public Class CLELBMENU
             ' With no footer reason (0) the footer promotions loaded are listed as not applied.
             If lCausalePromoPiede >= 0 Then
                 If dttPromo.Columns.Count > 2 Then
-                    Dim cnd() As DataRow = dttPromo.Select("tb_tipopr IN ('T','U')")
-                    If cnd.Length > 0 Then
+                    Dim dtrPromoPiede() As DataRow = dttPromo.Select("tb_tipopr IN ('T','U')")
+                    If dtrPromoPiede.Length > 0 Then
                         If lCausalePromoPiede = 0 Then
-                            Dim Msg As String = ""
-                            Msg = oApp.Tr(Me, 129751617669956070, "Le promozioni: " & vbCrLf)
-                            For Each dtrAct As DataRow In cnd
-                                Msg &= NTSCStr(dtrAct("tb_desrepr")) & vbCrLf
+                            Dim strMsg As String = ""
+                            strMsg = oApp.Tr(Me, 129751617669956070, "Le promozioni: " & vbCrLf)
+                            For Each dtrPromo As DataRow In dtrPromoPiede
+                                strMsg &= NTSCStr(dtrPromo("tb_desrepr")) & vbCrLf
                             Next
-                            Msg &= oApp.Tr(Me, 129751618312871325, "Non saranno applicate in quanto non è stata indicata la causale di magazzino per le promozioni di piede nella Personalizzazione GPV")
-                            Me.ThrowRemoteEvent(New NTSEventArgs("", Msg))
+                            strMsg &= oApp.Tr(Me, 129751618312871325, "Non saranno applicate in quanto non è stata indicata la causale di magazzino per le promozioni di piede nella Personalizzazione GPV")
+                            Me.ThrowRemoteEvent(New NTSEventArgs("", strMsg))
                         End If
                     End If
                 End If

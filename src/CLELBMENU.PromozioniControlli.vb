@@ -108,7 +108,7 @@ Partial Public Class CLELBMENU
     ''' its quantity fits under the cap.
     ''' </summary>
     Public Overridable Function CalcolaPromozioni_CheckMaxPerDocu(ByRef dCountDoc As Decimal, ByVal dtrPromo As System.Data.DataRow, ByRef dtrRow() As System.Data.DataRow, ByRef i As Integer, ByVal oPromozioni As NTSPromozioni) As Boolean
-        Dim nMaxPerDocu As Integer = Nothing
+        Dim nMaxPerDocu As Integer = 0
         Dim nPerDocu As Integer
         Dim nPerSettim As Integer
         Dim nPerClie As Integer

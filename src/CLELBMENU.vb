@@ -47,11 +47,7 @@ Partial Public Class CLELBMENU
 
 #Disable Warning BC42105 ' Impossibile convertire sub-espressione in un albero delle espressioni
 #Disable Warning BC42106 ' Impossibile convertire sub-espressione in un albero delle espressioni
-#Disable Warning BC42105 ' Impossibile convertire sub-espressione in un albero delle espressioni
-#Disable Warning BC42106 ' Impossibile convertire sub-espressione in un albero delle espressioni
     Public Overrides Function Init(ByRef App As CLE__APP, ByRef oScriptEngine As INT__SCRIPT, ByRef oCleLbmenu As Object, ByVal strTabella As String, ByVal bRemoting As Boolean, ByVal strRemoteServer As String, ByVal strRemotePort As String) As Boolean
-#Enable Warning BC42105 ' Impossibile convertire sub-espressione in un albero delle espressioni
-#Enable Warning BC42106 ' Impossibile convertire sub-espressione in un albero delle espressioni
 #Enable Warning BC42105 ' Impossibile convertire sub-espressione in un albero delle espressioni
 #Enable Warning BC42106 ' Impossibile convertire sub-espressione in un albero delle espressioni
 
